@@ -1,0 +1,7 @@
+''' <summary>
+''' 账单费用.
+''' </summary>
+Public Class SvcInvoiceFee
+    Inherits AWFMSMainBase.SvcInvoiceFee
+
+End Class
