@@ -1,0 +1,101 @@
+-- The tables and columns that the library's jobs use, and the settings rows they read.
+-- SQLite-valid DDL with SQL Server's type names (see README.md): identity keys INTEGER PRIMARY KEY,
+-- amounts float, text defaults '' and numbers 0 where the code reads them unchecked.
+
+-- System settings read through SysServer.DB_GetSystemValue (30001: field names whose edits are logged).
+CREATE TABLE SysSystemValue (
+    SystemID int PRIMARY KEY,
+    SystemValue nvarchar(2000) NOT NULL DEFAULT ''
+);
+INSERT INTO SysSystemValue (SystemID, SystemValue) VALUES (30001, '');
+
+-- Bank receipts and their detail rows (held for or used by a voucher).
+CREATE TABLE FinBankCash (
+    BankCashID INTEGER PRIMARY KEY,
+    MakingDate datetime, MakingPersonNo nvarchar(20) DEFAULT '',
+    LatestDate datetime, LatestPersonNo nvarchar(20) DEFAULT '',
+    BankType int DEFAULT 0, CdtDbtType int DEFAULT 0,
+    CdtDbtObjectNo nvarchar(50) DEFAULT '', CdtDbtObjectName nvarchar(200) DEFAULT '',
+    BankDate datetime, BankCurrency int DEFAULT 0, BankAmount float DEFAULT 0,
+    BankNo nvarchar(100) DEFAULT '', BankName nvarchar(100) DEFAULT '',
+    FeeCurrency int DEFAULT 0, FeeAmount float DEFAULT 0,
+    FeeBankNo nvarchar(100) DEFAULT '', FeeBankName nvarchar(100) DEFAULT '',
+    BankRate int DEFAULT 0, SectionNo nvarchar(50) DEFAULT '', BankRemark nvarchar(500) DEFAULT '',
+    PostedType int DEFAULT 0, BankNumber nvarchar(50) DEFAULT '', AccountRemark nvarchar(500) DEFAULT '',
+    DepartmentNo nvarchar(20) DEFAULT '', OverFeeAmount float DEFAULT 0,
+    BankCashCode nvarchar(50) DEFAULT '', CustomerCode nvarchar(50) DEFAULT '',
+    CodeType int DEFAULT 0, OrderBillID int DEFAULT -1, SettledType int DEFAULT 0,
+    SubVoucherCode nvarchar(50) DEFAULT '', OppositeBank nvarchar(100) DEFAULT '',
+    OppositeBankAccount nvarchar(50) DEFAULT '', FrmType int DEFAULT 0,
+    DeleteFlag int DEFAULT 0, DeletePsnNo nvarchar(20) DEFAULT '', DeleteDate datetime,
+    VoucherID int DEFAULT -1, PostedFlag int DEFAULT 0, PostedPersonNo nvarchar(20) DEFAULT '',
+    PostedDate datetime, BankAccount nvarchar(50) DEFAULT '', OccupyAmount float DEFAULT 0,
+    Begindate datetime, EffectFlag int DEFAULT 0
+);
+CREATE TABLE FinBankCashDtl (
+    BankCashDtlID INTEGER PRIMARY KEY,
+    BankCashID int DEFAULT 0,
+    FeeAmount float NOT NULL DEFAULT 0,
+    MakingDate datetime,
+    MakingPersonNo nvarchar(20) DEFAULT '',
+    VoucherID int DEFAULT -1
+);
+
+-- Operation log (AWFMSMainBase.SysAccLog and modSysLog).
+CREATE TABLE SysAccLog (
+    SysAccLogID INTEGER PRIMARY KEY,
+    AccLogType int DEFAULT 0, AccountID int DEFAULT 0, InvoiceID int DEFAULT 0,
+    CheckNoteID int DEFAULT 0, HBillID int DEFAULT 0, OrderBillID int DEFAULT 0,
+    VoucherID int DEFAULT 0, WMSOutPreMainID int DEFAULT 0, B2CExpressID int DEFAULT 0,
+    Out5ID int DEFAULT 0,
+    OperateDate datetime, OperatePersonNo nvarchar(20) DEFAULT '', OperateNote nvarchar(500) DEFAULT '',
+    InvoiceCode nvarchar(50) DEFAULT '', CallCode nvarchar(50) DEFAULT '', CheckCode nvarchar(50) DEFAULT '',
+    SubAccountCode nvarchar(50) DEFAULT '', OverFeeAmount float DEFAULT 0, BankNo nvarchar(100) DEFAULT '',
+    AccountPayType int DEFAULT 0, FeeTypeNo nvarchar(50) DEFAULT ''
+);
+
+-- Accounts, check notes and their details.
+CREATE TABLE SvcAccount (
+    AccountID INTEGER PRIMARY KEY
+);
+CREATE TABLE SvcCheckNote (
+    CheckNoteID INTEGER PRIMARY KEY,
+    ChkTotalAmount float DEFAULT 0,
+    FinishFlag int DEFAULT 0,
+    CheckStatus int DEFAULT 0
+);
+CREATE TABLE SvcCheckNoteDetail (
+    CheckNoteDetailID INTEGER PRIMARY KEY,
+    CheckNoteID int DEFAULT 0,
+    AccountID int DEFAULT 0,
+    FeeAmount float DEFAULT 0
+);
+
+-- Web-site records.
+CREATE TABLE WXConsult (
+    ConsultID INTEGER PRIMARY KEY,
+    Consultname varchar(50) DEFAULT '', ConsultTel varchar(50) DEFAULT '', ConsultNote varchar(1000) DEFAULT '',
+    ValidFlag int DEFAULT 0, ConsultDate datetime, auditperson varchar(100) DEFAULT '',
+    auditdate datetime, auditflag int DEFAULT 0, Consulttype int DEFAULT 0
+);
+CREATE TABLE WXContactus (
+    ContactusID INTEGER PRIMARY KEY,
+    ContactusTitle nvarchar(100) DEFAULT '', ContactusAddress nvarchar(200) DEFAULT '',
+    ContactusTEL nvarchar(50) DEFAULT '', ContactusFAX nvarchar(50) DEFAULT '', ContactusPIC nvarchar(200) DEFAULT '',
+    ContactusDate datetime, ValidFlag int DEFAULT 0, Creator nvarchar(50) DEFAULT '',
+    ItemNameE nvarchar(100) DEFAULT '', intorder int DEFAULT 0
+);
+CREATE TABLE WXMenuItem (
+    WXMenuItemID INTEGER PRIMARY KEY,
+    WXMenuFolderNo nvarchar(50) DEFAULT '', ItemName nvarchar(100) DEFAULT '', ItemNameE nvarchar(100) DEFAULT '',
+    ItemPicURL nvarchar(500) DEFAULT '', ItemPicURLList nvarchar(500) DEFAULT '', ItemPicURLNote nvarchar(500) DEFAULT '',
+    OrderIdx int DEFAULT 0, ItemLink nvarchar(500) DEFAULT '', AuthFlag int DEFAULT 0, itemtype int DEFAULT 0,
+    ValidFlag int DEFAULT 0, MenuData datetime, ItemNote nvarchar(4000) DEFAULT ''
+);
+CREATE TABLE WXRecruit (
+    RecruitID INTEGER PRIMARY KEY,
+    RecruitTitle nvarchar(200) DEFAULT '', RecruitDesc nvarchar(4000) DEFAULT '', RecruitRequirement nvarchar(4000) DEFAULT '',
+    RecruitDate datetime, ValidFlag int DEFAULT 0, Creator nvarchar(50) DEFAULT '', CreateDate datetime,
+    ItemNameE nvarchar(100) DEFAULT '', intorder int DEFAULT 0,
+    RecruitDescE nvarchar(4000) DEFAULT '', RecruitRequirementE nvarchar(4000) DEFAULT ''
+);
