@@ -38,7 +38,7 @@ Public Class FinBank
                                           &
                                           " set FeeAmount=0 where VoucherID<=0 and  BankCashdtlID in" _
                                           &
-                                          " (select   top 1 BankCashdtlID  from FinBankCashDtl order by MakingDate desc)", False)
+                                          " (select   top 1 BankCashdtlID  from FinBankCashDtl where VoucherID<=0 and BankCashID=" & lMyBankCashID & " order by MakingDate desc)", False)
             ErrorMessage = "请注意，已经清空占用金额，您的占用金额已经操作流水最大金额。"
             Return False
         End If
