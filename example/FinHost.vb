@@ -18,10 +18,12 @@ Module FinHost
         "  --set P=V    set property P to V before METHOD (after --load)" & vbLf &
         "  --then       call a further METHOD on the same object" & vbLf &
         "  ARG          converted to the parameter's type; a,b,c for arrays and lists; null for Nothing;" & vbLf &
-        "               @CLASS:ID for an object of CLASS loaded from row ID, @CLASS for a new one." & vbLf &
+        "               @CLASS:ID for an object of CLASS loaded from row ID, @CLASS for a new one," & vbLf &
+        "               @.PROPERTY for that property of the object." & vbLf &
         "               A SysServer parameter is filled in by the host."
 
     Private objService As SysServer
+    Private objCurrent As Object
     Private ReadOnly asmLibrary As Assembly = GetType(Fennoza.AWFinMain.FinBankCash).Assembly
 
     Function Main(args As String()) As Integer
@@ -68,6 +70,7 @@ Module FinHost
         Dim flags As BindingFlags = BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.FlattenHierarchy
         If strLoad IsNot Nothing OrElse sets.Count > 0 OrElse t.GetMethods(flags).Any(Function(m) Not m.IsStatic AndAlso calls.Any(Function(c) c.Count > 0 AndAlso String.Equals(m.Name, c(0), StringComparison.OrdinalIgnoreCase))) Then
             obj = CreateObject(t)
+            objCurrent = obj
             If strLoad IsNot Nothing Then
                 Console.WriteLine("LoadFromDB(" & strLoad & "): " & CStr(t.InvokeMember("LoadFromDB", BindingFlags.InvokeMethod, Nothing, obj, {CInt(strLoad)})))
             End If
@@ -131,7 +134,13 @@ Module FinHost
         If chosen.ReturnType IsNot GetType(Void) Then Console.WriteLine("result: " & ToJson(result))
         Dim pars As ParameterInfo() = chosen.GetParameters()
         For k As Integer = 0 To pars.Length - 1
-            If pars(k).ParameterType.IsByRef Then Console.WriteLine("out " & pars(k).Name & ": " & ToJson(values(k)))
+            If pars(k).ParameterType.IsByRef Then
+                Console.WriteLine("out " & pars(k).Name & ": " & ToJson(values(k)))
+            ElseIf values(k) IsNot Nothing AndAlso Not values(k).GetType().IsPrimitive AndAlso Not TypeOf values(k) Is String AndAlso
+                   Not TypeOf values(k) Is IEnumerable AndAlso Not TypeOf values(k) Is SysServer AndAlso Not TypeOf values(k) Is Date Then
+                ' An object handed in (@CLASS...), as the call left it.
+                Console.WriteLine("arg " & pars(k).Name & ": " & ToJson(SimpleProperties(values(k))))
+            End If
         Next
         Return 0
     End Function
@@ -201,13 +210,8 @@ Module FinHost
 
     Function ConvertArg(strArg As String, t As Type) As Object
         If strArg = "null" Then Return Nothing
-        If strArg.StartsWith("@") AndAlso Not t Is GetType(String) Then
-            Dim parts As String() = strArg.Substring(1).Split(":"c)
-            Dim ot As Type = FindType(parts(0))
-            If ot Is Nothing OrElse Not t.IsAssignableFrom(ot) Then Throw New ArgumentException(strArg)
-            Dim obj As Object = CreateObject(ot)
-            If parts.Length > 1 Then ot.InvokeMember("LoadFromDB", BindingFlags.InvokeMethod, Nothing, obj, {CInt(parts(1))})
-            Return obj
+        If strArg.StartsWith("@.") AndAlso objCurrent IsNot Nothing Then
+            Return objCurrent.GetType().GetProperty(strArg.Substring(2), BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.IgnoreCase).GetValue(objCurrent)
         End If
         If t.IsArray Then
             Dim items As String() = If(strArg = "", New String() {}, strArg.Split(","c))
@@ -225,6 +229,14 @@ Module FinHost
                 Next
             End If
             Return list
+        End If
+        If strArg.StartsWith("@") AndAlso Not t Is GetType(String) Then
+            Dim parts As String() = strArg.Substring(1).Split(":"c)
+            Dim ot As Type = FindType(parts(0))
+            If ot Is Nothing OrElse Not t.IsAssignableFrom(ot) Then Throw New ArgumentException(strArg)
+            Dim obj As Object = CreateObject(ot)
+            If parts.Length > 1 Then ot.InvokeMember("LoadFromDB", BindingFlags.InvokeMethod, Nothing, obj, {CInt(parts(1))})
+            Return obj
         End If
         If t Is GetType(Object) OrElse t Is GetType(String) Then Return strArg
         If t.IsEnum Then Return [Enum].Parse(t, strArg, True)
@@ -254,6 +266,15 @@ Module FinHost
     End Function
 
     Function ToJson(value As Object) As String
+        ' A collection with only Count and a default Item(Integer) is printed as a list.
+        If value IsNot Nothing AndAlso Not TypeOf value Is IEnumerable Then
+            Dim count As PropertyInfo = value.GetType().GetProperty("Count")
+            Dim item As PropertyInfo = value.GetType().GetProperty("Item", {GetType(Integer)})
+            If count IsNot Nothing AndAlso item IsNot Nothing Then
+                Dim coll As Object = value
+                value = Enumerable.Range(0, CInt(count.GetValue(coll))).Select(Function(n) item.GetValue(coll, {n})).ToList()
+            End If
+        End If
         Dim settings As New JsonSerializerSettings With {
             .ReferenceLoopHandling = ReferenceLoopHandling.Ignore,
             .DateFormatString = "yyyy-MM-dd HH:mm:ss",

@@ -250,7 +250,7 @@ Public Class FunMakeFee
             strErrorMsg = "费用模板记载出错！"
             Return False
         End If
-        ' LoadFromFee can succeed with no lines when every template row fails to load.
+        ' LoadFromFee succeeds with no lines when the group has no template rows.
         If oFees.Count <= 0 Then
             strErrorMsg = "费用模板没有明细！"
             Return False
@@ -293,12 +293,7 @@ Public Class FunMakeFee
             LoadFromFee = False
             Exit Function
         End If
-        ' A group with no template rows returns False, and LoadFromFeeGroup reports it as a load
-        ' error.
-        If it.Rows.Count = 0 Then
-            LoadFromFee = False
-            Exit Function
-        End If
+        ' A group with no template rows gives no lines, which LoadFromFeeGroup reports.
 
         For Each y As DataRow In it.Rows
             ' Rows whose template record fails to load are skipped without an error.

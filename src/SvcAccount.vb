@@ -9,7 +9,8 @@ Public Class SvcAccount
 
     Public ReadOnly Property ErrorMessage() As String
         Get
-            Return strErrorMsg
+            ' A failure that the base class reports is in MyBase.ErrorMessage.
+            Return If(String.IsNullOrEmpty(strErrorMsg), MyBase.ErrorMessage, strErrorMsg)
         End Get
     End Property
 
@@ -63,6 +64,8 @@ Public Class SvcAccount
                 If Not Me.SaveToDB() Then
                     strErrorMsg = "SvcAccount保存出错 " & MyBase.ErrorMessage
                     G_objService.Sys_WriteDebug("AWFinMain.SvcAccount.MakeReCalculate", strErrorMsg)
+                Else
+                    bBRC = True
                 End If
             Else
                 strErrorMsg = "SvcAccount加载出错 " & MyBase.ErrorMessage

@@ -14,7 +14,8 @@ Public Class SvcOrderFee
     Public ReadOnly Property ErrorMessage() As String
         '出口参数:	返回查询函数返回的出错提示字串
         Get
-            Return strErrorMsg
+            ' A failure that the base class reports is in MyBase.ErrorMessage.
+            Return If(String.IsNullOrEmpty(strErrorMsg), MyBase.ErrorMessage, strErrorMsg)
         End Get
     End Property
 

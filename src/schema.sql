@@ -8,6 +8,8 @@ CREATE TABLE SysSystemValue (
     SystemValue nvarchar(2000) NOT NULL DEFAULT ''
 );
 INSERT INTO SysSystemValue (SystemID, SystemValue) VALUES (30001, '');
+-- 15000: exchange rates are kept per department (1) or for all (0).
+INSERT INTO SysSystemValue (SystemID, SystemValue) VALUES (15000, '0');
 
 -- Bank receipts and their detail rows (held for or used by a voucher).
 CREATE TABLE FinBankCash (
@@ -54,9 +56,40 @@ CREATE TABLE SysAccLog (
     AccountPayType int DEFAULT 0, FeeTypeNo nvarchar(50) DEFAULT ''
 );
 
--- Accounts, check notes and their details.
+-- Accounts (billed charges), order fees, check notes and their details.
 CREATE TABLE SvcAccount (
-    AccountID INTEGER PRIMARY KEY
+    AccountID INTEGER PRIMARY KEY,
+    AccountCode nvarchar(20) DEFAULT '', CheckNoteID int DEFAULT -1, AccountObjectNo nvarchar(20) DEFAULT '',
+    CreditDebitType int DEFAULT 0, AccountType int DEFAULT 0, CurrencyType int DEFAULT 0,
+    TotalFeeAmount float DEFAULT 0, TotalTaxAmount float DEFAULT 0, TaxAmount float DEFAULT 0,
+    AccExchRate float DEFAULT 0, ExchangeRate float DEFAULT 0, CheckAmount float DEFAULT 0, PaidAmount float DEFAULT 0,
+    UnitPrice float DEFAULT 0, Unit float DEFAULT 0,
+    CheckFlag int DEFAULT 0, CheckDate datetime, CheckPersonNo nvarchar(20) DEFAULT '',
+    ConfirmFlag int DEFAULT 0, ConfirmDate datetime, ConfirmPersonNo nvarchar(20) DEFAULT '',
+    PayFlag int DEFAULT 0, PayDate datetime, PayPersonNo nvarchar(20) DEFAULT '',
+    PrintFlag int DEFAULT 0, OverFlag int DEFAULT 0, FinOverFlag int DEFAULT 0, FinCloseFlag int DEFAULT 0,
+    RedFlag int DEFAULT 0, RedDate datetime, RedPersonNo nvarchar(20) DEFAULT '',
+    AccVoucherID int DEFAULT -1, InvoID int DEFAULT -1, InvPreID int DEFAULT -1, HBillID int DEFAULT -1, OrderBillID int DEFAULT -1,
+    LockFeeDate datetime, CHKNumber nvarchar(20) DEFAULT '', FeeChkCode nvarchar(50) DEFAULT '',
+    APANumber nvarchar(20) DEFAULT '', FeeAPACode nvarchar(50) DEFAULT '',
+    FeeObjectNo nvarchar(20) DEFAULT '', FeeTypeNo nvarchar(10) DEFAULT '', DepartmentNo nvarchar(10) DEFAULT '',
+    SectionNo nvarchar(10) DEFAULT '', CostBranchNo nvarchar(10) DEFAULT '', ExternalAuthority nvarchar(50) DEFAULT '',
+    AccountNote nvarchar(500) DEFAULT '', MakingDate datetime, MakingPersonNo nvarchar(20) DEFAULT '',
+    TaxRateType int DEFAULT 0, InnerFeeType int DEFAULT 0, InnerType int DEFAULT 0, AccountPayType int DEFAULT 0,
+    TranseferType int DEFAULT 0, YSFeeChkFlag int DEFAULT 0
+);
+CREATE TABLE SvcOrderFee (
+    OrderFeeID INTEGER PRIMARY KEY,
+    AccountID int DEFAULT -1, OrderBillID int DEFAULT -1, HBillID int DEFAULT -1,
+    CreditDebitType int DEFAULT 0, CurrencyType int DEFAULT 0, AccountType int DEFAULT 0,
+    FeeTypeNo nvarchar(10) DEFAULT '', FeeObjectNo nvarchar(20) DEFAULT '',
+    ExchangeRate float DEFAULT 0, FeeAmount float DEFAULT 0, TaxAmount float DEFAULT 0,
+    OrderFeeNote nvarchar(500) DEFAULT ''
+);
+CREATE TABLE SvcOrderProfitMonth (
+    OrderProfitMonthID INTEGER PRIMARY KEY,
+    HBillID int DEFAULT -1, ProfitDate datetime, Zhangqi nvarchar(20) DEFAULT '',
+    IncomeRMB float DEFAULT 0, CostRMB float DEFAULT 0, MakingDate datetime, MakingPersonNo nvarchar(20) DEFAULT ''
 );
 CREATE TABLE SvcCheckNote (
     CheckNoteID INTEGER PRIMARY KEY,
@@ -98,4 +131,52 @@ CREATE TABLE WXRecruit (
     RecruitDate datetime, ValidFlag int DEFAULT 0, Creator nvarchar(50) DEFAULT '', CreateDate datetime,
     ItemNameE nvarchar(100) DEFAULT '', intorder int DEFAULT 0,
     RecruitDescE nvarchar(4000) DEFAULT '', RecruitRequirementE nvarchar(4000) DEFAULT ''
+);
+
+-- Exchange rates (from currency CurrInit to CurrTo) and fee types.
+CREATE TABLE TsExchRate (
+    ExchRateID INTEGER PRIMARY KEY,
+    CurrInit int DEFAULT 0, CurrTo int DEFAULT 0, ExchDate datetime, ExchRate float DEFAULT 0,
+    DepartmentNo nvarchar(10) DEFAULT ''
+);
+CREATE TABLE MTFeeType (
+    FeeTypeNo nvarchar(10) PRIMARY KEY,
+    TaxAmount float DEFAULT 1
+);
+
+-- Fee templates: the lines of a fee group.
+CREATE TABLE TsInputFee (
+    InputFeeID INTEGER PRIMARY KEY,
+    FeeGroupNo nvarchar(20) DEFAULT '', FeeTypeNo nvarchar(10) DEFAULT '',
+    CreditDebitType int DEFAULT 0, CurrencyType int DEFAULT 0, FeePayType int DEFAULT 0, FeeObjectType int DEFAULT 0,
+    UnitPrice float DEFAULT 0, UnitType int DEFAULT 0, UnitType1 int DEFAULT 0, MinFee float DEFAULT 0, MaxFee float DEFAULT 0,
+    DefObjectNo nvarchar(20) DEFAULT '', DepartmentNo nvarchar(10) DEFAULT '', BusinessType int DEFAULT 0,
+    ProfitCenterNo nvarchar(20) DEFAULT '', UnitPriceCC float DEFAULT 0, StkFromDayCount int DEFAULT 0, StkToDayCount int DEFAULT 0
+);
+
+-- Shipments: house bills, order (master) bills, and their parts. A part with HBillID -1 belongs
+-- to the whole order bill.
+CREATE TABLE SvcHBill (
+    HBillID INTEGER PRIMARY KEY,
+    OrderBillID int DEFAULT -1, WearHouseNo nvarchar(20) DEFAULT '',
+    PreWT float DEFAULT 0, PreVol float DEFAULT 0, PreQty float DEFAULT 0
+);
+CREATE TABLE SvcOrderBill (
+    OrderBillID INTEGER PRIMARY KEY,
+    AgentNo nvarchar(20) DEFAULT '', CarrierNo nvarchar(20) DEFAULT '', BookingAgentNo nvarchar(20) DEFAULT '',
+    WearHouseNo nvarchar(20) DEFAULT ''
+);
+CREATE TABLE SvcCustomer (
+    CustomerID INTEGER PRIMARY KEY, HBillID int DEFAULT -1, OrderBillID int DEFAULT -1, CustomerNo nvarchar(20) DEFAULT ''
+);
+CREATE TABLE SvcCustom (
+    CustomID INTEGER PRIMARY KEY, HBillID int DEFAULT -1, OrderBillID int DEFAULT -1, CustomAgentNo nvarchar(20) DEFAULT ''
+);
+CREATE TABLE SvcSea (
+    SeaID INTEGER PRIMARY KEY, HBillID int DEFAULT -1, OrderBillID int DEFAULT -1,
+    ConWTCount float DEFAULT 0, Con20GPCount float DEFAULT 0, Con40GPCount float DEFAULT 0, Con40HCCount float DEFAULT 0
+);
+CREATE TABLE SvcQuantity (
+    QuantityID INTEGER PRIMARY KEY, HBillID int DEFAULT -1, OrderBillID int DEFAULT -1,
+    WeightCount float DEFAULT 0, VolumnCount float DEFAULT 0, FeeWeightCount float DEFAULT 0, QuantityCount float DEFAULT 0
 );

@@ -38,6 +38,10 @@ Namespace ADODB
             lRow = 0
         End Sub
 
+        ''' <summary>Nothing to release: the rows are in memory.</summary>
+        Public Sub Close()
+        End Sub
+
     End Class
 
     Public Class Field

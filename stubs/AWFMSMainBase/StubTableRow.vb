@@ -2,6 +2,7 @@
 ' of AWFMSMainBase. A stand-in declares its columns as public properties; this base loads, inserts,
 ' updates and deletes its one table row by key with parameterised SQL, and follows the status
 ' roles of SysConst: new inserts, loaded saves only when a column changed, changed updates.
+Imports System.ComponentModel
 Imports System.Globalization
 Imports System.Reflection
 Imports AWSysBase
@@ -68,7 +69,8 @@ Namespace AWFMSMainBase
 
         Public Overridable Sub ClearData(Optional bCopy As Boolean = False)
             For Each p As PropertyInfo In Columns()
-                p.SetValue(Me, DefaultOf(p.PropertyType, p.Name = strKey))
+                Dim attr As DefaultValueAttribute = p.GetCustomAttribute(Of DefaultValueAttribute)()
+                p.SetValue(Me, If(attr IsNot Nothing, Convert.ChangeType(attr.Value, p.PropertyType, CultureInfo.InvariantCulture), DefaultOf(p.PropertyType, p.Name = strKey)))
             Next
             dicLoaded = Nothing
             lStatus = SysConst.SysObjStatusConstants.SysObjNew
@@ -84,20 +86,29 @@ Namespace AWFMSMainBase
         Public Overridable Function LoadFromDB(Optional lKey As Integer = -1) As Boolean
             If lKey < 0 Then lKey = KeyValue()
             If lKey < 0 Then Return False
-            Dim tab As DataTable = SysServer.QueryTable("select * from " & strTable & " where " & strKey & "=@p0", {lKey})
+            Return LoadWhere(strKey & "=@p0", {lKey})
+        End Function
+
+        ''' <summary>Loads the first row that meets the condition (parameters @p0, @p1, ...).</summary>
+        Protected Function LoadWhere(strWhere As String, values As Object()) As Boolean
+            Dim tab As DataTable = SysServer.QueryTable("select * from " & strTable & " where " & strWhere & " order by " & strKey, values)
             If tab.Rows.Count = 0 Then
                 ClearData()
-                strErrorMsg = "数据加载出错！"
                 Return False
             End If
-            Dim row As DataRow = tab.Rows(0)
+            FillFromRow(G_objService, tab.Rows(0))
+            Return True
+        End Function
+
+        ''' <summary>Takes the columns of a row read elsewhere; the object counts as loaded.</summary>
+        Friend Sub FillFromRow(objSvc As SysServer, row As DataRow)
+            If G_objService Is Nothing Then G_objService = objSvc
             For Each p As PropertyInfo In Columns()
-                If tab.Columns.Contains(p.Name) Then p.SetValue(Me, FromDB(row(p.Name), p.PropertyType))
+                If row.Table.Columns.Contains(p.Name) Then p.SetValue(Me, FromDB(row(p.Name), p.PropertyType))
             Next
             Snapshot()
             lStatus = SysConst.SysObjStatusConstants.SysObjFullLoad
-            Return True
-        End Function
+        End Sub
 
         Private Function FromDB(v As Object, t As Type) As Object
             If t Is GetType(String) Then Return G_objService.SB_MyTrim(v)

@@ -2,9 +2,10 @@
 ' uses, valued by the role that name plays in the classes that use it:
 '   1 new (SaveToDB inserts), 2 loaded and unchanged, 3 changed (SaveToDB updates),
 '   4 the state SaveToDB refuses, 5 a second refused state of SvcInvoiceSupplierTB.
+' A Module, so that files importing AWSysBase reach its enums unqualified.
 Namespace AWSysBase
 
-    Public Class SysConst
+    Public Module SysConst
 
         Public Enum SysObjStatusConstants
             SysObjNew = 1
@@ -69,6 +70,68 @@ Namespace AWSysBase
             EnmNormalEdited = 5
         End Enum
 
-    End Class
+        ''' <summary>Which bill a fee template is filled from.</summary>
+        Public Enum SvcTabShareTypeConstants
+            svcTabShareTypeOBL = 0
+            svcTabShareTypeHBL = 1
+        End Enum
+
+        ''' <summary>The party a fee line is billed to (TsInputFee.FeeObjectType).</summary>
+        Public Enum SvcTabFeeObjectConstants
+            svcTabObjectTypeUNKNOW = 0
+            svcTabObjectTypeCOLA = 1
+            svcTabObjectTypeCYDS = 2
+            svcTabObjectTypeSPDW = 3
+            svcTabObjectTypeDCDL = 4
+            svcTabObjectTypeSRDL = 5
+            svcTabObjectTypeSSDL = 6
+            svcTabObjectTypeZYYS1 = 7
+            svcTabObjectTypeZYYS2 = 8
+            svcTabObjectTypeZYYS3 = 9
+        End Enum
+
+        ''' <summary>What a fee line's unit counts (TsInputFee.UnitType).</summary>
+        Public Enum SvcUnitTypeConstants
+            lUnit = 0
+            svcUnitTypeWT = 1
+            svcUnitTypeVOL = 2
+            svcUnitTypeCONWT = 3
+            svcUnitTypeCONTAINER = 4
+            svcUnitTypeCBM = 5
+            svcUnitTypeTranspot = 6
+            svcUnitTypeQTY = 7
+            svcUnitTypeQuery = 8
+            svcUnitTypeOpr = 9
+            svcUnitTypeCW = 10
+            svcUnitTypeVW = 11
+            svcUnitTypeVQ = 12
+            svcUnitTypeSubCW = 13
+            svcUnitTypeSubWT = 14
+            svcUnitTypeSubVOL = 15
+            svcUnitTypeSubQty = 16
+            svcUnitType20GP = 17
+            svcUnitType40GP = 18
+            svcUnitType40HC = 19
+        End Enum
+
+        ''' <summary>0 credit (payable), 1 debit (receivable).</summary>
+        Public Enum SvcCreditDebitConstants
+            svcCredit = 0
+            svcDebit = 1
+        End Enum
+
+        Public Enum SvcCurrencyTypeConstants
+            svcCurrencyRMB = 0
+        End Enum
+
+        Public Enum SvcAccountTypeConstants
+            svcAccountTypeNormal = 0
+        End Enum
+
+        Public Enum SvcFeePayTypeConstants
+            svcFeePayTypeNormal = 0
+        End Enum
+
+    End Module
 
 End Namespace
