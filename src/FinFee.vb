@@ -333,9 +333,9 @@ L1:
         ' Fees without a house bill are logged against the order bill, others against the house
         ' bill.
         If lHBillID <= 0 Then
-            OblAccountLog(G_objService, lAccountID, lOrderBillID, "删除了费用 费用ID" & lAccountID & "主单ID为" & lOrderBillID)
+            SysAccLog.OblAccountLog(G_objService, lAccountID, lOrderBillID, "删除了费用 费用ID" & lAccountID & "主单ID为" & lOrderBillID)
         Else
-            AccountLog(G_objService, lAccountID, lHBillID, "删除了费用 费用ID" & lAccountID)
+            SysAccLog.AccountLog(G_objService, lAccountID, lHBillID, "删除了费用 费用ID" & lAccountID)
         End If
 
         Return True
@@ -505,9 +505,9 @@ L0:
 
 
             If Obj_Acc.HBillID <= 0 Then
-                OblAccountLog(G_objService, objAcc.AccountID, objAcc.OrderBillID, "将确认标志修改为" & IIf(objAcc.ConfirmFlag = TabSysSetting.EnumConfirmFlag.ConfirmFlag_No, "N", "Y"))
+                SysAccLog.OblAccountLog(G_objService, objAcc.AccountID, objAcc.OrderBillID, "将确认标志修改为" & IIf(objAcc.ConfirmFlag = TabSysSetting.EnumConfirmFlag.ConfirmFlag_No, "N", "Y"))
             Else
-                AccountLog(G_objService, objAcc.AccountID, objAcc.HBillID, "将确认标志修改为" & IIf(objAcc.ConfirmFlag = TabSysSetting.EnumConfirmFlag.ConfirmFlag_No, "N", "Y"))
+                SysAccLog.AccountLog(G_objService, objAcc.AccountID, objAcc.HBillID, "将确认标志修改为" & IIf(objAcc.ConfirmFlag = TabSysSetting.EnumConfirmFlag.ConfirmFlag_No, "N", "Y"))
             End If
 
         End If
@@ -613,9 +613,9 @@ L0:
                 objNewFee.SaveToDB()
             End If
             If Obj_Acc.HBillID <= 0 Then
-                OblAccountLog(G_objService, objAcc.AccountID, objAcc.OrderBillID, "将确认标志修改为" & IIf(objAcc.ConfirmFlag = TabSysSetting.EnumConfirmFlag.ConfirmFlag_No, "N", "Y"))
+                SysAccLog.OblAccountLog(G_objService, objAcc.AccountID, objAcc.OrderBillID, "将确认标志修改为" & IIf(objAcc.ConfirmFlag = TabSysSetting.EnumConfirmFlag.ConfirmFlag_No, "N", "Y"))
             Else
-                AccountLog(G_objService, objAcc.AccountID, objAcc.HBillID, "将确认标志修改为" & IIf(objAcc.ConfirmFlag = TabSysSetting.EnumConfirmFlag.ConfirmFlag_No, "N", "Y"))
+                SysAccLog.AccountLog(G_objService, objAcc.AccountID, objAcc.HBillID, "将确认标志修改为" & IIf(objAcc.ConfirmFlag = TabSysSetting.EnumConfirmFlag.ConfirmFlag_No, "N", "Y"))
             End If
 
         End If
@@ -692,9 +692,9 @@ L0:
                 End If
             End If
             If Obj_Acc.HBillID <= 0 Then
-                OblAccountLog(G_objService, objAcc.AccountID, objAcc.OrderBillID, "将确认标志修改为" & IIf(objAcc.ConfirmFlag = TabSysSetting.EnumConfirmFlag.ConfirmFlag_No, "N", "Y"))
+                SysAccLog.OblAccountLog(G_objService, objAcc.AccountID, objAcc.OrderBillID, "将确认标志修改为" & IIf(objAcc.ConfirmFlag = TabSysSetting.EnumConfirmFlag.ConfirmFlag_No, "N", "Y"))
             Else
-                AccountLog(G_objService, objAcc.AccountID, objAcc.HBillID, "将确认标志修改为" & IIf(objAcc.ConfirmFlag = TabSysSetting.EnumConfirmFlag.ConfirmFlag_No, "N", "Y"))
+                SysAccLog.AccountLog(G_objService, objAcc.AccountID, objAcc.HBillID, "将确认标志修改为" & IIf(objAcc.ConfirmFlag = TabSysSetting.EnumConfirmFlag.ConfirmFlag_No, "N", "Y"))
             End If
 
         End If

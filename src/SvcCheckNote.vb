@@ -20,12 +20,11 @@ Public Class SvcCheckNote
     Private strErrorMsg As String
 
     ''' <summary>
-    ''' Returns this class's own message; the load and save paths report MyBase.ErrorMessage
-    ''' separately.
+    ''' Returns this class's own message, or else the failure that the base class reports.
     ''' </summary>
     Public ReadOnly Property ErrorMessage As String
         Get
-            Return strErrorMsg
+            Return If(String.IsNullOrEmpty(strErrorMsg), MyBase.ErrorMessage, strErrorMsg)
         End Get
     End Property
 
@@ -156,7 +155,7 @@ Public Class SvcCheckNote
             Dim strSelect As String = "Select AccountID,AccountObjectNo,CreditDebitType,AccountType,CurrencyType,TotalFeeAmount,CheckNoteID,AccExchRate,TotalFeeAmount,CheckAmount From SvcAccount Where CheckNoteID<1 " & strSQL
             Dim adoR As Recordset = New Recordset
             G_objService.DB_GetRecordSet(adoR, strSelect, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockReadOnly, -1)
-            adoR.MoveFirst()
+            If Not adoR.EOF Then adoR.MoveFirst()
             While Not adoR.EOF
                 oMyCheckNoteDetail.ClearData(False)
                 oMyCheckNoteDetail.ObjStatus = SysObjStatusConstants.sysOSAdd

@@ -7,7 +7,8 @@ Public Class SvcCheckNoteDetail
     Private strErrorMsg As String
     Public ReadOnly Property ErrorMessage() As String
         Get
-            Return strErrorMsg
+            ' A failure that the base class reports is in MyBase.ErrorMessage.
+            Return If(String.IsNullOrEmpty(strErrorMsg), MyBase.ErrorMessage, strErrorMsg)
         End Get
     End Property
 
@@ -99,9 +100,9 @@ Public Class SvcCheckNoteDetail
                 objAccount.SetService(G_objService)
                 objAccount.MakeReCalculateCheckAmount(lMyAccountID)
                 objCheckNote.MakeCheckTotal(lMyCheckNoteID)
-                ' Bills with an ID above 1 get CheckNoteID reset to -1.
-                If MyBase.AccountID > 1 Then
-                    Dim sSQL As String = "Update SvcAccount Set CheckNoteID=-1 Where AccountID=" & MyBase.AccountID
+                ' The deleted line's bill gets CheckNoteID reset to -1.
+                If lMyAccountID > 0 Then
+                    Dim sSQL As String = "Update SvcAccount Set CheckNoteID=-1 Where AccountID=" & lMyAccountID
                     G_objService.DB_ExecUpdateSQL(sSQL, False)
                 End If
                 MakeCheckNodeDetailDelete = True

@@ -93,15 +93,49 @@ CREATE TABLE SvcOrderProfitMonth (
 );
 CREATE TABLE SvcCheckNote (
     CheckNoteID INTEGER PRIMARY KEY,
-    ChkTotalAmount float DEFAULT 0,
-    FinishFlag int DEFAULT 0,
-    CheckStatus int DEFAULT 0
+    CheckNoteFlowCode nvarchar(20) DEFAULT '', CheckNoteCode nvarchar(50) DEFAULT '',
+    CheckNoteType int DEFAULT 0, CheckStatus int DEFAULT 0, CheckNote nvarchar(4000) DEFAULT '',
+    CheckObjectNo nvarchar(20) DEFAULT '', CheckContactNo nvarchar(20) DEFAULT '',
+    CheckContactTel nvarchar(50) DEFAULT '', CheckContactEmail nvarchar(100) DEFAULT '',
+    ChkCurrType int DEFAULT 0, ChkExchRate float DEFAULT 0, ChkCdtDbtType int DEFAULT 0,
+    ChkTotalAmount float DEFAULT 0, ChkTotalCreditRMB float DEFAULT 0, ChkTotalDebitRMB float DEFAULT 0,
+    DepartmentNo nvarchar(10) DEFAULT '', AirSeaType int DEFAULT 0, ImExType int DEFAULT 0,
+    InnerType int DEFAULT 0, ISFMSFlag int DEFAULT 0,
+    ApplyFlag int DEFAULT 0, ApplyDate datetime, ApplyPersonNo nvarchar(20) DEFAULT '',
+    CheckOverFlag int DEFAULT 0, CheckOverDate datetime, CheckOverPersonNo nvarchar(20) DEFAULT '',
+    PrintFlag int DEFAULT 0, PrintDate datetime, PrintPersonNo nvarchar(20) DEFAULT '',
+    FinishFlag int DEFAULT 0, FinishDate datetime, FinishPersonNo nvarchar(20) DEFAULT '',
+    DeleteFlag int DEFAULT 0, DeleteDate datetime, DeletePersonNo nvarchar(20) DEFAULT '',
+    MakingDate datetime, MakingPersonNo nvarchar(20) DEFAULT ''
 );
 CREATE TABLE SvcCheckNoteDetail (
     CheckNoteDetailID INTEGER PRIMARY KEY,
-    CheckNoteID int DEFAULT 0,
-    AccountID int DEFAULT 0,
-    FeeAmount float DEFAULT 0
+    CheckNoteID int DEFAULT -1, AccountID int DEFAULT -1, CurrencyType int DEFAULT 0,
+    ExchRate float DEFAULT 0, FeeAmount float DEFAULT 0,
+    MakingDate datetime, MakingPersonNo nvarchar(20) DEFAULT ''
+);
+
+-- Vouchers (the flags a fee's edit checks).
+CREATE TABLE FinVoucher (
+    VoucherID INTEGER PRIMARY KEY,
+    VOverFlag int DEFAULT 0, VConfirmFlag int DEFAULT 0
+);
+
+-- Employees, their user groups, business partners and their contacts.
+CREATE TABLE MTEmployee (
+    EmployeeNo nvarchar(20) PRIMARY KEY,
+    Position nvarchar(50) DEFAULT ''
+);
+CREATE TABLE SysSetUserGroup (
+    EmployeeNo nvarchar(20), UserGroupNo nvarchar(3) DEFAULT ''
+);
+CREATE TABLE MTObject (
+    MTObjectID INTEGER PRIMARY KEY,
+    ObjectNo nvarchar(20) DEFAULT '', DebitCount float DEFAULT 0
+);
+CREATE TABLE MTContact (
+    ContactID INTEGER PRIMARY KEY,
+    ObjectNo nvarchar(20) DEFAULT '', ContactNo nvarchar(20) DEFAULT '', Mobile nvarchar(50) DEFAULT '', EMail nvarchar(100) DEFAULT ''
 );
 
 -- Web-site records.
@@ -159,12 +193,15 @@ CREATE TABLE TsInputFee (
 CREATE TABLE SvcHBill (
     HBillID INTEGER PRIMARY KEY,
     OrderBillID int DEFAULT -1, WearHouseNo nvarchar(20) DEFAULT '',
-    PreWT float DEFAULT 0, PreVol float DEFAULT 0, PreQty float DEFAULT 0
+    PreWT float DEFAULT 0, PreVol float DEFAULT 0, PreQty float DEFAULT 0,
+    StatusHBillType int DEFAULT 0, AirSeaType int DEFAULT 0, ImExType int DEFAULT 0,
+    MBLCloseFlag int DEFAULT 0, DeleteFlag int DEFAULT 0, MakingDate datetime,
+    FinancialOKflag int DEFAULT 0, FinancialOKDate datetime, FinancialOKPerSonNo nvarchar(20) DEFAULT ''
 );
 CREATE TABLE SvcOrderBill (
     OrderBillID INTEGER PRIMARY KEY,
     AgentNo nvarchar(20) DEFAULT '', CarrierNo nvarchar(20) DEFAULT '', BookingAgentNo nvarchar(20) DEFAULT '',
-    WearHouseNo nvarchar(20) DEFAULT ''
+    WearHouseNo nvarchar(20) DEFAULT '', StatusOrderBillType int DEFAULT 0
 );
 CREATE TABLE SvcCustomer (
     CustomerID INTEGER PRIMARY KEY, HBillID int DEFAULT -1, OrderBillID int DEFAULT -1, CustomerNo nvarchar(20) DEFAULT ''

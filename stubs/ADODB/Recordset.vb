@@ -4,11 +4,20 @@ Namespace ADODB
 
     Public Class Recordset
 
-        Private ReadOnly tab As DataTable
+        Private tab As New DataTable
         Private lRow As Integer
+
+        Public Sub New()
+        End Sub
 
         Public Sub New(tabData As DataTable)
             tab = tabData
+        End Sub
+
+        ''' <summary>Takes the rows that SysServer.DB_GetRecordSet read.</summary>
+        Friend Sub Open(tabData As DataTable)
+            tab = tabData
+            lRow = 0
         End Sub
 
         Public ReadOnly Property EOF As Boolean
@@ -34,15 +43,49 @@ Namespace ADODB
             lRow += 1
         End Sub
 
+        ''' <summary>As in ADO, an error when there are no rows.</summary>
         Public Sub MoveFirst()
+            If tab.Rows.Count = 0 Then Throw New InvalidOperationException("Either BOF or EOF is True, or the current record has been deleted.")
             lRow = 0
         End Sub
+
+        ''' <summary>
+        ''' The rows from the current one on as text: fields joined by strColDelim, each row followed
+        ''' by strRowDelim (lNumRows -1: all). The cursor ends after the last row read.
+        ''' </summary>
+        Public Function GetString(lFormat As StringFormatEnum, lNumRows As Integer, strColDelim As String, strRowDelim As String) As String
+            Dim sb As New System.Text.StringBuilder
+            Dim n As Integer = 0
+            While Not EOF AndAlso (lNumRows < 0 OrElse n < lNumRows)
+                sb.Append(String.Join(strColDelim, tab.Rows(lRow).ItemArray.Select(Function(v) If(IsDBNull(v), "", Convert.ToString(v, Globalization.CultureInfo.InvariantCulture))))).Append(strRowDelim)
+                lRow += 1
+                n += 1
+            End While
+            Return sb.ToString()
+        End Function
 
         ''' <summary>Nothing to release: the rows are in memory.</summary>
         Public Sub Close()
         End Sub
 
     End Class
+
+    Public Enum CursorTypeEnum
+        adOpenForwardOnly = 0
+        adOpenKeyset = 1
+        adOpenDynamic = 2
+        adOpenStatic = 3
+    End Enum
+
+    Public Enum LockTypeEnum
+        adLockReadOnly = 1
+        adLockPessimistic = 2
+        adLockOptimistic = 3
+    End Enum
+
+    Public Enum StringFormatEnum
+        adClipString = 2
+    End Enum
 
     Public Class Field
 

@@ -19,6 +19,15 @@ Namespace AWFMSMainBase
         Public Property PreWT As Decimal
         Public Property PreVol As Decimal
         Public Property PreQty As Decimal
+        Public Property StatusHBillType As Integer
+        Public Property AirSeaType As Integer
+        Public Property ImExType As Integer
+        Public Property MBLCloseFlag As Integer
+        Public Property DeleteFlag As Integer
+        Public Property MakingDate As Date
+        Public Property FinancialOKflag As Integer
+        Public Property FinancialOKDate As Date
+        Public Property FinancialOKPerSonNo As String
 
     End Class
 
@@ -34,6 +43,7 @@ Namespace AWFMSMainBase
         Public Property CarrierNo As String
         Public Property BookingAgentNo As String
         Public Property WearHouseNo As String
+        Public Property StatusOrderBillType As Integer
 
     End Class
 

@@ -30,8 +30,11 @@ Namespace AWFMSMainBase
             Return True
         End Function
 
+        ''' <summary>A loaded row whose columns were changed since reads as changed.</summary>
         Public Property ObjStatus As SysConst.SysObjStatusConstants
             Get
+                If lStatus = SysConst.SysObjStatusConstants.SysObjFullLoad AndAlso dicLoaded IsNot Nothing AndAlso
+                    Columns().Any(Function(p) Not Object.Equals(dicLoaded(p.Name), p.GetValue(Me))) Then Return SysConst.SysObjStatusConstants.SysObjUpdate
                 Return lStatus
             End Get
             Set(value As SysConst.SysObjStatusConstants)

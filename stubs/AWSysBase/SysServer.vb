@@ -73,6 +73,15 @@ Namespace AWSysBase
             Return New ADODB.Recordset(tab)
         End Function
 
+        ''' <summary>Reads strSQL into the recordset handed in (cursor and lock kinds do not matter here).</summary>
+        Public Function DB_GetRecordSet(ByRef rs As ADODB.Recordset, strSQL As String, lCursor As ADODB.CursorTypeEnum, lLock As ADODB.LockTypeEnum, lOptions As Integer) As Boolean
+            Dim tab As DataTable = DB_ExecSelectSQLTable(strSQL)
+            If tab Is Nothing Then Return False
+            If rs Is Nothing Then rs = New ADODB.Recordset
+            rs.Open(tab)
+            Return True
+        End Function
+
         Public Function DB_ExecUpdateSQL(strSQL As String, Optional bFlag As Boolean = False) As Boolean
             Try
                 ExecNonQuery(TSqlDialect.Translate(strSQL))
@@ -127,6 +136,35 @@ Namespace AWSysBase
         Public Function SB_FormatSQLString(s As String) As String
             If s Is Nothing Then Return ""
             Return s.Replace("'", "''")
+        End Function
+
+        ''' <summary>The number of items in a list separated by strSep ("" has none).</summary>
+        Public Function SB_SeperateGetCount(strList As String, strSep As String) As Integer
+            If String.IsNullOrEmpty(strList) Then Return 0
+            Return strList.Split({strSep}, StringSplitOptions.None).Length
+        End Function
+
+        ''' <summary>Item lIndex (from 1) of a list separated by strSep; "" past the end.</summary>
+        Public Function SB_SeperateGetItem(strList As String, lIndex As Integer, strSep As String) As String
+            If String.IsNullOrEmpty(strList) Then Return ""
+            Dim items As String() = strList.Split({strSep}, StringSplitOptions.None)
+            If lIndex < 1 OrElse lIndex > items.Length Then Return ""
+            Return items(lIndex - 1)
+        End Function
+
+        ''' <summary>
+        ''' The next value of a numbered column among the rows that meet strWhere: strFirst when there
+        ''' are none, else the greatest value with its trailing number raised by one, at the same width.
+        ''' </summary>
+        Public Function SB_GetNextIndex(strTable As String, strColumn As String, strWhere As String, strFirst As String) As String
+            Dim tab As DataTable = DB_ExecSelectSQLTable("select max(" & strColumn & ") from " & strTable & If(strWhere.Trim() = "", "", " where " & strWhere))
+            If tab Is Nothing Then Throw New InvalidOperationException("SB_GetNextIndex: " & strTable & "." & strColumn)
+            Dim strMax As String = SB_MyTrim(tab.Rows(0)(0))
+            If strMax = "" Then Return strFirst
+            Dim m As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(strMax, "\d+$")
+            If Not m.Success Then Return strMax & strFirst
+            Dim strNext As String = (Long.Parse(m.Value) + 1).ToString().PadLeft(m.Value.Length, "0"c)
+            Return strMax.Substring(0, m.Index) & strNext
         End Function
 
         ''' <summary>Debug trace: one line on standard error.</summary>

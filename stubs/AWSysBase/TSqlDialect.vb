@@ -14,8 +14,50 @@ Namespace AWSysBase
             s = Regex.Replace(s, "\bisnull\s*\(", "ifnull(", RX)
             ' delete X where -> delete from X where
             s = Regex.Replace(s, "\bdelete\s+(?!from\b)([\w\.\[\]]+)", "delete from $1", RX)
+            ' len(x) -> length(x)
+            s = Regex.Replace(s, "\blen\s*\(", "length(", RX)
             s = TopToLimit(s)
+            s = UpdateFrom(s)
             Return s
+        End Function
+
+        ''' <summary>
+        ''' update T set ... from A, B, T where ...: SQLite's UPDATE ... FROM names the target only
+        ''' after UPDATE, so T leaves the FROM list.
+        ''' </summary>
+        Private Function UpdateFrom(s As String) As String
+            Dim m As Match = Regex.Match(s, "^\s*update\s+([\w\.]+)\s+set\s", RX)
+            If Not m.Success Then Return s
+            Dim lFrom As Integer = TopLevelWord(s, "from", m.Index + m.Length)
+            If lFrom < 0 Then Return s
+            Dim lWhere As Integer = TopLevelWord(s, "where", lFrom + 4)
+            Dim lEnd As Integer = If(lWhere < 0, s.Length, lWhere)
+            Dim tables As List(Of String) = s.Substring(lFrom + 4, lEnd - lFrom - 4).Split(","c).Select(Function(x) x.Trim()).ToList()
+            If tables.Count < 2 OrElse Not tables.Any(Function(x) String.Equals(x, m.Groups(1).Value, StringComparison.OrdinalIgnoreCase)) Then Return s
+            tables.RemoveAll(Function(x) String.Equals(x, m.Groups(1).Value, StringComparison.OrdinalIgnoreCase))
+            Return s.Substring(0, lFrom) & "from " & String.Join(",", tables) & " " & s.Substring(lEnd)
+        End Function
+
+        ''' <summary>Where a keyword stands outside brackets and quotes, from lStart on; -1 when it does not.</summary>
+        Private Function TopLevelWord(s As String, strWord As String, lStart As Integer) As Integer
+            Dim lDepth As Integer = 0
+            Dim bQuote As Boolean = False
+            For i As Integer = lStart To s.Length - strWord.Length
+                Dim c As Char = s(i)
+                If c = "'"c Then
+                    bQuote = Not bQuote
+                ElseIf Not bQuote Then
+                    If c = "("c Then
+                        lDepth += 1
+                    ElseIf c = ")"c Then
+                        lDepth -= 1
+                    ElseIf lDepth = 0 AndAlso String.Compare(s, i, strWord, 0, strWord.Length, StringComparison.OrdinalIgnoreCase) = 0 AndAlso
+                        (i = 0 OrElse Not Char.IsLetterOrDigit(s(i - 1))) AndAlso (i + strWord.Length = s.Length OrElse Not Char.IsLetterOrDigit(s(i + strWord.Length))) Then
+                        Return i
+                    End If
+                End If
+            Next
+            Return -1
         End Function
 
         ''' <summary>select top N ... -> select ... limit N, at the end of the same (sub)query.</summary>
