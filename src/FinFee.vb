@@ -138,13 +138,14 @@ L1:
     Public Function SaveToDB() As Boolean
         Dim bResult As Boolean = True
         On Error GoTo L1
-        ' For a new fee, the house-bill row is read first. A missing row makes Rows(0) raise,
-        ' which lands at L1 and returns False.
+        ' For a new fee, the house-bill row is read first. A fee without a house bill (an order
+        ' bill's fee) has no row and skips the house-bill checks.
         If objFee.ObjStatus = SysConst.SysObjStatusConstants.STATUS_NULL Then '--新建
             Dim lHBillID = Obj_Acc.HBillID
             Dim sGetSQL As String = "select * from svchbill where hbillID=" & lHBillID
 
             Dim dt As DataTable = G_objService.DB_ExecSelectSQLTable(sGetSQL, False)
+            If dt.Rows.Count > 0 Then
             If Val(dt.Rows(0)("MBLCloseFlag").ToString()) = 1 Then
                 strErrorMsg = "分单已锁单"
                 GoTo L1
@@ -153,6 +154,7 @@ L1:
             If Val(dt.Rows(0)("DeleteFlag").ToString()) = 1 Then
                 strErrorMsg = "分单已删除"
                 GoTo L1
+            End If
             End If
             ' The cutoff-date check applies only when the fee is tied to a house bill (HBillID >
             ' 0).

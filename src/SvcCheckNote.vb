@@ -246,9 +246,8 @@ Public Class SvcCheckNote
             End If
 
             Dim strCheckNoteDetail As String = ""
-            ' The inner join drops fees whose AccountID has no SvcAccount row, so they never reach
-            ' the table.
-            strSQL = "Select SvcOrderFee.OrderFeeID,SvcOrderFee.AccountID,SvcAccount.CheckNoteID,SvcOrderFee.OrderBillID From SvcOrderFee,SvcAccount Where SvcOrderFee.AccountID=SvcAccount.AccountID " & strSQL
+            ' A fee without an account row comes along too, so that one is made for it below.
+            strSQL = "Select SvcOrderFee.OrderFeeID,SvcOrderFee.AccountID,SvcAccount.CheckNoteID,SvcOrderFee.OrderBillID From SvcOrderFee Left Join SvcAccount On SvcOrderFee.AccountID=SvcAccount.AccountID Where 1=1 " & strSQL
             Dim aRS As Recordset = G_objService.DB_ExecSelectSQL(strSQL, False)
 
             While Not aRS.EOF
