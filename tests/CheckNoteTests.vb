@@ -55,8 +55,9 @@ Public Class CheckNoteTests
 
         ' A failure that the base class reports reaches the class's ErrorMessage.
         Exec(svc, "drop table SvcCheckNote")
-        Assert.False(n.SaveToDB())
-        Assert.Contains("SvcCheckNote", n.ErrorMessage)
+        Dim n3 = Note(svc)
+        Assert.False(n3.SaveToDB())
+        Assert.Contains("SvcCheckNote", n3.ErrorMessage)
     End Sub
 
     <Fact>
