@@ -15,7 +15,7 @@ Module FinHost
         "  --dept NO    login department no. (LG_GetParaStr(100), default 01)" & vbLf &
         "  --emp NO     login employee no. (LG_GetParaStr(101), default 0001)" & vbLf &
         "  --load ID    call LoadFromDB(ID) on the object before METHOD" & vbLf &
-        "  --set P=V    set property P to V before METHOD (after --load)" & vbLf &
+        "  --set P=V    set property P (or PART.P) to V before METHOD (after --load)" & vbLf &
         "  --then       call a further METHOD on the same object" & vbLf &
         "  ARG          converted to the parameter's type; a,b,c for arrays and lists; null for Nothing;" & vbLf &
         "               @CLASS:ID for an object of CLASS loaded from row ID, @CLASS for a new one," & vbLf &
@@ -75,13 +75,19 @@ Module FinHost
                 Console.WriteLine("LoadFromDB(" & strLoad & "): " & CStr(t.InvokeMember("LoadFromDB", BindingFlags.InvokeMethod, Nothing, obj, {CInt(strLoad)})))
             End If
             For Each strSet As String In sets
+                ' PROPERTY=VALUE, or PART.PROPERTY=VALUE for a property of a part (Obj_Acc.HBillID=3).
                 Dim p As Integer = strSet.IndexOf("="c)
-                Dim prop As PropertyInfo = t.GetProperty(strSet.Substring(0, p), BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.IgnoreCase)
-                If prop Is Nothing Then
-                    Console.Error.WriteLine("no property " & strSet.Substring(0, p) & " on " & t.Name)
-                    Return 2
-                End If
-                prop.SetValue(obj, ConvertArg(strSet.Substring(p + 1), prop.PropertyType))
+                Dim target As Object = obj
+                Dim prop As PropertyInfo = Nothing
+                For Each strName As String In strSet.Substring(0, p).Split("."c)
+                    If prop IsNot Nothing Then target = prop.GetValue(target)
+                    prop = target.GetType().GetProperty(strName, BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.IgnoreCase)
+                    If prop Is Nothing Then
+                        Console.Error.WriteLine("no property " & strName & " on " & target.GetType().Name)
+                        Return 2
+                    End If
+                Next
+                prop.SetValue(target, ConvertArg(strSet.Substring(p + 1), prop.PropertyType))
             Next
         End If
 
