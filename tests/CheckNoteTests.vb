@@ -20,10 +20,6 @@ Public Class CheckNoteTests
         Return o
     End Function
 
-    Private Shared Function Row(svc As SysServer, strSQL As String) As DataRow
-        Return svc.DB_ExecSelectSQLTable(strSQL).Rows(0)
-    End Function
-
     <Fact>
     Public Sub SvcCheckNoteAndDetail_RowLifecycle()
         Dim svc = Seed()

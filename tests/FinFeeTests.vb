@@ -22,10 +22,6 @@ Public Class FinFeeTests
         Return o
     End Function
 
-    Private Shared Function Row(svc As SysServer, strSQL As String) As DataRow
-        Return svc.DB_ExecSelectSQLTable(strSQL).Rows(0)
-    End Function
-
     <Fact>
     Public Sub LoadFromDBAndByAccount_LoadTheFeeWithItsAccount()
         Dim svc = Seed()

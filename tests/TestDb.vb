@@ -27,6 +27,11 @@ Public Module TestDb
         Assert.True(svc.DB_ExecUpdateSQL(strSQL), strSQL)
     End Sub
 
+    ''' <summary>The first row of a query.</summary>
+    Public Function Row(svc As SysServer, strSQL As String) As DataRow
+        Return svc.DB_ExecSelectSQLTable(strSQL).Rows(0)
+    End Function
+
     ''' <summary>The first value of a query.</summary>
     Public Function Scalar(svc As SysServer, strSQL As String) As Object
         Return svc.DB_ExecSelectSQLTable(strSQL).Rows(0)(0)
