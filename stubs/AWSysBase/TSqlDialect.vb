@@ -40,21 +40,11 @@ Namespace AWSysBase
 
         ''' <summary>Where a keyword stands outside brackets and quotes, from lStart on; -1 when it does not.</summary>
         Private Function TopLevelWord(s As String, strWord As String, lStart As Integer) As Integer
-            Dim lDepth As Integer = 0
-            Dim bQuote As Boolean = False
-            For i As Integer = lStart To s.Length - strWord.Length
-                Dim c As Char = s(i)
-                If c = "'"c Then
-                    bQuote = Not bQuote
-                ElseIf Not bQuote Then
-                    If c = "("c Then
-                        lDepth += 1
-                    ElseIf c = ")"c Then
-                        lDepth -= 1
-                    ElseIf lDepth = 0 AndAlso String.Compare(s, i, strWord, 0, strWord.Length, StringComparison.OrdinalIgnoreCase) = 0 AndAlso
-                        (i = 0 OrElse Not Char.IsLetterOrDigit(s(i - 1))) AndAlso (i + strWord.Length = s.Length OrElse Not Char.IsLetterOrDigit(s(i + strWord.Length))) Then
-                        Return i
-                    End If
+            For Each p As KeyValuePair(Of Integer, Integer) In Unquoted(s, lStart)
+                Dim i As Integer = p.Key
+                If p.Value = 0 AndAlso String.Compare(s, i, strWord, 0, strWord.Length, StringComparison.OrdinalIgnoreCase) = 0 AndAlso
+                    (i = 0 OrElse Not Char.IsLetterOrDigit(s(i - 1))) AndAlso (i + strWord.Length >= s.Length OrElse Not Char.IsLetterOrDigit(s(i + strWord.Length))) Then
+                    Return i
                 End If
             Next
             Return -1
@@ -75,24 +65,28 @@ Namespace AWSysBase
 
         ''' <summary>Where the query that starts before lStart ends: its closing bracket, a ';' or the end.</summary>
         Private Function QueryEnd(s As String, lStart As Integer) As Integer
+            For Each p As KeyValuePair(Of Integer, Integer) In Unquoted(s, lStart)
+                If p.Value < 0 OrElse (p.Value = 0 AndAlso s(p.Key) = ";"c) Then Return p.Key
+            Next
+            Return s.Length
+        End Function
+
+        ''' <summary>
+        ''' Each character from lStart on that stands outside quotes, with its bracket depth counted
+        ''' from lStart (a bracket has the depth outside it; -1 closes one opened before lStart).
+        ''' </summary>
+        Private Iterator Function Unquoted(s As String, lStart As Integer) As IEnumerable(Of KeyValuePair(Of Integer, Integer))
             Dim lDepth As Integer = 0
             Dim bQuote As Boolean = False
             For i As Integer = lStart To s.Length - 1
-                Dim c As Char = s(i)
-                If c = "'"c Then
+                If s(i) = "'"c Then
                     bQuote = Not bQuote
                 ElseIf Not bQuote Then
-                    If c = "("c Then
-                        lDepth += 1
-                    ElseIf c = ")"c Then
-                        If lDepth = 0 Then Return i
-                        lDepth -= 1
-                    ElseIf c = ";"c AndAlso lDepth = 0 Then
-                        Return i
-                    End If
+                    If s(i) = ")"c Then lDepth -= 1
+                    Yield New KeyValuePair(Of Integer, Integer)(i, lDepth)
+                    If s(i) = "("c Then lDepth += 1
                 End If
             Next
-            Return s.Length
         End Function
 
     End Module
