@@ -19,7 +19,7 @@ Module FinHost
         "  --then       call a further METHOD on the same object" & vbLf &
         "  ARG          converted to the parameter's type; a,b,c for arrays and lists; null for Nothing;" & vbLf &
         "               @CLASS:ID for an object of CLASS loaded from row ID, @CLASS for a new one," & vbLf &
-        "               @.PROPERTY for that property of the object." & vbLf &
+        "               @.PROPERTY for that property of the object; 'a,b' in single quotes for one String." & vbLf &
         "               A SysServer parameter is filled in by the host."
 
     Private objService As SysServer
@@ -142,8 +142,8 @@ Module FinHost
         For k As Integer = 0 To pars.Length - 1
             If pars(k).ParameterType.IsByRef Then
                 Console.WriteLine("out " & pars(k).Name & ": " & ToJson(values(k)))
-            ElseIf values(k) IsNot Nothing AndAlso Not values(k).GetType().IsPrimitive AndAlso Not TypeOf values(k) Is String AndAlso
-                   Not TypeOf values(k) Is IEnumerable AndAlso Not TypeOf values(k) Is SysServer AndAlso Not TypeOf values(k) Is Date Then
+            ElseIf values(k) IsNot Nothing AndAlso Not values(k).GetType().IsValueType AndAlso Not TypeOf values(k) Is String AndAlso
+                   Not TypeOf values(k) Is IEnumerable AndAlso Not TypeOf values(k) Is SysServer Then
                 ' An object handed in (@CLASS...), as the call left it.
                 Console.WriteLine("arg " & pars(k).Name & ": " & ToJson(SimpleProperties(values(k))))
             End If
@@ -216,6 +216,11 @@ Module FinHost
 
     Function ConvertArg(strArg As String, t As Type) As Object
         If strArg = "null" Then Return Nothing
+        ' 'a,b' in single quotes: one String, converted to no other type.
+        If strArg.Length >= 2 AndAlso strArg.StartsWith("'") AndAlso strArg.EndsWith("'") Then
+            If t Is GetType(String) OrElse t Is GetType(Object) Then Return strArg.Substring(1, strArg.Length - 2)
+            Throw New ArgumentException(strArg)
+        End If
         If strArg.StartsWith("@.") AndAlso objCurrent IsNot Nothing Then
             Return objCurrent.GetType().GetProperty(strArg.Substring(2), BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.IgnoreCase).GetValue(objCurrent)
         End If

@@ -927,6 +927,7 @@ L0:
         objNewFee2.objFee.CreditDebitType = 0
         objNewFee2.objAcc.FeeTypeNo = objFee.objAcc.FeeTypeNo
         objNewFee2.objAcc.HBillID = objFee.objAcc.HBillID
+        objNewFee2.objFee.HBillID = objFee.objAcc.HBillID
         objNewFee2.objAcc.CurrencyType = objFee.objAcc.CurrencyType
         objNewFee2.objFee.CurrencyType = objFee.objAcc.CurrencyType
         objNewFee2.objAcc.TaxRateType = objFee.objAcc.TaxRateType

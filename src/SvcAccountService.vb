@@ -131,10 +131,10 @@ Public Class SvcAccountService
         If (AccCheckItem.OverFlag2 And items) <> 0 AndAlso acc.OverFlag = 2 Then
             Return True
         End If
-        If (AccCheckItem.RedFlag0 And items) <> 0 Then
+        If (AccCheckItem.RedFlag0 And items) <> 0 AndAlso acc.RedFlag = 0 Then
             Return True
         End If
-        If (AccCheckItem.RedFlag1 And items) <> 0 Then
+        If (AccCheckItem.RedFlag1 And items) <> 0 AndAlso acc.RedFlag = 1 Then
             Return True
         End If
         If (AccCheckItem.AccProFlag0 And items) <> 0 Then

@@ -99,6 +99,10 @@ Public Class AccountTests
         Assert.True(acc.CheckAccItem(AccCheckItem.AccVoucherIDNotExists))
         acc.AccVoucherID = "12"
         Assert.True(acc.CheckAccItem(AccCheckItem.AccVoucherIDExists))
+        Assert.False(acc.CheckAccItem(AccCheckItem.RedFlag1))
+        acc.RedFlag = 1
+        Assert.True(acc.CheckAccItem(AccCheckItem.RedFlag1))
+        Assert.False(acc.CheckAccItem(AccCheckItem.RedFlag0))
 
         Dim service As New SvcAccountService
         Assert.True(service.CheckAccItem(SvcAccountService.AccCheckItem.PayFlag0, acc))

@@ -235,14 +235,19 @@ Public Class CheckNoteTests
     <Fact>
     Public Sub ChangeFinishFlag_FinishesNoteAndSetsItsAccountsFlags()
         Dim svc = Seed()
-        Exec(svc, "insert into SvcCheckNote (CheckNoteID, CheckNoteType, CheckStatus) values (2,1,20)")
+        ' Note 2 is a receivable check note (type 0), note 3 a payment request (type 1).
+        Exec(svc, "insert into SvcCheckNote (CheckNoteID, CheckNoteType, CheckStatus) values (2,0,20)")
+        Exec(svc, "insert into SvcCheckNote (CheckNoteID, CheckNoteType) values (3,1)")
         Exec(svc, "insert into SvcCheckNoteDetail (CheckNoteID, AccountID, FeeAmount) values (2,1,500)")
+        Exec(svc, "insert into SvcCheckNoteDetail (CheckNoteID, AccountID, FeeAmount) values (3,1,500)")
         Dim n = Note(svc)
         Assert.True(n.ChangeFinishFlag(2, 1), n.ErrorMessage)
         Assert.Equal({CObj(1), 0, "0001"}, Row(svc, "select FinishFlag, CheckStatus, FinishPersonNo from SvcCheckNote where CheckNoteID=2").ItemArray)
-        Assert.Equal(1, Scalar(svc, "select CheckFlag from SvcAccount where AccountID=1"))
+        Assert.Equal({CObj(1), 0}, Row(svc, "select CheckFlag, PayFlag from SvcAccount where AccountID=1").ItemArray)
         Assert.True(n.ChangeFinishFlag(2, 0))
         Assert.Equal(0, Scalar(svc, "select CheckFlag from SvcAccount where AccountID=1"))
+        Assert.True(n.ChangeFinishFlag(3, 1))
+        Assert.Equal({CObj(0), 1}, Row(svc, "select CheckFlag, PayFlag from SvcAccount where AccountID=1").ItemArray)
     End Sub
 
     <Fact>

@@ -187,6 +187,7 @@ Public Class FinFeeTests
         Assert.Equal(2, tab.Rows.Count)
         Assert.Equal({CObj("OBJ7"), 1, 520D, 520D, "UXA"}, tab.Rows(0).ItemArray)
         Assert.Equal({CObj("0388"), 0, 0D, 500D, "UXA"}, tab.Rows(1).ItemArray)
+        Assert.Equal(0, Scalar(svc, "select count(*) from SvcOrderFee f join SvcAccount a on a.AccountID=f.AccountID where a.AccountID>3 and f.HBillID<>a.HBillID"))
         Assert.False(Fee(svc).CopyFee(99, "OBJ7", 0))
     End Sub
 

@@ -7,8 +7,34 @@ Namespace AWSysBase
     Friend Module TSqlDialect
 
         Private Const RX As RegexOptions = RegexOptions.IgnoreCase Or RegexOptions.Singleline
+        Private ReadOnly StatementWord As New Regex("\G(update|insert|delete)\b", RegexOptions.IgnoreCase)
 
+        ''' <summary>Each statement of the batch translated; statements split by line breaks alone get a ';'.</summary>
         Public Function Translate(strSQL As String) As String
+            Return String.Join(";" & vbLf, SplitBatch(strSQL).Select(AddressOf TranslateOne))
+        End Function
+
+        ''' <summary>
+        ''' The statements of a T-SQL batch: a new one starts where update, insert or delete opens a
+        ''' line outside brackets and quotes after text of its own; a statement over several lines stays one.
+        ''' </summary>
+        Private Function SplitBatch(s As String) As List(Of String)
+            Dim parts As New List(Of String)
+            Dim lStart As Integer = 0
+            For Each p As KeyValuePair(Of Integer, Integer) In Unquoted(s, 0)
+                Dim i As Integer = p.Key
+                If p.Value <> 0 OrElse Not StatementWord.Match(s, i).Success Then Continue For
+                Dim strBefore As String = s.Substring(lStart, i - lStart)
+                If Regex.IsMatch(strBefore, "\n[ \t]*$") AndAlso strBefore.Trim() <> "" Then
+                    parts.Add(strBefore.TrimEnd().TrimEnd(";"c))
+                    lStart = i
+                End If
+            Next
+            parts.Add(s.Substring(lStart))
+            Return parts
+        End Function
+
+        Private Function TranslateOne(strSQL As String) As String
             Dim s As String = strSQL
             ' isnull(a,b) -> ifnull(a,b)
             s = Regex.Replace(s, "\bisnull\s*\(", "ifnull(", RX)
