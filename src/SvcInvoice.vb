@@ -7,12 +7,13 @@ Public Class SvcInvoice
     Protected yk As String
 
     ''' <summary>
-    ''' Returns yk, the last message set by a failing call. Most methods do not clear it on
+    ''' Returns yk, the last message set by a failing call, else the base's. Most methods do not clear it on
     ''' success, so it may still hold an older message.
     ''' </summary>
     Public ReadOnly Property ErrorMessage() As String
         Get
-            Return yk
+            ' A failure that the base class reports is in MyBase.ErrorMessage.
+            Return If(String.IsNullOrEmpty(yk), MyBase.ErrorMessage, yk)
         End Get
     End Property
 
@@ -65,7 +66,7 @@ Public Class SvcInvoice
         Dim strSQLMain = "Select AccountID,AccountObjectNo,CreditDebitType,AccountType,CurrencyType,TotalFeeAmount,InvoID,AccExchRate,TotalFeeAmount,CheckAmount From SvcAccount Where isnull(InvoID,-1)<1 " & strTmpID
         rs = New AdoDB.Recordset
         Call Me.G_objService.DB_GetRecordSet(rs, strSQLMain, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockReadOnly, -1)
-        rs.MoveFirst()
+        If Not rs.EOF Then rs.MoveFirst()
 
         Do Until rs.EOF
             Call oInvAcc.ClearData(False)
@@ -293,15 +294,16 @@ Public Class SvcInvoice
 
         End If
 
-        If Me.HBillID <= 0 Then
-            Me.HBillID = oMyAcc.HBillID
-        End If
-
         If oInvAcc.LoadFromDB(lMyAccountID) = True Then
 
         End If
         If Me.RecalculateInvoice(lMyInvoiceID, 0) = False Then
             Return False
+        End If
+        ' Set after the recalculation, which reloads Me.
+        If Me.HBillID <= 0 Then
+            Me.HBillID = oMyAcc.HBillID
+            Me.SaveToDB()
         End If
 
         ' InvoiceType 2 invoices keep their print lines unchanged.
@@ -347,6 +349,7 @@ Public Class SvcInvoice
         Me.ApplyDate = Now()
         Me.ApplyPersonNo = Me.G_objService.LG_GetParaStr(101)
         Me.TaxRate = cTax
+        Me.InvoModeFlag = lInvoModeFlag
         If Me.SaveToDB() = True Then
             ' MakInvoice links through Me.InvoiceID, so it runs only after a successful save.
             ' The return value does not show whether it succeeded; a failure is only visible
@@ -395,7 +398,7 @@ Public Class SvcInvoice
             Me.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.New1
             Me.HBillID = Me.G_objService.SB_MyVal(datatemp.Rows(rowindex)("HBillID"))
             Me.InvoiceCode = Me.FlowNo
-            Me.CreditDebitType = 0
+            Me.CreditDebitType = 1
             Me.InvoiceType = 0                                     '实收
             Me.CurrencyType = lCurrencyType
             Me.TaxRate = cTax
@@ -684,7 +687,7 @@ Public Class SvcInvoice
             If q0.Count > 0 Then
                 q0.ToList.ForEach(Sub(x)
                                       Me.TotalFeeAmount += x.Field(Of Decimal)("TotalFeeAmount")
-                                      Me.TotalTaxAmount = Me.TotalFeeAmount + x.Field(Of Decimal)("TaxAmount")
+                                      Me.TotalTaxAmount += x.Field(Of Decimal)("TaxAmount")
                                       Me.OverFeeAmount += x.Field(Of Decimal)("TotalFeeAmount") * IIf(x.Field(Of Decimal)("ExchangeRate") > 0, x.Field(Of Decimal)("ExchangeRate"), 1)
                                   End Sub)
             End If
@@ -693,7 +696,7 @@ Public Class SvcInvoice
             If q1.Count > 0 Then
                 q1.ToList.ForEach(Sub(x)
                                       Me.TotalFeeAmount -= x.Field(Of Decimal)("TotalFeeAmount")
-                                      Me.TotalTaxAmount = Me.TotalFeeAmount - x.Field(Of Decimal)("TaxAmount")
+                                      Me.TotalTaxAmount -= x.Field(Of Decimal)("TaxAmount")
                                       Me.OverFeeAmount -= x.Field(Of Decimal)("TotalFeeAmount") * IIf(x.Field(Of Decimal)("ExchangeRate") > 0, x.Field(Of Decimal)("ExchangeRate"), 1)
                                   End Sub)
             End If
@@ -702,7 +705,7 @@ Public Class SvcInvoice
             If q0.Count > 0 Then
                 q0.ToList.ForEach(Sub(x)
                                       Me.TotalFeeAmount += x.Field(Of Decimal)("TotalFeeAmount")
-                                      Me.TotalTaxAmount = Me.TotalFeeAmount + x.Field(Of Decimal)("TaxAmount") * IIf(x.Field(Of Decimal)("ExchangeRate") > 0, x.Field(Of Decimal)("ExchangeRate"), 1)
+                                      Me.TotalTaxAmount += x.Field(Of Decimal)("TaxAmount") * IIf(x.Field(Of Decimal)("ExchangeRate") > 0, x.Field(Of Decimal)("ExchangeRate"), 1)
                                       Me.OverFeeAmount += x.Field(Of Decimal)("TotalFeeAmount") * IIf(x.Field(Of Decimal)("ExchangeRate") > 0, x.Field(Of Decimal)("ExchangeRate"), 1)  '开票额为费用金额*开票汇率
                                   End Sub)
             End If
@@ -711,7 +714,7 @@ Public Class SvcInvoice
             If q1.Count > 0 Then
                 q1.ToList.ForEach(Sub(x)
                                       Me.TotalFeeAmount -= x.Field(Of Decimal)("TotalFeeAmount")
-                                      Me.TotalTaxAmount = Me.TotalFeeAmount - x.Field(Of Decimal)("TaxAmount") * IIf(x.Field(Of Decimal)("ExchangeRate") > 0, x.Field(Of Decimal)("ExchangeRate"), 1)
+                                      Me.TotalTaxAmount -= x.Field(Of Decimal)("TaxAmount") * IIf(x.Field(Of Decimal)("ExchangeRate") > 0, x.Field(Of Decimal)("ExchangeRate"), 1)
                                       Me.OverFeeAmount -= x.Field(Of Decimal)("TotalFeeAmount") * IIf(x.Field(Of Decimal)("ExchangeRate") > 0, x.Field(Of Decimal)("ExchangeRate"), 1)
                                   End Sub)
             End If

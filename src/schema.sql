@@ -67,7 +67,10 @@ CREATE TABLE SvcAccount (
     CheckFlag int DEFAULT 0, CheckDate datetime, CheckPersonNo nvarchar(20) DEFAULT '',
     ConfirmFlag int DEFAULT 0, ConfirmDate datetime, ConfirmPersonNo nvarchar(20) DEFAULT '',
     PayFlag int DEFAULT 0, PayDate datetime, PayPersonNo nvarchar(20) DEFAULT '',
-    PrintFlag int DEFAULT 0, OverFlag int DEFAULT 0, FinOverFlag int DEFAULT 0, FinCloseFlag int DEFAULT 0,
+    PrintFlag int DEFAULT 0, PrintDate datetime, PrintPersonNo nvarchar(20) DEFAULT '', InvoiceCode nvarchar(50) DEFAULT '',
+    OverFlag int DEFAULT 0, OverDate datetime, OverPersonNo nvarchar(20) DEFAULT '', OverFeeAmount float DEFAULT 0,
+    FinOverFlag int DEFAULT 0, FinOverDate datetime, FinOverPersonNo nvarchar(20) DEFAULT '', FinCloseFlag int DEFAULT 0,
+    AccFeeCategoryType int DEFAULT 0, OldInvoID int DEFAULT -1,
     RedFlag int DEFAULT 0, RedDate datetime, RedPersonNo nvarchar(20) DEFAULT '',
     AccVoucherID int DEFAULT -1, InvoID int DEFAULT -1, InvPreID int DEFAULT -1, HBillID int DEFAULT -1, OrderBillID int DEFAULT -1,
     LockFeeDate datetime, CHKNumber nvarchar(20) DEFAULT '', FeeChkCode nvarchar(50) DEFAULT '',
@@ -84,7 +87,7 @@ CREATE TABLE SvcOrderFee (
     CreditDebitType int DEFAULT 0, CurrencyType int DEFAULT 0, AccountType int DEFAULT 0,
     FeeTypeNo nvarchar(10) DEFAULT '', FeeObjectNo nvarchar(20) DEFAULT '',
     ExchangeRate float DEFAULT 0, FeeAmount float DEFAULT 0, TaxAmount float DEFAULT 0,
-    OrderFeeNote nvarchar(500) DEFAULT ''
+    OrderFeeNote nvarchar(500) DEFAULT '', InvoiceID int DEFAULT -1
 );
 CREATE TABLE SvcOrderProfitMonth (
     OrderProfitMonthID INTEGER PRIMARY KEY,
@@ -131,7 +134,8 @@ CREATE TABLE SysSetUserGroup (
 );
 CREATE TABLE MTObject (
     MTObjectID INTEGER PRIMARY KEY,
-    ObjectNo nvarchar(20) DEFAULT '', DebitCount float DEFAULT 0
+    ObjectNo nvarchar(20) DEFAULT '', DebitCount float DEFAULT 0,
+    ObjectNameC nvarchar(200) DEFAULT '', customcode nvarchar(50) DEFAULT '', TaxCode nvarchar(50) DEFAULT ''
 );
 CREATE TABLE MTContact (
     ContactID INTEGER PRIMARY KEY,
@@ -175,7 +179,7 @@ CREATE TABLE TsExchRate (
 );
 CREATE TABLE MTFeeType (
     FeeTypeNo nvarchar(10) PRIMARY KEY,
-    TaxAmount float DEFAULT 1
+    TaxAmount float DEFAULT 1, OPSubjectCode nvarchar(100) DEFAULT ''
 );
 
 -- Fee templates: the lines of a fee group.
@@ -196,12 +200,17 @@ CREATE TABLE SvcHBill (
     PreWT float DEFAULT 0, PreVol float DEFAULT 0, PreQty float DEFAULT 0,
     StatusHBillType int DEFAULT 0, AirSeaType int DEFAULT 0, ImExType int DEFAULT 0,
     MBLCloseFlag int DEFAULT 0, DeleteFlag int DEFAULT 0, MakingDate datetime,
-    FinancialOKflag int DEFAULT 0, FinancialOKDate datetime, FinancialOKPerSonNo nvarchar(20) DEFAULT ''
+    FinancialOKflag int DEFAULT 0, FinancialOKDate datetime, FinancialOKPerSonNo nvarchar(20) DEFAULT '',
+    MasterCode nvarchar(50) DEFAULT '', BLCode nvarchar(50) DEFAULT '', HBLSalesNo nvarchar(50) DEFAULT '', OrderPortID int DEFAULT -1
 );
 CREATE TABLE SvcOrderBill (
     OrderBillID INTEGER PRIMARY KEY,
     AgentNo nvarchar(20) DEFAULT '', CarrierNo nvarchar(20) DEFAULT '', BookingAgentNo nvarchar(20) DEFAULT '',
-    WearHouseNo nvarchar(20) DEFAULT '', StatusOrderBillType int DEFAULT 0
+    WearHouseNo nvarchar(20) DEFAULT '', StatusOrderBillType int DEFAULT 0,
+    VessleName nvarchar(100) DEFAULT '', Voyage nvarchar(100) DEFAULT '', ShippingDate datetime, DRCode nvarchar(50) DEFAULT ''
+);
+CREATE TABLE SvcOrderPort (
+    OrderPortID INTEGER PRIMARY KEY, LoadingPortName nvarchar(100) DEFAULT '', DeliveryPortName nvarchar(100) DEFAULT ''
 );
 CREATE TABLE SvcCustomer (
     CustomerID INTEGER PRIMARY KEY, HBillID int DEFAULT -1, OrderBillID int DEFAULT -1, CustomerNo nvarchar(20) DEFAULT ''
@@ -216,4 +225,76 @@ CREATE TABLE SvcSea (
 CREATE TABLE SvcQuantity (
     QuantityID INTEGER PRIMARY KEY, HBillID int DEFAULT -1, OrderBillID int DEFAULT -1,
     WeightCount float DEFAULT 0, VolumnCount float DEFAULT 0, FeeWeightCount float DEFAULT 0, QuantityCount float DEFAULT 0
+);
+
+-- Invoices: headers (real and pre-invoices), print lines, detail rows of large invoices, and the
+-- links of accounts to invoices; a partner's buyer invoicing details by currency.
+CREATE TABLE SvcInvoice (
+    InvoiceID INTEGER PRIMARY KEY,
+    InvoiceCode nvarchar(100) DEFAULT '', AccountCode nvarchar(100) DEFAULT '',
+    AccountCodeName nvarchar(100) DEFAULT '', OldAccountCode nvarchar(100) DEFAULT '',
+    OldAccountCodeName nvarchar(100) DEFAULT '', OldInvoID int DEFAULT -1, HBillID int DEFAULT -1,
+    ChkNoteFlowCode nvarchar(100) DEFAULT '', CreditDebitType int DEFAULT 0,
+    InvoiceType int DEFAULT 0, CurrencyType int DEFAULT 0, TaxRate int DEFAULT 0,
+    InnerType int DEFAULT 0, InteriorInvoiceType int DEFAULT 0, InvoiceSpecies int DEFAULT 0,
+    Cumulativesum int DEFAULT 0, InvoModeFlag int DEFAULT 0, AccountType int DEFAULT 0,
+    SendType int DEFAULT 0, AccountObjectNo nvarchar(100) DEFAULT '',
+    OverObject nvarchar(100) DEFAULT '', ObjectName nvarchar(100) DEFAULT '',
+    DepartmentNo nvarchar(100) DEFAULT '', KPDepartmentNo nvarchar(100) DEFAULT '',
+    TotalFeeAmount float DEFAULT 0, TotalTaxAmount float DEFAULT 0, OverFeeAmount float DEFAULT 0,
+    USDExchangeRate float DEFAULT 0, InvoiceNote nvarchar(100) DEFAULT '',
+    ConNote nvarchar(100) DEFAULT '', MakingDate datetime, MakingPersonNo nvarchar(100) DEFAULT '',
+    LatestDate datetime, LatestPersonNo nvarchar(100) DEFAULT '', ApplyFlag int DEFAULT 0,
+    ApplyDate datetime, ApplyPersonNo nvarchar(100) DEFAULT '', PrintFlag int DEFAULT 0,
+    PrintDate datetime, PrintPersonNo nvarchar(100) DEFAULT '', DeleteFlag int DEFAULT 0,
+    DeleteDate datetime, DeletePersonNo nvarchar(100) DEFAULT '', ReceiveFlag int DEFAULT 0,
+    ReceiveDate datetime, ReceivePersonNo nvarchar(100) DEFAULT '', TransFlag int DEFAULT 0,
+    TransDate datetime, TransPersonNo nvarchar(100) DEFAULT '', FirstSHFlag int DEFAULT 0,
+    FirstSHPersonNo nvarchar(100) DEFAULT '', FirstSHTime datetime, SecondSHFlag int DEFAULT 0,
+    SecondSHPersonNo nvarchar(100) DEFAULT '', SecondSHTime datetime, BusinessSHFlag int DEFAULT 0,
+    BusinessSHPersonNo nvarchar(100) DEFAULT '', BusinessSHTime datetime, InvoiceDate datetime,
+    RefFlag int DEFAULT 0, RedFlag int DEFAULT 0, RedDate datetime,
+    RedPersonNo nvarchar(100) DEFAULT '', SubRedFlag int DEFAULT 0, SubRedDate datetime,
+    SubRedNote nvarchar(100) DEFAULT '', SubRedPersonNo nvarchar(100) DEFAULT '',
+    SubRedType int DEFAULT 0, VessleName nvarchar(100) DEFAULT '', Voyage nvarchar(100) DEFAULT '',
+    VoyageDate datetime, DRCode nvarchar(100) DEFAULT '', LoadingPortName nvarchar(100) DEFAULT '',
+    DeliveryPortName nvarchar(100) DEFAULT '', InvoSales nvarchar(100) DEFAULT '',
+    InvoHBLCode nvarchar(100) DEFAULT '', JOBNO nvarchar(100) DEFAULT '',
+    TaxCode nvarchar(100) DEFAULT '', TaxAddress nvarchar(100) DEFAULT '',
+    RMBBankCode nvarchar(100) DEFAULT '', RMBBankName nvarchar(100) DEFAULT '',
+    USDTaxCode nvarchar(100) DEFAULT '', USDEMail3 nvarchar(100) DEFAULT '',
+    USDBankName nvarchar(100) DEFAULT '', USDBankCode nvarchar(100) DEFAULT '',
+    ISTMSFlag int DEFAULT 0, ISWMSFlag int DEFAULT 0, ISFMSFlag int DEFAULT 0,
+    InvoiceIssuedPsnName nvarchar(100) DEFAULT '', InvoiceCheckedPsnName nvarchar(100) DEFAULT '',
+    InvoiceCashPsnName nvarchar(100) DEFAULT '', AnnexNum int DEFAULT 0
+);
+CREATE TABLE SvcInvoiceFee (
+    InvoiceFeeID INTEGER PRIMARY KEY,
+    InvoiceID int DEFAULT -1, CreditDebitType int DEFAULT 0, PrintFeeName nvarchar(100) DEFAULT '',
+    FeeTypeNo nvarchar(100) DEFAULT '', BLCode nvarchar(100) DEFAULT '',
+    FeeNote nvarchar(100) DEFAULT '', FeeAmount float DEFAULT 0, PrintAmount float DEFAULT 0,
+    UnitPrice float DEFAULT 0, Unit float DEFAULT 0, TaxAmount float DEFAULT 0,
+    TaxName int DEFAULT 0, UnitType int DEFAULT 0, UnitTypeName nvarchar(100) DEFAULT '',
+    LatestDate datetime, LatestPersonNo nvarchar(100) DEFAULT '', MakingDate datetime,
+    MakingPersonNo nvarchar(100) DEFAULT ''
+);
+CREATE TABLE SvcInvoiceDtl (
+    InvoiceDtlID INTEGER PRIMARY KEY,
+    InvoiceID int DEFAULT -1, InvoiceDtlFlowNo nvarchar(100) DEFAULT '',
+    DtlCurrencyType int DEFAULT 0, DtlFeeAmount float DEFAULT 0,
+    DtlFeeTypeName nvarchar(100) DEFAULT '', FPDM nvarchar(100) DEFAULT '',
+    FPHM nvarchar(100) DEFAULT '', YFPDM nvarchar(100) DEFAULT '', YFPHM nvarchar(100) DEFAULT ''
+);
+CREATE TABLE SvcInvoAcc (
+    InvoAccID INTEGER PRIMARY KEY,
+    AccountID int DEFAULT -1, InvoiceID int DEFAULT -1
+);
+CREATE TABLE SvcAccInvReal (
+    AccInvRealID INTEGER PRIMARY KEY,
+    AccountId int DEFAULT -1, InvoiceId int DEFAULT -1, MakingPersonNo nvarchar(20) DEFAULT '', MakingDate datetime
+);
+CREATE TABLE SvcBillingInfo (
+    BillingInfoID INTEGER PRIMARY KEY,
+    ObjectNo nvarchar(50) DEFAULT '', CurrencyType int DEFAULT 0, TaxCode nvarchar(200) DEFAULT '',
+    TaxAddress nvarchar(200) DEFAULT '', RMBBankCode nvarchar(200) DEFAULT '', RMBBankName nvarchar(200) DEFAULT ''
 );

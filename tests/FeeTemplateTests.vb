@@ -9,7 +9,7 @@ Public Class FeeTemplateTests
     ''' </summary>
     Private Shared Function Data() As SysServer
         Dim svc = NewService()
-        Exec(svc, "insert into MTFeeType values ('001', 0.06)")
+        Exec(svc, "insert into MTFeeType (FeeTypeNo, TaxAmount) values ('001', 0.06)")
         Exec(svc, "insert into TsInputFee (FeeGroupNo, FeeTypeNo, FeeObjectType, UnitType, UnitPrice, MinFee) values ('G1','001'," & CInt(SvcTabFeeObjectConstants.svcTabObjectTypeCOLA) & "," & CInt(SvcUnitTypeConstants.svcUnitTypeWT) & ",2,300)")
         Exec(svc, "insert into TsInputFee (FeeGroupNo, FeeTypeNo, FeeObjectType, UnitType, UnitPrice) values ('G1','002'," & CInt(SvcTabFeeObjectConstants.svcTabObjectTypeCYDS) & "," & CInt(SvcUnitTypeConstants.svcUnitType20GP) & ",1500)")
         Exec(svc, "insert into TsInputFee (FeeGroupNo, FeeObjectType, UnitType, UnitPrice, DefObjectNo) values ('G1'," & CInt(SvcTabFeeObjectConstants.svcTabObjectTypeZYYS1) & "," & CInt(SvcUnitTypeConstants.svcUnitTypeCONTAINER) & ",50,'ZY')")

@@ -38,7 +38,17 @@ Namespace AWFMSMainBase
         Public Property PayDate As Date
         Public Property PayPersonNo As String
         Public Property PrintFlag As Integer
+        Public Property PrintDate As Date
+        Public Property PrintPersonNo As String
+        Public Property InvoiceCode As String
         Public Property OverFlag As Integer
+        Public Property OverDate As Date
+        Public Property OverPersonNo As String
+        Public Property OverFeeAmount As Decimal
+        Public Property FinOverDate As Date
+        Public Property FinOverPersonNo As String
+        Public Property AccFeeCategoryType As Integer
+        <DefaultValue(-1)> Public Property OldInvoID As Integer
         Public Property FinOverFlag As Integer
         Public Property FinCloseFlag As Integer
         Public Property RedFlag As Integer

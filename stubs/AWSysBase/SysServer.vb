@@ -12,6 +12,7 @@ Namespace AWSysBase
         Private Shared objConnection As SqliteConnection
         Private Shared strDatabaseFile As String = ""
         Private Shared ReadOnly dicLoginPara As New Dictionary(Of Integer, String)
+        Private Shared bFunctions As Boolean
 
         ''' <summary>A service on the database the process opened last (see Open).</summary>
         Public Sub New()
@@ -29,6 +30,8 @@ Namespace AWSysBase
                 objConnection.Close()
             End If
             strDatabaseFile = strFile
+            If Not bFunctions Then SqliteFunction.RegisterFunction(GetType(FunFMSCheckNote))
+            bFunctions = True
             objConnection = New SqliteConnection("Data Source=" & strFile & ";Version=3;DateTimeFormat=ISO8601")
             objConnection.Open()
             ExecNonQuery("PRAGMA foreign_keys=OFF")

@@ -40,6 +40,8 @@ Namespace AWSysBase
             s = Regex.Replace(s, "\bisnull\s*\(", "ifnull(", RX)
             ' delete X where -> delete from X where
             s = Regex.Replace(s, "\bdelete\s+(?!from\b)([\w\.\[\]]+)", "delete from $1", RX)
+            ' dbo.[NAME](...) -> NAME(...), a function registered with SQLite (DbFunctions)
+            s = Regex.Replace(s, "\bdbo\.\[?(\w+)\]?\s*\(", "$1(", RX)
             ' len(x) -> length(x)
             s = Regex.Replace(s, "\blen\s*\(", "length(", RX)
             s = TopToLimit(s)
@@ -49,19 +51,28 @@ Namespace AWSysBase
 
         ''' <summary>
         ''' update T set ... from A, B, T where ...: SQLite's UPDATE ... FROM names the target only
-        ''' after UPDATE, so T leaves the FROM list.
+        ''' after UPDATE, so T leaves the FROM list. from A inner join T on C [where W] (or T join A)
+        ''' becomes from A where (C) [and (W)]; a SET column qualified with T loses the qualifier.
         ''' </summary>
         Private Function UpdateFrom(s As String) As String
             Dim m As Match = Regex.Match(s, "^\s*update\s+([\w\.]+)\s+set\s", RX)
             If Not m.Success Then Return s
+            Dim strTarget As String = m.Groups(1).Value
             Dim lFrom As Integer = TopLevelWord(s, "from", m.Index + m.Length)
             If lFrom < 0 Then Return s
             Dim lWhere As Integer = TopLevelWord(s, "where", lFrom + 4)
             Dim lEnd As Integer = If(lWhere < 0, s.Length, lWhere)
-            Dim tables As List(Of String) = s.Substring(lFrom + 4, lEnd - lFrom - 4).Split(","c).Select(Function(x) x.Trim()).ToList()
-            If tables.Count < 2 OrElse Not tables.Any(Function(x) String.Equals(x, m.Groups(1).Value, StringComparison.OrdinalIgnoreCase)) Then Return s
-            tables.RemoveAll(Function(x) String.Equals(x, m.Groups(1).Value, StringComparison.OrdinalIgnoreCase))
-            Return s.Substring(0, lFrom) & "from " & String.Join(",", tables) & " " & s.Substring(lEnd)
+            Dim strHead As String = Regex.Replace(s.Substring(0, lFrom), "(\bset\s+|,\s*)" & Regex.Escape(strTarget) & "\.(\w+)\s*=", "$1$2 =", RX)
+            Dim strFrom As String = s.Substring(lFrom + 4, lEnd - lFrom - 4)
+            Dim j As Match = Regex.Match(strFrom, "^\s*([\w\.]+)\s+inner\s+join\s+([\w\.]+)\s+on\s+(.*)$", RX)
+            If j.Success AndAlso (String.Equals(j.Groups(1).Value, strTarget, StringComparison.OrdinalIgnoreCase) OrElse String.Equals(j.Groups(2).Value, strTarget, StringComparison.OrdinalIgnoreCase)) Then
+                Dim strOther As String = If(String.Equals(j.Groups(1).Value, strTarget, StringComparison.OrdinalIgnoreCase), j.Groups(2).Value, j.Groups(1).Value)
+                Return strHead & "from " & strOther & " where (" & j.Groups(3).Value & ")" & If(lWhere < 0, "", " and (" & s.Substring(lWhere + 5) & ")")
+            End If
+            Dim tables As List(Of String) = strFrom.Split(","c).Select(Function(x) x.Trim()).ToList()
+            If tables.Count < 2 OrElse Not tables.Any(Function(x) String.Equals(x, strTarget, StringComparison.OrdinalIgnoreCase)) Then Return s
+            tables.RemoveAll(Function(x) String.Equals(x, strTarget, StringComparison.OrdinalIgnoreCase))
+            Return strHead & "from " & String.Join(",", tables) & " " & s.Substring(lEnd)
         End Function
 
         ''' <summary>Where a keyword stands outside brackets and quotes, from lStart on; -1 when it does not.</summary>

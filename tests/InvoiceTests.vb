@@ -1,0 +1,204 @@
+''' <summary>Real invoices (SvcInvoice, SvcInvoiceFee, SvcInvoiceDtl, SvcAccInvReal).</summary>
+Public Class InvoiceTests
+
+    ''' <summary>
+    ''' Confirmed receivable accounts 1 (100, freight), 2 (200, freight), 3 (300, agency) of partner
+    ''' C1 and 4 (50) of C2, tax rate 1060, on house bill 3, each with its order fee 1-4; open
+    ''' receivable invoice 1 of C1.
+    ''' </summary>
+    Private Shared Function Seed() As SysServer
+        Dim svc = NewService()
+        Exec(svc, "insert into MTObject (ObjectNo, ObjectNameC, customcode, TaxCode) values ('C1','Cust One','','T1'),('C2','Cust Two','CT2','T2')")
+        Exec(svc, "insert into SvcOrderPort (OrderPortID, LoadingPortName, DeliveryPortName) values (1,'SHA','LAX')")
+        Exec(svc, "insert into SvcOrderBill (OrderBillID, VessleName, Voyage, DRCode) values (8,'EVER','V1','DR8')")
+        Exec(svc, "insert into SvcHBill (HBillID, OrderBillID, OrderPortID, MasterCode, BLCode, MakingDate) values (3,8,1,'M3','BL3','2026-11-01 00:00:00')")
+        Exec(svc, "insert into MTFeeType (FeeTypeNo, OPSubjectCode) values ('002','Freight'),('003','Agency')")
+        Exec(svc, "insert into SvcAccount (AccountID, ConfirmFlag, CreditDebitType, TotalFeeAmount, TaxAmount, ExchangeRate, FeeObjectNo, AccountObjectNo, TaxRateType, HBillID, OrderBillID, UnitPrice, Unit, FeeTypeNo) values " &
+                  "(1,1,1,100,6,1,'C1','C1',1060,3,8,100,1,'002'),(2,1,1,200,12,1,'C1','C1',1060,3,8,200,1,'002'),(3,1,1,300,18,1,'C1','C1',1060,3,8,300,1,'003'),(4,1,1,50,3,1,'C2','C2',1060,3,8,50,1,'003')")
+        Exec(svc, "insert into SvcOrderFee (OrderFeeID, AccountID, HBillID, OrderBillID, CreditDebitType) values (1,1,3,8,1),(2,2,3,8,1),(3,3,3,8,1),(4,4,3,8,1)")
+        Exec(svc, "insert into SvcInvoice (InvoiceID, InvoiceCode, CreditDebitType, CurrencyType, TaxRate, AccountObjectNo, DepartmentNo) values (1,'INV-1',1,0,1060,'C1','01')")
+        Return svc
+    End Function
+
+    Private Shared Function Invoice(svc As SysServer) As SvcInvoice
+        Dim o As New SvcInvoice
+        o.SetService(svc)
+        Return o
+    End Function
+
+    <Fact>
+    Public Sub InvoiceRows_LoadSaveChangeDelete()
+        Dim svc = Seed()
+        Dim inv = Invoice(svc)
+        Assert.True(inv.LoadFromDB(1))
+        inv.InvoiceNote = "memo"
+        Assert.True(inv.SaveToDB())
+        Assert.Equal("memo", Scalar(svc, "select InvoiceNote from SvcInvoice where InvoiceID=1"))
+        Dim fee As New SvcInvoiceFee
+        fee.SetService(svc)
+        fee.InvoiceID = 1
+        fee.PrintFeeName = "Freight"
+        Assert.True(fee.SaveToDB())
+        Assert.True(fee.Delete())
+        Dim dtl As New SvcInvoiceDtl
+        dtl.SetService(svc)
+        dtl.InvoiceID = 1
+        Assert.True(dtl.SaveToDB())
+        Assert.True(dtl.LoadFromDB(dtl.InvoiceDtlID))
+        Dim link As New SvcAccInvReal
+        link.SetService(svc)
+        link.AccountId = 1
+        link.InvoiceId = 1
+        Assert.True(link.SaveToDB(), link.ErrorMessage)
+        Assert.True(link.LoadFromDB(1))
+        link.InvoiceId = 2
+        Assert.True(link.SaveToDB())
+        Assert.Equal(2, Scalar(svc, "select InvoiceId from SvcAccInvReal"))
+        Assert.True(link.Delete())
+        Assert.Equal(0, Scalar(svc, "select count(*) from SvcInvoiceFee") + Scalar(svc, "select count(*) from SvcAccInvReal"))
+        ' A save the base refuses reaches the caller.
+        inv.ObjStatus = AWSysBase.SysConst.SysObjStatusConstants.EnmNormalEdited
+        Assert.False(inv.SaveToDB())
+        Assert.Equal("当前对象状态错误!", inv.ErrorMessage)
+    End Sub
+
+    <Fact>
+    Public Sub MakeAddAccAndMakeAddFee_LinkFreeAccounts()
+        Dim svc = Seed()
+        Dim inv = Invoice(svc)
+#Disable Warning BC40000
+        Assert.True(inv.MakeAddAcc(1, "1,2"))
+        Assert.True(inv.MakeAddFee(1, "3"))
+        ' Accounts already invoiced are skipped.
+        Assert.True(inv.MakeAddAcc(1, "1"))
+        Assert.False(inv.MakeAddAcc(1, "x"))
+#Enable Warning BC40000
+        Assert.Equal("不可没有AccountID值!", inv.ErrorMessage)
+        Assert.Equal(3, Scalar(svc, "select count(*) from SvcInvoAcc where InvoiceID=1"))
+        Assert.Equal(3, Scalar(svc, "select count(*) from SvcAccount where InvoID=1"))
+    End Sub
+
+    <Fact>
+    Public Sub AddAndDeleteAccItem_RecalculateTotalsAndPrintLines()
+        Dim svc = Seed()
+        Dim inv = Invoice(svc)
+        Assert.True(inv.AddAccItemToInvoice(1, 1), inv.ErrorMessage)
+        Assert.True(inv.AddAccItemToInvoice(1, 2))
+        Assert.False(inv.AddAccItemToInvoice(1, 4))
+        Assert.Equal("同一张发票只能添加相同客户的费用！", inv.ErrorMessage)
+        ' The tax total is the sum of the accounts' tax; the house bill is kept.
+        Assert.Equal({CObj(300D), 18D, 300D, 3}, Row(svc, "select TotalFeeAmount, TotalTaxAmount, OverFeeAmount, HBillID from SvcInvoice where InvoiceID=1").ItemArray)
+        Assert.Equal({CObj(2), 300D}, Row(svc, "select count(*), sum(FeeAmount) from SvcInvoiceFee where InvoiceID=1 and PrintFeeName='Freight'").ItemArray)
+        Assert.True(inv.DeleteAccItemFromInvoice(1, 1))
+        Assert.True(inv.DeleteAccItemFromInvoiceNew(1, 2))
+        Assert.Equal(0, Scalar(svc, "select count(*) from SvcAccount where InvoID=1"))
+        Assert.Equal(0D, Scalar(svc, "select TotalFeeAmount from SvcInvoice where InvoiceID=1"))
+        Exec(svc, "update SvcInvoice set PrintFlag=1 where InvoiceID=1")
+        Assert.False(inv.DeleteAccItemFromInvoice(1, 1))
+        Assert.Equal("发票已打印,当前阶段不能添加明细！", inv.ErrorMessage)
+    End Sub
+
+    <Fact>
+    Public Sub ManyAccountInInvoice_MakesOneSubmittedInvoiceFromFees()
+        Dim svc = Seed()
+        Dim inv = Invoice(svc)
+        Dim lID As Integer = inv.ManyAccountInInvoice("1,3", "C1", "C1", 1, 1060)
+        Assert.Equal(2, lID)
+        Assert.Equal({CObj("INV" & Format(Now, "yyMMdd") & "001"), 1, 1, "Cust One", 400D, 24D, 1}, Row(svc, "select InvoiceCode, CreditDebitType, ApplyFlag, ObjectName, TotalFeeAmount, TotalTaxAmount, InvoModeFlag from SvcInvoice where InvoiceID=2").ItemArray)
+        Assert.Equal(2, Scalar(svc, "select count(*) from SvcAccount where InvoID=2"))
+        Assert.Equal(2, Scalar(svc, "select count(*) from SvcInvoiceFee where InvoiceID=2"))
+        Assert.Equal(0, inv.ManyAccountInInvoice("3,4", "C1", "C1", 1, 1060))
+        Assert.Equal("请检查所选费用！<BR>纳税人识别号未统一<BR>费用已开票<BR>", inv.ErrorMessage)
+        Assert.Equal(0, inv.ManyAccountInInvoice("", "C1", "C1", 1, 1060))
+        Assert.Equal("无有效费用，不能开票", inv.ErrorMessage)
+    End Sub
+
+    <Fact>
+    Public Sub KPByJob_OneReceivableHeaderPerShipment()
+        Dim svc = Seed()
+        Dim strMsg As String = ""
+        Invoice(svc).KPByJob("3", "C1", 0, 1, 0, 1, 1060, strMsg)
+        Assert.Equal("INV" & Format(Now, "yyMMdd") & "001;", strMsg)
+        Assert.Equal({CObj(1), 3, "M3", "EVER", "DR8", "SHA", "LAX", "BL3"}, Row(svc, "select CreditDebitType, HBillID, InvoiceNote, VessleName, DRCode, LoadingPortName, DeliveryPortName, InvoHBLCode from SvcInvoice where InvoiceID=2").ItemArray)
+        ' The header takes the receivable fees it was made for.
+        Assert.True(Invoice(svc).AddAccItemToInvoice(2, 1))
+    End Sub
+
+    <Fact>
+    Public Sub RecalculateInvoice_SignedTotalsFromLinkedAccounts()
+        Dim svc = Seed()
+        Exec(svc, "update SvcAccount set InvoID=1 where AccountID in (1,2,3)")
+        Exec(svc, "update SvcAccount set CreditDebitType=0, ExchangeRate=0 where AccountID=3")
+        Dim inv = Invoice(svc)
+        Assert.True(inv.RecalculateInvoice(1))
+        Assert.Equal({CObj(0D), 0D, 0D}, Row(svc, "select TotalFeeAmount, TotalTaxAmount, OverFeeAmount from SvcInvoice where InvoiceID=1").ItemArray)
+        Assert.False(inv.RecalculateInvoice(9))
+        Assert.Equal("发票数据加载失败！", inv.ErrorMessage)
+    End Sub
+
+    <Fact>
+    Public Sub PrintLines_RebuiltMergedAndEdited()
+        Dim svc = Seed()
+        Exec(svc, "update SvcAccount set InvoID=1 where AccountID in (1,2,3)")
+        Dim inv = Invoice(svc)
+        Assert.True(inv.InvoiceAccToInvoiceFee(1))
+        Assert.Equal(3, Scalar(svc, "select count(*) from SvcInvoiceFee"))
+        Assert.True(inv.InvoiceAccToInvoiceFeeNewByBusiness(1, "Service"))
+        Assert.Equal({CObj(3L), 600D}, Row(svc, "select count(*), sum(FeeAmount) from SvcInvoiceFee where PrintFeeName='Service'").ItemArray.Select(Function(v) If(TypeOf v Is Integer, CObj(CLng(v)), v)).ToArray())
+        inv.Cumulativesum = 1
+        Assert.True(inv.InvoiceAccToInvoiceFeeNew(1))
+        Assert.Equal({CObj(300D), 150D, 2D}, Row(svc, "select FeeAmount, UnitPrice, Unit from SvcInvoiceFee where PrintFeeName='Freight'").ItemArray)
+
+        Assert.True(inv.InvoiceAccToInvoiceFee(1))
+        Dim strIDs = String.Join(",", svc.DB_ExecSelectSQLTable("select InvoiceFeeID from SvcInvoiceFee where PrintFeeName='Freight'").Rows.Cast(Of DataRow).Select(Function(r) r(0)))
+        Assert.True(inv.MergeInvoiceFeeBySameName(strIDs))
+        Assert.Equal({CObj(300D), 300D, 1D}, Row(svc, "select FeeAmount, UnitPrice, Unit from SvcInvoiceFee where PrintFeeName='Freight'").ItemArray)
+        Assert.True(inv.InvoiceAccToInvoiceFee(1))
+        strIDs = String.Join(",", svc.DB_ExecSelectSQLTable("select InvoiceFeeID from SvcInvoiceFee").Rows.Cast(Of DataRow).Select(Function(r) r(0)))
+        Assert.True(inv.MergeInvoiceFeeBySameNameNew(strIDs))
+        Assert.Equal(2, Scalar(svc, "select count(*) from SvcInvoiceFee"))
+        Assert.False(inv.MergeInvoiceFeeBySameName(""))
+        Assert.Equal("无有效参数,无法完成相关操作！", inv.ErrorMessage)
+
+        Dim lLine As Integer = Scalar(svc, "select min(InvoiceFeeID) from SvcInvoiceFee")
+        Assert.True(inv.ChangeInvoiceFeeName(lLine, "Ocean freight"))
+        Assert.True(inv.ChangeInvoiceTax(lLine, 6))
+        Assert.Equal({CObj("Ocean freight"), 6}, Row(svc, "select PrintFeeName, TaxName from SvcInvoiceFee where InvoiceFeeID=" & lLine).ItemArray)
+        Assert.False(inv.ChangeInvoiceFeeName(99, "x"))
+        Assert.Equal("发票打印费用加载失败！", inv.ErrorMessage)
+    End Sub
+
+    <Fact>
+    Public Sub FlowNumbers_NextCodeOfTheDay()
+        Dim svc = Seed()
+        Exec(svc, "update SvcInvoice set InvoiceCode='INV" & Format(Now, "yyMMdd") & "007'")
+        Dim inv = Invoice(svc)
+        Assert.Equal("INV" & Format(Now, "yyMMdd") & "008", inv.FlowNo())
+        Assert.Equal("YINV" & Format(Now, "yyMMdd") & "001", inv.YFlowNo())
+        Assert.Equal("GINV" & Format(Now, "yyMMdd") & "001", inv.GFlowNo())
+        Dim dtl As New SvcInvoiceDtl
+        dtl.SetService(svc)
+        Assert.Equal("111MFWIK" & Format(Now, "yyyyMMdd") & "ZSFMS0001", dtl.GetDtlFlowNo())
+    End Sub
+
+    <Fact>
+    Public Sub StateFlags_SetWithDateAndPerson_LockedAndReadOnlyRefused()
+        Dim svc = Seed()
+        Dim inv = Invoice(svc)
+        Assert.True(inv.ChangeAppFlag(1, 1))
+        Assert.False(inv.ChangeAppFlag(1, 1))
+        Assert.Equal("发票已提交，不可重复操作！", inv.ErrorMessage)
+        Assert.True(inv.ChangePrintFlag(1, 1))
+        Assert.True(inv.ChangeReceiveFlag(1, 1))
+        Assert.True(inv.ChangeTransFlag(1, 1))
+        Assert.Equal({CObj(1), "0001", 1, "0001", 1, "0001", 1, "0001"}, Row(svc, "select ApplyFlag, ApplyPersonNo, PrintFlag, PrintPersonNo, ReceiveFlag, ReceivePersonNo, TransFlag, TransPersonNo from SvcInvoice").ItemArray)
+        Assert.Equal(Now.Date, CDate(Scalar(svc, "select InvoiceDate from SvcInvoice")).Date)
+        Assert.False(inv.ChangeReceiveFlag(1, 0))
+        Assert.Equal("发票已锁定不可操作！", inv.ErrorMessage)
+        Exec(svc, "insert into SysSetUserGroup values ('0001','038')")
+        Assert.False(inv.ChangeTransFlag(1, 0))
+        Assert.Equal("对不起，你的权限只读无法操作哦，喵~", inv.ErrorMessage)
+        Assert.Equal(4, Scalar(svc, "select count(*) from SysAccLog where InvoiceID=1"))
+    End Sub
+
+End Class
