@@ -201,4 +201,146 @@ Public Class InvoiceTests
         Assert.Equal(4, Scalar(svc, "select count(*) from SysAccLog where InvoiceID=1"))
     End Sub
 
+    <Fact>
+    Public Sub ChangeDeleteFlag_VoidsAndReleasesAccounts_MakeBeforehandMarksPreInvoice()
+        Dim svc = Seed()
+        Exec(svc, "insert into SvcInvoice (InvoiceID, CreditDebitType, PrintFlag) values (5,1,1)")
+        Exec(svc, "insert into SvcAccInvReal (AccountId, InvoiceId) values (1,5),(2,5)")
+        Dim inv = Invoice(svc)
+        Assert.True(inv.AddAccItemToInvoice(1, 1))
+        Assert.True(inv.AddAccItemToInvoice(1, 2))
+        Assert.True(inv.ChangeAppFlag(1, 1))
+        Assert.False(inv.ChangeDeleteFlag(1, 1))
+        Assert.Equal("发票已提交,不能直接作废处理！", inv.ErrorMessage)
+        Exec(svc, "update SvcInvoice set ApplyFlag=0 where InvoiceID=1")
+        Assert.True(inv.ChangeDeleteFlag(1, 1), inv.ErrorMessage)
+        Assert.Equal({CObj(1), 0D}, Row(svc, "select DeleteFlag, TotalFeeAmount from SvcInvoice where InvoiceID=1").ItemArray)
+        Assert.Equal(2, Scalar(svc, "select PrintFlag from SvcInvoice where InvoiceID=5"))
+        Assert.Equal(0, Scalar(svc, "select count(*) from SvcAccount where InvoID=1") + Scalar(svc, "select count(*) from SvcInvoiceFee"))
+        Assert.False(inv.ChangeDeleteFlag(1, 0))
+        Assert.Equal("发票已作废,相关费用已被移除,不可直接恢复为有效", inv.ErrorMessage)
+    End Sub
+
+    <Fact>
+    Public Sub MakeReverseInvo_NegatedCopyAndFeeCopies_ThenCancelInvo()
+        Dim svc = Seed()
+        Dim inv = Invoice(svc)
+        Assert.True(inv.AddAccItemToInvoice(1, 1))
+        Dim lRed As Integer = inv.MakeReverseInvo(1)
+        Assert.Equal(2, lRed)
+        Assert.Equal({CObj(1), 2, -100D}, Row(svc, "select OldInvoID, TransFlag, TotalFeeAmount from SvcInvoice where InvoiceID=2").ItemArray)
+        Assert.Equal(-100D, Scalar(svc, "select FeeAmount from SvcInvoiceFee where InvoiceID=2"))
+        ' One fee copy negated on the reversal, one free copy to invoice again.
+        Assert.Equal({CObj(-100D), 1, 1}, Row(svc, "select TotalFeeAmount, ConfirmFlag, AccFeeCategoryType from SvcAccount where InvoID=2").ItemArray)
+        Assert.Equal({CObj(100D), 0, 2}, Row(svc, "select TotalFeeAmount, ConfirmFlag, AccFeeCategoryType from SvcAccount where AccountID=6").ItemArray)
+        Assert.Equal(0, inv.MakeReverseInvo(2))
+        Assert.Equal("发票已经红冲，不可操作！", inv.ErrorMessage)
+        Assert.True(inv.CancelInvo(2))
+        Assert.Equal(0, Scalar(svc, "select count(*) from SvcInvoice where InvoiceID=2") + Scalar(svc, "select count(*) from SvcAccount where InvoID=2"))
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceNumber_UsedOrNot()
+        Dim svc = Seed()
+        Exec(svc, "update SvcInvoice set AccountCode='No1'")
+        Dim inv = Invoice(svc)
+        Assert.False(inv.invCode("No1", 2))
+        Assert.Equal("发票号填写重复，请仔细检查", inv.ErrorMessage)
+        Assert.True(inv.invCode("No1", 1))
+        inv.AccountCode = "No1"
+        inv.DepartmentNo = "01"
+        Assert.False(inv.CheckAccountCodeRepeat())
+        inv.AccountCode = "No2"
+        Assert.True(inv.CheckAccountCodeRepeat())
+    End Sub
+
+    <Fact>
+    Public Sub ChkSendAndLargeBillToDtl_SplitAndReversedDetails()
+        Dim svc = Seed()
+        Exec(svc, "insert into SvcInvoiceFee (InvoiceID, PrintFeeName) values (1,'Freight')")
+        Dim inv = Invoice(svc)
+        Dim strMsg As String = ""
+        Assert.False(inv.ChkSend(1, 0, strMsg))
+        Assert.Equal("未开票！", strMsg)
+        Exec(svc, "update SvcInvoice set ApplyFlag=1, TotalFeeAmount=250000")
+        Assert.True(inv.ChkSend(1, 0, strMsg))
+        Dim big = Invoice(svc)
+        big.LoadFromDB(1)
+        Assert.True(inv.LargeBillToDtl(big, 0))
+        Assert.Equal("52000,99000,99000", String.Join(",", svc.DB_ExecSelectSQLTable("select DtlFeeAmount from SvcInvoiceDtl order by InvoiceDtlID").Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0)))))
+        Exec(svc, "update SvcInvoiceDtl set FPHM='H'||InvoiceDtlID")
+        Exec(svc, "insert into SvcInvoice (InvoiceID, OldInvoID, TotalFeeAmount) values (2,1,-250000)")
+        Dim red = Invoice(svc)
+        red.LoadFromDB(2)
+        Assert.True(inv.LargeBillToDtl(red, 1))
+        Assert.Equal({CObj(-250000D), 3L}, Row(svc, "select sum(DtlFeeAmount), count(YFPHM) from SvcInvoiceDtl where InvoiceID=2 and FPHM=''").ItemArray.Select(Function(v) If(TypeOf v Is Integer, CObj(CLng(v)), v)).ToArray())
+        Exec(svc, "update SvcInvoice set TotalFeeAmount=500 where InvoiceID=1")
+        big.LoadFromDB(1)
+        Assert.False(inv.LargeBillToDtl(big, 0))
+        Assert.Equal("金额小于10w!", inv.ErrorMessage)
+    End Sub
+
+    <Fact>
+    Public Sub MakeChkNote_NoteFromFees_ThenFeeIDsOfTheNote()
+        Dim svc = Seed()
+        Dim strFlow As String = ""
+        Assert.True(Invoice(svc).MakeChkNote("2,3", 0, 1, "C1", strFlow))
+        Assert.Equal("CHK" & Format(Now, "yyMMdd") & "001", strFlow)
+        Assert.Equal(500D, Scalar(svc, "select ChkTotalAmount from SvcCheckNote"))
+        Assert.Equal(2, Scalar(svc, "select count(*) from SvcAccount where CHKNumber='" & strFlow & "' and ConfirmFlag=1"))
+        ' A fee already on a note gives that note's number (dbo.Fun_FMSCheckNote); no new note.
+        Dim strAgain As String = ""
+        Assert.True(Invoice(svc).MakeChkNote("2", 0, 1, "C1", strAgain))
+        Assert.Equal(strFlow, strAgain)
+        Assert.Equal(1, Scalar(svc, "select count(*) from SvcCheckNote"))
+
+        Assert.Equal("2,3", SvcInvoice.GetGetFeeIDsByChkID(svc, "1"))
+        Assert.Equal("2,3", SvcInvoice.GetChkBreakFeeIDs(svc, "1", 1060))
+        Assert.Equal("", SvcInvoice.GetChkBreakFeeIDs(svc, "1", 1000))
+    End Sub
+
+    <Fact>
+    Public Sub Approvals_SetAndReset_RefusedOutOfOrderOrWithoutRight()
+        Dim svc = Seed()
+        Exec(svc, "update SvcAccount set InvoID=1 where AccountID=1")
+        Exec(svc, "update SvcInvoice set AccountCode='No1'")
+        Dim inv = Invoice(svc)
+        Assert.False(inv.SecondSH(1))
+        Assert.Equal("未进行一级审核，不能进行二级审核操作", inv.ErrorMessage)
+        Assert.False(inv.FirstInvSH(1, 1))
+        Assert.Equal("未提交开票，不能进行审核操作", inv.ErrorMessage)
+        Exec(svc, "update SvcInvoice set ApplyFlag=1")
+        Exec(svc, "insert into SysSetUserGroup values ('0001','BMS-01')")
+        Assert.True(inv.FirstInvSH(1, 1), inv.ErrorMessage)
+        Assert.Equal({CObj(1), "No1"}, Row(svc, "select PrintFlag, InvoiceCode from SvcAccount where AccountID=1").ItemArray)
+        Assert.True(inv.SecondSH(1))
+        Assert.True(inv.ReturnSH(1))
+        Assert.Equal({CObj(0), 0}, Row(svc, "select FirstSHFlag, SecondSHFlag from SvcInvoice").ItemArray)
+        Assert.True(inv.FirstSH(1))
+        Assert.Equal({CObj(1), "0001"}, Row(svc, "select FirstSHFlag, FirstSHPersonNo from SvcInvoice").ItemArray)
+        Assert.False(inv.BusinessInvSH(1, 1))
+        Assert.Equal("无权操作，只有业务审核人可点此按钮！", inv.ErrorMessage)
+        Exec(svc, "insert into MTEmployee (EmployeeNo) values ('USR-A')")
+        SysServer.LG_SetParaStr(101, "USR-A")
+        Assert.True(inv.BusinessInvSH(1, 1))
+        SysServer.LG_SetParaStr(101, "0001")
+        Assert.Equal({CObj(1), "USR-A"}, Row(svc, "select BusinessSHFlag, BusinessSHPersonNo from SvcInvoice").ItemArray)
+    End Sub
+
+    <Fact>
+    Public Sub CheckInvItemAndPartnerLookups()
+        Dim svc = Seed()
+        Exec(svc, "insert into SvcBillingInfo (ObjectNo, CurrencyType, TaxCode, RMBBankName) values ('C1',0,'T1','Bank A')")
+        Exec(svc, "update SvcInvoice set ApplyFlag=1")
+        Dim inv = Invoice(svc)
+        inv.LoadFromDB(1)
+        Assert.True(inv.CheckInvItem(SvcInvoice.InvCheckItem.ApplyFlag1 Or SvcInvoice.InvCheckItem.PrintFlag1))
+        Assert.False(inv.CheckInvItem(SvcInvoice.InvCheckItem.ApplyFlag0))
+        Assert.False(inv.CheckInvItem(SvcInvoice.InvCheckItem.None))
+        Assert.Equal("Cust One", inv.GetMTObjectName("C1"))
+        Assert.Equal("CT2", inv.GetMTObjectName("C2"))
+        Assert.Equal("Bank A", inv.GetBuyInvoicing().Single().RMBBankName)
+        Assert.Empty(inv.GetBuyInvoicing(""))
+    End Sub
+
 End Class
