@@ -10,11 +10,14 @@ Public Class SvcInvoice
     ''' Returns yk, the last message set by a failing call, else the base's. Most methods do not clear it on
     ''' success, so it may still hold an older message.
     ''' </summary>
-    Public ReadOnly Property ErrorMessage() As String
+    Public Property ErrorMessage() As String
         Get
             ' A failure that the base class reports is in MyBase.ErrorMessage.
             Return If(String.IsNullOrEmpty(yk), MyBase.ErrorMessage, yk)
         End Get
+        Set(value As String)
+            yk = value
+        End Set
     End Property
 
 

@@ -850,7 +850,7 @@ Partial Public Class SvcInvoiceBase
                             sql = sql & " from  MTDepartment "
                             sql = sql & " inner join MTObject on MTDepartment.CompanyNo=MTObject.ObjectNo"
                             sql = sql & " left join SvcBillingInfo on MTObject.ObjectNo=SvcBillingInfo.ObjectNo "
-                            sql = sql & " where  SvcBillingInfo.CurrencyType=" & Me.CreditDebitType & " and MTDepartment.DepartmentNo='" & G_objService.LG_GetParaStr(100) & "'"
+                            sql = sql & " where  SvcBillingInfo.CurrencyType=" & Me.CurrencyType & " and MTDepartment.DepartmentNo='" & G_objService.LG_GetParaStr(100) & "'"
                             Dim table1c As System.Data.DataTable
                             table1c = G_objService.DB_ExecSelectSQLTable(sql)
                             If table1c.Rows.Count > 0 Then
@@ -1136,7 +1136,7 @@ Partial Public Class SvcInvoiceBase
                                             sql = sql & " from  MTDepartment "
                                             sql = sql & " inner join MTObject on MTDepartment.CompanyNo=MTObject.ObjectNo"
                                             sql = sql & " left join SvcBillingInfo on MTObject.ObjectNo=SvcBillingInfo.ObjectNo "
-                                            sql = sql & " where  SvcBillingInfo.CurrencyType=" & Me.CreditDebitType & " and MTDepartment.DepartmentNo='" & G_objService.LG_GetParaStr(100) & "'"
+                                            sql = sql & " where  SvcBillingInfo.CurrencyType=" & Me.CurrencyType & " and MTDepartment.DepartmentNo='" & G_objService.LG_GetParaStr(100) & "'"
                                             Dim table1r As System.Data.DataTable
                                             table1r = G_objService.DB_ExecSelectSQLTable(sql)
                                             If table1r.Rows.Count > 0 Then
@@ -1260,7 +1260,7 @@ Partial Public Class SvcInvoiceBase
                                         sql = sql & " from  MTDepartment "
                                         sql = sql & " inner join MTObject on MTDepartment.CompanyNo=MTObject.ObjectNo"
                                         sql = sql & " left join SvcBillingInfo on MTObject.ObjectNo=SvcBillingInfo.ObjectNo "
-                                        sql = sql & " where  SvcBillingInfo.CurrencyType=" & Me.CreditDebitType & " and MTDepartment.DepartmentNo='" & G_objService.LG_GetParaStr(100) & "'"
+                                        sql = sql & " where  SvcBillingInfo.CurrencyType=" & Me.CurrencyType & " and MTDepartment.DepartmentNo='" & G_objService.LG_GetParaStr(100) & "'"
                                         Dim table1tmp As System.Data.DataTable
                                         table1tmp = G_objService.DB_ExecSelectSQLTable(sql)
                                         If table1tmp.Rows.Count > 0 Then
@@ -1369,7 +1369,7 @@ Partial Public Class SvcInvoiceBase
                                 sql = sql & " from  MTDepartment "
                                 sql = sql & " inner join MTObject on MTDepartment.CompanyNo=MTObject.ObjectNo"
                                 sql = sql & " left join SvcBillingInfo on MTObject.ObjectNo=SvcBillingInfo.ObjectNo "
-                                sql = sql & " where  SvcBillingInfo.CurrencyType=" & Me.CreditDebitType & " and MTDepartment.DepartmentNo='" & G_objService.LG_GetParaStr(100) & "'"
+                                sql = sql & " where  SvcBillingInfo.CurrencyType=" & Me.CurrencyType & " and MTDepartment.DepartmentNo='" & G_objService.LG_GetParaStr(100) & "'"
                                 Dim table1a As System.Data.DataTable
                                 table1a = G_objService.DB_ExecSelectSQLTable(sql)
                                 If table1a.Rows.Count > 0 Then
@@ -1642,7 +1642,7 @@ Partial Public Class SvcInvoiceBase
                             sql = sql & " from  MTDepartment "
                             sql = sql & " inner join MTObject on MTDepartment.CompanyNo=MTObject.ObjectNo"
                             sql = sql & " left join SvcBillingInfo on MTObject.ObjectNo=SvcBillingInfo.ObjectNo "
-                            sql = sql & " where  SvcBillingInfo.CurrencyType=" & Me.CreditDebitType & " and MTDepartment.DepartmentNo='" & G_objService.LG_GetParaStr(100) & "'"
+                            sql = sql & " where  SvcBillingInfo.CurrencyType=" & Me.CurrencyType & " and MTDepartment.DepartmentNo='" & G_objService.LG_GetParaStr(100) & "'"
                             Dim table1r As System.Data.DataTable
                             table1r = G_objService.DB_ExecSelectSQLTable(sql)
                             If table1r.Rows.Count > 0 Then

@@ -10,7 +10,8 @@ Public Class SvcInvoicePre
     Private strErrorMsg As String
     Public ReadOnly Property ErrorMessage() As String
         Get
-            Return strErrorMsg
+            ' Messages of SvcInvoice and SvcInvoiceBase are in MyBase.ErrorMessage.
+            Return If(String.IsNullOrEmpty(strErrorMsg), MyBase.ErrorMessage, strErrorMsg)
         End Get
     End Property
 

@@ -6,7 +6,8 @@ Public Class SvcInvoiceReal
     Private strErrorMsg As String
     Public ReadOnly Property ErrorMessage() As String
         Get
-            Return strErrorMsg
+            ' Messages of SvcInvoice and SvcInvoiceBase are in MyBase.ErrorMessage.
+            Return If(String.IsNullOrEmpty(strErrorMsg), MyBase.ErrorMessage, strErrorMsg)
         End Get
     End Property
 

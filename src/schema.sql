@@ -70,7 +70,7 @@ CREATE TABLE SvcAccount (
     PrintFlag int DEFAULT 0, PrintDate datetime, PrintPersonNo nvarchar(20) DEFAULT '', InvoiceCode nvarchar(50) DEFAULT '',
     OverFlag int DEFAULT 0, OverDate datetime, OverPersonNo nvarchar(20) DEFAULT '', OverFeeAmount float DEFAULT 0,
     FinOverFlag int DEFAULT 0, FinOverDate datetime, FinOverPersonNo nvarchar(20) DEFAULT '', FinCloseFlag int DEFAULT 0,
-    AccFeeCategoryType int DEFAULT 0, OldInvoID int DEFAULT -1,
+    AccFeeCategoryType int DEFAULT 0, OldInvoID int DEFAULT -1, ProfitID int DEFAULT -1, ProInvoceID nvarchar(20) DEFAULT '',
     RedFlag int DEFAULT 0, RedDate datetime, RedPersonNo nvarchar(20) DEFAULT '',
     AccVoucherID int DEFAULT -1, InvoID int DEFAULT -1, InvPreID int DEFAULT -1, HBillID int DEFAULT -1, OrderBillID int DEFAULT -1,
     LockFeeDate datetime, CHKNumber nvarchar(20) DEFAULT '', FeeChkCode nvarchar(50) DEFAULT '',
@@ -135,7 +135,11 @@ CREATE TABLE SysSetUserGroup (
 CREATE TABLE MTObject (
     MTObjectID INTEGER PRIMARY KEY,
     ObjectNo nvarchar(20) DEFAULT '', DebitCount float DEFAULT 0,
-    ObjectNameC nvarchar(200) DEFAULT '', customcode nvarchar(50) DEFAULT '', TaxCode nvarchar(50) DEFAULT ''
+    ObjectNameC nvarchar(200) DEFAULT '', customcode nvarchar(50) DEFAULT '', TaxCode nvarchar(50) DEFAULT '',
+    EMail3 nvarchar(200) DEFAULT '', RMBBankCode nvarchar(100) DEFAULT '', RMBBankName nvarchar(200) DEFAULT ''
+);
+CREATE TABLE MTDepartment (
+    DepartmentNo nvarchar(20) PRIMARY KEY, CompanyNo nvarchar(50) DEFAULT ''
 );
 CREATE TABLE MTContact (
     ContactID INTEGER PRIMARY KEY,
@@ -225,6 +229,11 @@ CREATE TABLE SvcSea (
 CREATE TABLE SvcQuantity (
     QuantityID INTEGER PRIMARY KEY, HBillID int DEFAULT -1, OrderBillID int DEFAULT -1,
     WeightCount float DEFAULT 0, VolumnCount float DEFAULT 0, FeeWeightCount float DEFAULT 0, QuantityCount float DEFAULT 0
+);
+
+-- Display names of the values of constant lists (DB_ConstConvert).
+CREATE TABLE SysConstName (
+    ConstType int, ConstValue int, ConstName nvarchar(100) DEFAULT ''
 );
 
 -- Invoices: headers (real and pre-invoices), print lines, detail rows of large invoices, and the

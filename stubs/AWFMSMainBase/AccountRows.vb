@@ -49,6 +49,7 @@ Namespace AWFMSMainBase
         Public Property FinOverPersonNo As String
         Public Property AccFeeCategoryType As Integer
         <DefaultValue(-1)> Public Property OldInvoID As Integer
+        <DefaultValue(-1)> Public Property ProfitID As Integer
         Public Property FinOverFlag As Integer
         Public Property FinCloseFlag As Integer
         Public Property RedFlag As Integer

@@ -108,6 +108,13 @@ Namespace AWSysBase
             End Try
         End Function
 
+        ''' <summary>The display name of value v of constant list lConstType (table SysConstName); "" when unnamed.</summary>
+        Public Function DB_ConstConvert(bFlag As Boolean, lConstType As Integer, v As Object) As String
+            Dim tab As DataTable = QueryTable("select ConstName from SysConstName where ConstType=@p0 and ConstValue=@p1", {lConstType, SB_MyVal(v)})
+            If tab.Rows.Count = 0 Then Return ""
+            Return SB_MyTrim(tab.Rows(0)(0))
+        End Function
+
         ''' <summary>The value of a system setting (table SysSystemValue); "" when unset.</summary>
         Public Function DB_GetSystemValue(lID As Integer) As String
             Dim tab As DataTable = QueryTable("select SystemValue from SysSystemValue where SystemID=@p0", {lID})
