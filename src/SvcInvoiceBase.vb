@@ -978,7 +978,7 @@ Partial Public Class SvcInvoiceBase
             Return False
         End If
         Dim strSQLQuery As String
-        strSQLQuery = "select  SvcAccInvReal.AccountID from SvcAccount inner join SvcAccInvReal on SvcAccount.AccountID=SvcAccInvReal.AccountID where (OverFlag>=1 or InvoID>0 ) And invoID =" & lMyInvoiceID
+        strSQLQuery = "select  SvcAccInvReal.AccountID from SvcAccount inner join SvcAccInvReal on SvcAccount.AccountID=SvcAccInvReal.AccountID where (OverFlag>=1 or InvoID>0 ) And SvcAccInvReal.InvoiceId =" & lMyInvoiceID
         Dim pTable As System.Data.DataTable
         pTable = G_objService.DB_ExecSelectSQLTable(strSQLQuery)
         If Not pTable Is Nothing Then
@@ -2012,7 +2012,6 @@ Partial Public Class SvcInvoiceBase
             Me.ObjStatus = SysObjStatusConstants.S0_New
             Me.InvoiceCode = strInvoiceCode & lInvoiceID_red
             Me.LatestPersonNo = G_objService.LG_GetParaStr(101)
-            Me.AccountCode = ""
             Me.LatestDate = Now
             Me.TotalFeeAmount = Me.TotalFeeAmount * -1
             Me.OverFeeAmount = Me.OverFeeAmount * -1
@@ -2021,6 +2020,7 @@ Partial Public Class SvcInvoiceBase
             Me.ChkNoteFlowCode = Me.ChkNoteFlowCode
             Me.OldAccountCode = Me.AccountCode
             Me.OldAccountCodeName = Me.AccountCodeName
+            Me.AccountCode = ""
             Me.OldInvoID = lMyInvoiceID
             Me.TransFlag = lTransFlag
             ' Here the _HC copy is left unaudited, while the _BF copy is audited.

@@ -49,6 +49,7 @@ Namespace AWSysBase
             s = Regex.Replace(s, "\bifnull\(([^()']*),\s*(-?\d+)\s*\)\s*(=|<>)\s*'\s*(-?\d+(\.\d+)?)\s*'", "ifnull($1,$2) $3 $4", RX)
             ' len(x) -> length(x)
             s = Regex.Replace(s, "\blen\s*\(", "length(", RX)
+            s = ConvertCalls(s)
             s = TopToLimit(s)
             s = UpdateFrom(s)
             Return s
@@ -78,6 +79,45 @@ Namespace AWSysBase
             If tables.Count < 2 OrElse Not tables.Any(Function(x) String.Equals(x, strTarget, StringComparison.OrdinalIgnoreCase)) Then Return s
             tables.RemoveAll(Function(x) String.Equals(x, strTarget, StringComparison.OrdinalIgnoreCase))
             Return strHead & "from " & String.Join(",", tables) & " " & s.Substring(lEnd)
+        End Function
+
+        ''' <summary>
+        ''' convert(type, x [, style]) -> cast: text types of length N keep the first N characters,
+        ''' as SQL Server cuts them; decimal(p, s) rounds to s places; int casts to integer.
+        ''' </summary>
+        Private Function ConvertCalls(s As String) As String
+            Dim m As Match = Regex.Match(s, "\bconvert\s*\(", RX)
+            While m.Success
+                Dim lArgs As Integer = m.Index + m.Length
+                Dim lEnd As Integer = QueryEnd(s, lArgs)
+                If lEnd >= s.Length Then Exit While
+                Dim args As New List(Of String)
+                Dim lStart As Integer = lArgs
+                For Each p As KeyValuePair(Of Integer, Integer) In Unquoted(s, lArgs)
+                    If p.Key >= lEnd Then Exit For
+                    If p.Value = 0 AndAlso s(p.Key) = ","c Then
+                        args.Add(s.Substring(lStart, p.Key - lStart))
+                        lStart = p.Key + 1
+                    End If
+                Next
+                args.Add(s.Substring(lStart, lEnd - lStart))
+                Dim t As Match = Regex.Match(args(0).Trim(), "^(\w+)\s*(\(\s*(\d+)\s*(,\s*(\d+)\s*)?\))?$", RX)
+                Dim strExpr As String = args(1)
+                Dim strType As String = t.Groups(1).Value.ToLowerInvariant()
+                Dim strNew As String
+                If strType.EndsWith("char") Then
+                    strNew = If(t.Groups(3).Success, "substr(cast(" & strExpr & " as text),1," & t.Groups(3).Value & ")", "cast(" & strExpr & " as text)")
+                ElseIf strType = "decimal" OrElse strType = "numeric" Then
+                    strNew = "round(cast(" & strExpr & " as real)," & If(t.Groups(5).Success, t.Groups(5).Value, "0") & ")"
+                ElseIf strType.EndsWith("int") Then
+                    strNew = "cast(" & strExpr & " as integer)"
+                Else
+                    strNew = "cast(" & strExpr & " as " & strType & ")"
+                End If
+                s = s.Substring(0, m.Index) & strNew & s.Substring(lEnd + 1)
+                m = Regex.Match(s, "\bconvert\s*\(", RX)
+            End While
+            Return s
         End Function
 
         ''' <summary>Where a keyword stands outside brackets and quotes, from lStart on; -1 when it does not.</summary>
