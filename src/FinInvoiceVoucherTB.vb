@@ -14,7 +14,7 @@ Public Class FinInvoiceVoucherTB
     ''' ModifiedData makes SaveToDB update.
     ''' </summary>
     Private lObjStatus As SysConst.SysObjStatusConstants
-    Private strErrorMsg As String
+    Private strErrorMsg As String = ""
     Private lTaskID As Integer
     Private lInvoiceID As Integer
     Private strVoucherCode As String

@@ -127,7 +127,7 @@ CREATE TABLE FinVoucher (
 -- Employees, their user groups, business partners and their contacts.
 CREATE TABLE MTEmployee (
     EmployeeNo nvarchar(20) PRIMARY KEY,
-    Position nvarchar(50) DEFAULT ''
+    Position nvarchar(50) DEFAULT '', EmployeeNameC nvarchar(50) DEFAULT '', CountryNo nvarchar(20) DEFAULT ''
 );
 CREATE TABLE SysSetUserGroup (
     EmployeeNo nvarchar(20), UserGroupNo nvarchar(3) DEFAULT ''
@@ -139,7 +139,7 @@ CREATE TABLE MTObject (
     EMail3 nvarchar(200) DEFAULT '', RMBBankCode nvarchar(100) DEFAULT '', RMBBankName nvarchar(200) DEFAULT ''
 );
 CREATE TABLE MTDepartment (
-    DepartmentNo nvarchar(20) PRIMARY KEY, CompanyNo nvarchar(50) DEFAULT ''
+    DepartmentNo nvarchar(20) PRIMARY KEY, CompanyNo nvarchar(50) DEFAULT '', DepartmentNameE nvarchar(100) DEFAULT ''
 );
 CREATE TABLE MTContact (
     ContactID INTEGER PRIMARY KEY,
@@ -183,7 +183,9 @@ CREATE TABLE TsExchRate (
 );
 CREATE TABLE MTFeeType (
     FeeTypeNo nvarchar(10) PRIMARY KEY,
-    TaxAmount float DEFAULT 1, OPSubjectCode nvarchar(100) DEFAULT ''
+    TaxAmount float DEFAULT 1, OPSubjectCode nvarchar(100) DEFAULT '', ValidFlag int DEFAULT 1,
+    saleCode nvarchar(20) DEFAULT '', saleProduct nvarchar(20) DEFAULT '', buyCode nvarchar(20) DEFAULT '',
+    buyProduct nvarchar(20) DEFAULT '', buycodeHC nvarchar(20) DEFAULT ''
 );
 
 -- Fee templates: the lines of a fee group.
@@ -231,11 +233,6 @@ CREATE TABLE SvcQuantity (
     WeightCount float DEFAULT 0, VolumnCount float DEFAULT 0, FeeWeightCount float DEFAULT 0, QuantityCount float DEFAULT 0
 );
 
--- Display names of the values of constant lists (DB_ConstConvert).
-CREATE TABLE SysConstName (
-    ConstType int, ConstValue int, ConstName nvarchar(100) DEFAULT ''
-);
-
 -- Invoices: headers (real and pre-invoices), print lines, detail rows of large invoices, and the
 -- links of accounts to invoices; a partner's buyer invoicing details by currency.
 CREATE TABLE SvcInvoice (
@@ -275,7 +272,7 @@ CREATE TABLE SvcInvoice (
     USDBankName nvarchar(100) DEFAULT '', USDBankCode nvarchar(100) DEFAULT '',
     ISTMSFlag int DEFAULT 0, ISWMSFlag int DEFAULT 0, ISFMSFlag int DEFAULT 0,
     InvoiceIssuedPsnName nvarchar(100) DEFAULT '', InvoiceCheckedPsnName nvarchar(100) DEFAULT '',
-    InvoiceCashPsnName nvarchar(100) DEFAULT '', AnnexNum int DEFAULT 0
+    InvoiceCashPsnName nvarchar(100) DEFAULT '', AnnexNum int DEFAULT 0, VoucherFlag int DEFAULT 0
 );
 CREATE TABLE SvcInvoiceFee (
     InvoiceFeeID INTEGER PRIMARY KEY,
@@ -285,7 +282,7 @@ CREATE TABLE SvcInvoiceFee (
     UnitPrice float DEFAULT 0, Unit float DEFAULT 0, TaxAmount float DEFAULT 0,
     TaxName int DEFAULT 0, UnitType int DEFAULT 0, UnitTypeName nvarchar(100) DEFAULT '',
     LatestDate datetime, LatestPersonNo nvarchar(100) DEFAULT '', MakingDate datetime,
-    MakingPersonNo nvarchar(100) DEFAULT ''
+    MakingPersonNo nvarchar(100) DEFAULT '', TaxDifference float
 );
 CREATE TABLE SvcInvoiceDtl (
     InvoiceDtlID INTEGER PRIMARY KEY,
@@ -306,4 +303,54 @@ CREATE TABLE SvcBillingInfo (
     BillingInfoID INTEGER PRIMARY KEY,
     ObjectNo nvarchar(50) DEFAULT '', CurrencyType int DEFAULT 0, TaxCode nvarchar(200) DEFAULT '',
     TaxAddress nvarchar(200) DEFAULT '', RMBBankCode nvarchar(200) DEFAULT '', RMBBankName nvarchar(200) DEFAULT ''
+);
+
+-- Invoice vouchers (the lines handed to the ledger system) and the purchase-invoice register;
+-- display names of constant values (ConvertIdx 61 currency, 7000028 invoice type) and CRM partners.
+CREATE TABLE FinInvoiceVoucherTB (
+    TaskID INTEGER PRIMARY KEY,
+    InvoiceID int DEFAULT 0, VoucherCode nvarchar(100) DEFAULT '', VoucherDetailID int DEFAULT 0,
+    VoucherDate nvarchar(100) DEFAULT '', VoucherType nvarchar(100) DEFAULT '',
+    CompanyCode nvarchar(100) DEFAULT '', PostingDate nvarchar(100) DEFAULT '',
+    PostingMonth int DEFAULT 0, Currency nvarchar(100) DEFAULT '', ExchangeRate float DEFAULT 0,
+    Reference nvarchar(100) DEFAULT '', VoucherName nvarchar(100) DEFAULT '',
+    SAPCode nvarchar(100) DEFAULT '', SAPNumber nvarchar(100) DEFAULT '',
+    Identification nvarchar(100) DEFAULT '', SpecialLedger nvarchar(100) DEFAULT '',
+    AlternativeUnifiedSubject nvarchar(100) DEFAULT '', VoucherAmount float DEFAULT 0,
+    Assignment nvarchar(100) DEFAULT '', VoucherDetailName nvarchar(100) DEFAULT '',
+    IssueDate nvarchar(100) DEFAULT '', DueDate nvarchar(100) DEFAULT '',
+    Drawer nvarchar(100) DEFAULT '', Payee nvarchar(100) DEFAULT '',
+    PayLocation nvarchar(100) DEFAULT '', BankLocation nvarchar(100) DEFAULT '',
+    ReasonCode nvarchar(100) DEFAULT '', NegativePosting nvarchar(100) DEFAULT '',
+    PaymentTerms nvarchar(100) DEFAULT '', TaxCode nvarchar(100) DEFAULT '',
+    CostCenter nvarchar(100) DEFAULT '', WBSelement nvarchar(100) DEFAULT '',
+    ProfitCenter nvarchar(100) DEFAULT '', TradePartnerCode nvarchar(100) DEFAULT '',
+    CustomerCode nvarchar(100) DEFAULT '', SupplierCode nvarchar(100) DEFAULT '',
+    OrderItem nvarchar(100) DEFAULT '', BusinessScope nvarchar(100) DEFAULT '',
+    Mateial nvarchar(100) DEFAULT '', Factory nvarchar(100) DEFAULT '',
+    SalesArea nvarchar(100) DEFAULT '', Quantity float DEFAULT 0,
+    QuantityUnit nvarchar(100) DEFAULT '', ReferenceCodeOne nvarchar(100) DEFAULT '',
+    ReferenceCodeTwo nvarchar(100) DEFAULT '', ReferenceCodeThree nvarchar(100) DEFAULT '',
+    PaymentNature nvarchar(100) DEFAULT '', AssistAccounting nvarchar(100) DEFAULT '',
+    GovernmentSubsidies nvarchar(100) DEFAULT '', Product nvarchar(100) DEFAULT '',
+    TransactionType nvarchar(100) DEFAULT '', status int DEFAULT 0, FinishFlag int DEFAULT 0,
+    FVType int DEFAULT 0, MakingDate datetime, MakingPersonNo nvarchar(100) DEFAULT '',
+    DeleteFlag int DEFAULT 0, DeleteDate datetime, DeletePersonNo nvarchar(100) DEFAULT ''
+);
+CREATE TABLE SvcInvoiceSupplierTB (
+    SupInvoiceID INTEGER PRIMARY KEY,
+    SupInvoiceCode nvarchar(100) DEFAULT '', AccountCode nvarchar(100) DEFAULT '',
+    CheckCode nvarchar(100) DEFAULT '', InvoiceType nvarchar(100) DEFAULT '', InvoiceDate datetime,
+    InvoiceDeduResult int DEFAULT 0, SalesTaxNo nvarchar(100) DEFAULT '',
+    SalesName nvarchar(100) DEFAULT '', SalesBank nvarchar(100) DEFAULT '',
+    SalesAddress nvarchar(100) DEFAULT '', TaxRate nvarchar(100) DEFAULT '',
+    AmountTax float DEFAULT 0, TotalTax float DEFAULT 0, TotalAmount float DEFAULT 0,
+    Remarks nvarchar(100) DEFAULT '', State int DEFAULT 0, SigninStatus int DEFAULT 0,
+    Other1 nvarchar(100) DEFAULT '', Other2 nvarchar(100) DEFAULT ''
+);
+CREATE TABLE SysConst (
+    ConvertIdx int, ConstValue int, Language0 nvarchar(50) DEFAULT ''
+);
+CREATE TABLE CRMBase (
+    CRMBaseID INTEGER PRIMARY KEY, CRMBaseNameC nvarchar(100) DEFAULT '', StandarCode nvarchar(50) DEFAULT ''
 );

@@ -26,3 +26,13 @@ Namespace AWFMSMainBase
     End Class
 
 End Namespace
+
+' The maker's privilege library carries the same log row as Fennoza.AWSysPrevlige.SysAccLog; it is
+' the one row class above under that name.
+Namespace Fennoza.AWSysPrevlige
+
+    Public Class SysAccLog
+        Inherits AWFMSMainBase.SysAccLog
+    End Class
+
+End Namespace

@@ -108,9 +108,9 @@ Namespace AWSysBase
             End Try
         End Function
 
-        ''' <summary>The display name of value v of constant list lConstType (table SysConstName); "" when unnamed.</summary>
+        ''' <summary>The display name of value v of constant list lConstType (table SysConst); "" when unnamed.</summary>
         Public Function DB_ConstConvert(bFlag As Boolean, lConstType As Integer, v As Object) As String
-            Dim tab As DataTable = QueryTable("select ConstName from SysConstName where ConstType=@p0 and ConstValue=@p1", {lConstType, SB_MyVal(v)})
+            Dim tab As DataTable = QueryTable("select Language0 from SysConst where ConvertIdx=@p0 and ConstValue=@p1", {lConstType, SB_MyVal(v)})
             If tab.Rows.Count = 0 Then Return ""
             Return SB_MyTrim(tab.Rows(0)(0))
         End Function
@@ -120,6 +120,11 @@ Namespace AWSysBase
             Dim tab As DataTable = QueryTable("select SystemValue from SysSystemValue where SystemID=@p0", {lID})
             If tab.Rows.Count = 0 Then Return ""
             Return SB_MyTrim(tab.Rows(0)(0))
+        End Function
+
+        ''' <summary>The server's time now, as the library puts it into SQL text (yyyy-MM-dd HH:mm:ss).</summary>
+        Public Function SB_GetTimeNow() As String
+            Return Now.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
         End Function
 
         Public Function DB_MyDate(v As Object) As Date
