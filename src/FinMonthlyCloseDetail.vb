@@ -19,7 +19,8 @@ Public Class FinMonthlyCloseDetail
     ''' </summary>
     Public ReadOnly Property ErrorMessage() As String
         Get
-            Return strErrorMsg
+            ' A failure that the base class reports is in MyBase.ErrorMessage.
+            Return If(String.IsNullOrEmpty(strErrorMsg), MyBase.ErrorMessage, strErrorMsg)
         End Get
     End Property
 
@@ -75,7 +76,7 @@ Public Class FinMonthlyCloseDetail
                     CloseFinItemName = tb.Rows(intA)("FeeTypeName").ToString
                     CloseFinItemDRType = tb.Rows(intA)("CreditDebitType").ToString
                     CloseCurrency = Val(tb.Rows(intA)("CurrencyType").ToString)
-                    CloseInitOrgAmt = tb.Rows(intA)("CloseFinAmt").ToString
+                    CloseInitOrgAmt = tb.Rows(intA)("CloseFinOrgAmt").ToString
                     CloseInitRate = tb.Rows(intA)("CloseFinRate").ToString
                     CloseInitAmt = tb.Rows(intA)("CloseFinAmt").ToString
                     CloseDRGenOrgAmt = Val(tb.Rows(intA)("lastborrow").ToString)
@@ -90,7 +91,7 @@ Public Class FinMonthlyCloseDetail
                     CloseSession = tb.Rows(intA)("VouSessionNo").ToString
                     CloseUser = tb.Rows(intA)("VouDepartmentNo").ToString
                     CloseCostCenter = tb.Rows(intA)("VouCostCenterNo").ToString
-                    CloseObject = tb.Rows(intA)("VouSessionNo").ToString
+                    CloseObject = tb.Rows(intA)("VouObjectNo").ToString
                     SaveToDB()
                 Next
             End If
@@ -135,7 +136,7 @@ Public Class FinMonthlyCloseDetail
                     CloseSession = tb.Rows(intA)("VouSessionNo").ToString
                     CloseUser = tb.Rows(intA)("VouDepartmentNo").ToString
                     CloseCostCenter = tb.Rows(intA)("VouCostCenterNo").ToString
-                    CloseObject = tb.Rows(intA)("VouSessionNo").ToString
+                    CloseObject = tb.Rows(intA)("VouObjectNo").ToString
                     SaveToDB()
                 Next
             End If
@@ -200,6 +201,9 @@ Public Class FinMonthlyCloseDetail
         Dim strZhangQiMonth As String = Right(strZhangQi, 2).Replace("'", "''")
         Dim i As String = Val(strZhangQiMonth)
         i = i - 1
+        ' January's previous period is December of the year before.
+        Dim strLastYear As String = strZhangQiYear
+        If i = 0 Then i = 12 : strLastYear = Val(strZhangQiYear) - 1
         Dim strZhangQiLastMonth As String
         ' This pads the previous month to two digits, so month 11 gives "10" and month 3 gives
         ' "02".
@@ -223,7 +227,7 @@ Public Class FinMonthlyCloseDetail
         tb = G_objService.DB_ExecSelectSQLTable(strSelectSQL, False)
 
         'leftjoin
-        strSelectSQL = "select *,0 as ltype from FinMonthlyCloseDetail where closeYear='" & strZhangQiYear & "' and CloseMonth='" & strZhangQiLastMonth & "'"
+        strSelectSQL = "select *,0 as ltype from FinMonthlyCloseDetail where closeYear='" & strLastYear & "' and CloseMonth='" & strZhangQiLastMonth & "'"
         Dim tbAll As DataTable = G_objService.DB_ExecSelectSQLTable(strSelectSQL, False)
         Dim ths As New ArrayList
         For Each oRow As DataRow In tb.Rows
@@ -242,7 +246,7 @@ Public Class FinMonthlyCloseDetail
                     G_objService.SB_MyTrim(q.Field(Of String)("closeDepartment")) = G_objService.SB_MyTrim(oRow("VouDepartmentNo")) And _
                     G_objService.SB_MyTrim(q.Field(Of String)("CloseSession")) = G_objService.SB_MyTrim(oRow("VouSessionNo")) And _
                     G_objService.SB_MyTrim(q.Field(Of String)("CloseUser")) = G_objService.SB_MyTrim(oRow("VouUserNo")) And _
-                    G_objService.SB_MyTrim(q.Field(Of String)("FinItemProjectType")) = G_objService.SB_MyTrim(oRow("FinItemProjectType"))
+                    G_objService.SB_MyTrim(q.Field(Of Integer)("FinItemProjectType")) = G_objService.SB_MyTrim(oRow("FinItemProjectType"))
                      Select q
 
             If ep.Count > 0 Then
@@ -255,7 +259,7 @@ Public Class FinMonthlyCloseDetail
                 bklfinremote.CloseFinItemName = oRow("FeeTypeName").ToString
                 bklfinremote.CloseFinItemDRType = oRow("CreditDebitType").ToString
                 bklfinremote.CloseCurrency = Val(oRow("CurrencyType").ToString)
-                bklfinremote.CloseInitOrgAmt = ep.First().Field(Of Decimal)("CloseFinAmt")
+                bklfinremote.CloseInitOrgAmt = ep.First().Field(Of Decimal)("CloseFinOrgAmt")
                 bklfinremote.CloseInitRate = ep.First().Field(Of Decimal)("CloseFinRate")
                 bklfinremote.CloseInitAmt = ep.First().Field(Of Decimal)("CloseFinAmt")
                 'y本期
@@ -271,7 +275,7 @@ Public Class FinMonthlyCloseDetail
                 bklfinremote.CloseSession = oRow("VouSessionNo").ToString
                 bklfinremote.CloseUser = oRow("VouUserNo").ToString
                 bklfinremote.CloseCostCenter = oRow("VouCostCenterNo").ToString
-                bklfinremote.CloseObject = oRow("VouSessionNo").ToString
+                bklfinremote.CloseObject = oRow("VouObjectNo").ToString
                 bklfinremote.FinItemProjectType = oRow("FinItemProjectType").ToString
                 ths.Add(bklfinremote)
                 ep.First()("ltype") = 1

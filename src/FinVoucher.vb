@@ -12,7 +12,8 @@ Public Class FinVoucher
     Dim strErrorMsg As String
     Public ReadOnly Property ErrorMessage() As String
         Get
-            Return strErrorMsg
+            ' A failure that the base class reports is in MyBase.ErrorMessage.
+            Return If(String.IsNullOrEmpty(strErrorMsg), MyBase.ErrorMessage, strErrorMsg)
         End Get
     End Property
     ''' <summary>
@@ -304,7 +305,7 @@ Public Class FinVoucher
         strMySQL = strMySQL & " SvcAccount.ExchangeRate,SvcAccount.HBillID  from SvcAccount "
         strMySQL = strMySQL & " inner join SvcHBill on SvcHBill.HBillID =SvcAccount.HBillID and SvcHBill.HBLCloseFlag =1"
         strMySQL = strMySQL & " and SvcAccount.FinCloseFlag =0 and SvcAccount.TotalFeeAmount<>0 and SvcHBill.HBillID >0"
-        strMySQL = strMySQL & " and SvcHBill.HBLCloseDate<='" & Format(dtMyCloseDate, "yyyy-MM-dd hh:mm:ss") & "'"
+        strMySQL = strMySQL & " and SvcHBill.HBLCloseDate<='" & Format(dtMyCloseDate, "yyyy-MM-dd HH:mm:ss") & "'"
         Dim tblMy As DataTable = G_objService.DB_ExecSelectSQLTable(strMySQL, False)
         If tblMy IsNot Nothing Then
             ' One SvcOrderProfitMonth row is written per distinct bill. IncomeRMB sums
@@ -330,7 +331,7 @@ Public Class FinVoucher
         strSql = strSql & " from SvcAccount "
         strSql = strSql & " inner join SvcHBill on SvcHBill.HBillID =SvcAccount.HBillID and SvcHBill.HBLCloseFlag =1"
         strSql = strSql & " and SvcAccount.FinCloseFlag =0 and SvcAccount.TotalFeeAmount<>0 and SvcHBill.HBillID >0"
-        strSql = strSql & " and SvcHBill.HBLCloseDate<='" & Format(dtMyCloseDate, "yyyy-MM-dd hh:mm:ss") & "'"
+        strSql = strSql & " and SvcHBill.HBLCloseDate<='" & Format(dtMyCloseDate, "yyyy-MM-dd HH:mm:ss") & "'"
         G_objService.DB_ExecUpdateSQL(strSql, False)
         Return True
 
@@ -344,7 +345,7 @@ Public Class FinVoucher
         strMySQL = strMySQL & " SvcAccount.ExchangeRate,SvcAccount.HBillID,SvcAccount.AccountType,SvcAccount.InnerFeeType  from SvcAccount "
         strMySQL = strMySQL & " inner join SvcHBill on SvcHBill.HBillID =SvcAccount.HBillID and SvcHBill.MBLCloseFlag =1"
         strMySQL = strMySQL & " and SvcAccount.FinCloseFlag =0 and SvcAccount.TotalFeeAmount<>0 and SvcHBill.HBillID >0 "
-        strMySQL = strMySQL & " and SvcHBill.MBLCloseDate<='" & Format(dtMyCloseDate, "yyyy-MM-dd hh:mm:ss") & "'"
+        strMySQL = strMySQL & " and SvcHBill.MBLCloseDate<='" & Format(dtMyCloseDate, "yyyy-MM-dd HH:mm:ss") & "'"
         Dim tblMy As DataTable = G_objService.DB_ExecSelectSQLTable(strMySQL, False)
 
         If tblMy IsNot Nothing Then
@@ -368,11 +369,11 @@ Public Class FinVoucher
         End If
 
         '更新SVCACCOunt表的关账信息
-        Dim strSql As String = "update SvcAccount set Zhangqi='" & Replace(strMyZhangQi, "'", "''") & "', FinCloseDate ='" & Format(dtMyCloseDate, "yyyy-MM-dd hh:mm:ss") & "' , FinCloseFlag =1 , FinClosePersonNo ='" & Replace(G_objService.LG_GetParaStr(101), "'", "''") & "'"
+        Dim strSql As String = "update SvcAccount set Zhangqi='" & Replace(strMyZhangQi, "'", "''") & "', FinCloseDate ='" & Format(dtMyCloseDate, "yyyy-MM-dd HH:mm:ss") & "' , FinCloseFlag =1 , FinClosePersonNo ='" & Replace(G_objService.LG_GetParaStr(101), "'", "''") & "'"
         strSql = strSql & " from SvcAccount "
         strSql = strSql & " inner join SvcHBill on SvcHBill.HBillID =SvcAccount.HBillID and SvcHBill.MBLCloseFlag =1"
         strSql = strSql & " and SvcAccount.FinCloseFlag =0 and SvcAccount.TotalFeeAmount<>0 and SvcHBill.HBillID >0"
-        strSql = strSql & " and SvcHBill.HBLCloseDate<='" & Format(dtMyCloseDate, "yyyy-MM-dd hh:mm:ss") & "'"
+        strSql = strSql & " and SvcHBill.MBLCloseDate<='" & Format(dtMyCloseDate, "yyyy-MM-dd HH:mm:ss") & "'"
         If G_objService.DB_ExecUpdateSQL(strSql, False) = False Then
             strErrorMsg = "费用更新关帐信息失败,请联系管理员 "
             G_objService.Sys_WriteDebug("费用更新关帐信息失败:账期" & strMyZhangQi, strSql)
@@ -381,7 +382,7 @@ Public Class FinVoucher
         Dim strSql1 As String = ""
         ' SystemSet 10800 receives the close date and 10801 the period. 10801 is the row the
         ' voucher status methods read. Both updates go in one batch.
-        strSql1 = "Update SystemSet set SetValue='" & Format(dtMyCloseDate, "yyyy-MM-dd hh:mm:ss") & "' where SetIndex=10800"
+        strSql1 = "Update SystemSet set SetValue='" & Format(dtMyCloseDate, "yyyy-MM-dd HH:mm:ss") & "' where SetIndex=10800"
         strSql1 = strSql1 & vbCrLf & "Update SystemSet set SetValue='" & Replace(strMyZhangQi, "'", "''") & "' where SetIndex=10801"
         If G_objService.DB_ExecUpdateSQL(strSql1, False) = False Then
             strErrorMsg = "费用更新关帐设置信息失败,请联系管理员 "
@@ -764,7 +765,7 @@ Public Class FinVoucher
         strsql &= "  and year(VoucherDate)='" & strYear & "' and MONTH(VoucherDate)='" & strMonth & "'  and FinFeeTypeNo=2140   and FinVoucherFee.VouObjectNo='" & Replace(VoucherObjNo, "'", "''") & "' group by FinFeeTypeNo,CurrencyType,VouObjectNo)b on a.closeFinitem =b.FinFeeTypeNo and  a.CloseObject =b.VouObjectNo  and  a.CloseCurrency =b.CurrencyType "
         ' Item 2140 is read in three passes: rows present in both months, then rows only in last
         ' month's close, then rows only in this month. Each currency is listed once.
-        Dim okstep As DataTable = G_objService.DB_ExecSelectSQLTable(strsql & " and b.FinFeeTypeNo is not null", False)
+        Dim okstep As DataTable = G_objService.DB_ExecSelectSQLTable(strsql & " where b.FinFeeTypeNo is not null", False)
         If okstep.Rows.Count > 0 Then
             For k As Integer = 0 To okstep.Rows.Count - 1
                 Dim dtlaststeprow As DataRow = dtlaststep.NewRow
@@ -786,7 +787,7 @@ Public Class FinVoucher
                 dtlaststep.Rows.Add(dtlaststeprow)
             Next
         End If
-        okstep = G_objService.DB_ExecSelectSQLTable(strsql & " and b.FinFeeTypeNo is  null", False)
+        okstep = G_objService.DB_ExecSelectSQLTable(strsql & " where b.FinFeeTypeNo is  null", False)
         If okstep.Rows.Count > 0 Then
             For k As Integer = 0 To okstep.Rows.Count - 1
                 Dim dtlaststeprow As DataRow = dtlaststep.NewRow
@@ -812,7 +813,7 @@ Public Class FinVoucher
         strsql &= " (select  VouObjectNo,FinFeeTypeNo,CreditDebitType,CurrencyType,SUM(VouDebitFee) borrow, SUM((case when CreditDebitType=0 then FeeAmount else 0 end)) lastborrow,SUM(VouCreditFee) loan ,"
         strsql &= "  SUM((case when CreditDebitType=1 then FeeAmount else 0 end)) lastloan  from FinVoucherFee,FinVoucher  where FinVoucher.VoucherID=FinVoucherFee.VoucherID and finvoucher.VOverFlag=1 "
         strsql &= "  and year(VoucherDate)='" & strYear & "' and MONTH(VoucherDate)='" & strMonth & "'  and FinFeeTypeNo=2140   and FinVoucherFee.VouObjectNo='" & Replace(VoucherObjNo, "'", "''") & "' group by FinFeeTypeNo,CreditDebitType,CurrencyType,VouObjectNo)b on a.closeFinitem =b.FinFeeTypeNo and  a.CloseObject =b.VouObjectNo  and  a.CloseCurrency =b.CurrencyType  and b.CreditDebitType =a.closefinitemdrtype"
-        okstep = G_objService.DB_ExecSelectSQLTable(strsql & " and a.closeFinitem is  null", False)
+        okstep = G_objService.DB_ExecSelectSQLTable(strsql & " where a.closeFinitem is  null", False)
         If okstep.Rows.Count > 0 Then
             For k As Integer = 0 To okstep.Rows.Count - 1
                 Dim dtlaststeprow As DataRow = dtlaststep.NewRow
@@ -837,7 +838,7 @@ Public Class FinVoucher
         strsql &= "  SUM((case when CreditDebitType=1 then FeeAmount else 0 end)) lastloan  from FinVoucherFee,FinVoucher  where FinVoucher.VoucherID=FinVoucherFee.VoucherID and finvoucher.VOverFlag=1 "
         strsql &= "  and year(VoucherDate)='" & strYear & "' and MONTH(VoucherDate)='" & strMonth & "'  and FinFeeTypeNo=1136   and FinVoucherFee.VouObjectNo='" & Replace(VoucherObjNo, "'", "''") & "' group by FinFeeTypeNo,CreditDebitType,CurrencyType,VouObjectNo)b on a.closeFinitem =b.FinFeeTypeNo and  a.CloseObject =b.VouObjectNo  and  a.CloseCurrency =b.CurrencyType  and b.CreditDebitType =a.closefinitemdrtype"
 
-        Dim okstep1 As DataTable = G_objService.DB_ExecSelectSQLTable(strsql & " and b.FinFeeTypeNo is not null", False)
+        Dim okstep1 As DataTable = G_objService.DB_ExecSelectSQLTable(strsql & " where b.FinFeeTypeNo is not null", False)
         If okstep1.Rows.Count > 0 Then
             For i1 As Integer = 0 To okstep1.Rows.Count - 1
                 Dim dtlaststeprow As DataRow = dtlaststep.NewRow
@@ -858,7 +859,7 @@ Public Class FinVoucher
                 dtlaststep.Rows.Add(dtlaststeprow)
             Next
         End If
-        okstep1 = G_objService.DB_ExecSelectSQLTable(strsql & " and b.FinFeeTypeNo is  null", False)
+        okstep1 = G_objService.DB_ExecSelectSQLTable(strsql & " where b.FinFeeTypeNo is  null", False)
         If okstep1.Rows.Count > 0 Then
             For i1 As Integer = 0 To okstep1.Rows.Count - 1
                 Dim dtlaststeprow As DataRow = dtlaststep.NewRow
@@ -882,7 +883,7 @@ Public Class FinVoucher
         strsql &= " (select  VouObjectNo,FinFeeTypeNo,CreditDebitType,CurrencyType,SUM(VouDebitFee) borrow, SUM((case when CreditDebitType=0 then FeeAmount else 0 end)) lastborrow,SUM(VouCreditFee) loan ,"
         strsql &= "  SUM((case when CreditDebitType=1 then FeeAmount else 0 end)) lastloan  from FinVoucherFee,FinVoucher  where FinVoucher.VoucherID=FinVoucherFee.VoucherID and finvoucher.VOverFlag=1 "
         strsql &= "  and year(VoucherDate)='" & strYear & "' and MONTH(VoucherDate)='" & strMonth & "'  and FinFeeTypeNo=1136   and FinVoucherFee.VouObjectNo='" & Replace(VoucherObjNo, "'", "''") & "' group by FinFeeTypeNo,CreditDebitType,CurrencyType,VouObjectNo)b on a.closeFinitem =b.FinFeeTypeNo and  a.CloseObject =b.VouObjectNo  and  a.CloseCurrency =b.CurrencyType  and b.CreditDebitType =a.closefinitemdrtype"
-        okstep1 = G_objService.DB_ExecSelectSQLTable(strsql & " and a.closeFinitem is  null", False)
+        okstep1 = G_objService.DB_ExecSelectSQLTable(strsql & " where a.closeFinitem is  null", False)
         If okstep1.Rows.Count > 0 Then
             For i1 As Integer = 0 To okstep1.Rows.Count - 1
                 Dim dtlaststeprow As DataRow = dtlaststep.NewRow

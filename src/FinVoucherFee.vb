@@ -5,7 +5,8 @@ Public Class FinVoucherFee
     Private strErrorMsg As String
     Public ReadOnly Property ErrorMessage() As String
         Get
-            Return strErrorMsg
+            ' A failure that the base class reports is in MyBase.ErrorMessage.
+            Return If(String.IsNullOrEmpty(strErrorMsg), MyBase.ErrorMessage, strErrorMsg)
         End Get
     End Property
 

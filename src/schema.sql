@@ -70,6 +70,8 @@ CREATE TABLE SvcAccount (
     PrintFlag int DEFAULT 0, PrintDate datetime, PrintPersonNo nvarchar(20) DEFAULT '', InvoiceCode nvarchar(50) DEFAULT '',
     OverFlag int DEFAULT 0, OverDate datetime, OverPersonNo nvarchar(20) DEFAULT '', OverFeeAmount float DEFAULT 0,
     FinOverFlag int DEFAULT 0, FinOverDate datetime, FinOverPersonNo nvarchar(20) DEFAULT '', FinCloseFlag int DEFAULT 0,
+    FinCloseDate datetime, FinClosePersonNo nvarchar(20) DEFAULT '', Zhangqi nvarchar(6) DEFAULT '',
+    VoucherID int DEFAULT -1,
     AccFeeCategoryType int DEFAULT 0, OldInvoID int DEFAULT -1, ProfitID int DEFAULT -1, ProInvoceID nvarchar(20) DEFAULT '',
     RedFlag int DEFAULT 0, RedDate datetime, RedPersonNo nvarchar(20) DEFAULT '',
     AccVoucherID int DEFAULT -1, InvoID int DEFAULT -1, InvPreID int DEFAULT -1, HBillID int DEFAULT -1, OrderBillID int DEFAULT -1,
@@ -118,10 +120,68 @@ CREATE TABLE SvcCheckNoteDetail (
     MakingDate datetime, MakingPersonNo nvarchar(20) DEFAULT ''
 );
 
--- Vouchers (the flags a fee's edit checks).
+-- Vouchers: headers, lines, accounts settled on them; month-close balances; system settings
+-- (10800 close date, 10801 closed period, 950 date for the @AT note); accounts of the ledger;
+-- accounting rates.
 CREATE TABLE FinVoucher (
     VoucherID INTEGER PRIMARY KEY,
-    VOverFlag int DEFAULT 0, VConfirmFlag int DEFAULT 0
+    VoucherCode nvarchar(100) DEFAULT '', VoucherType int DEFAULT 0, VoucherFinType int DEFAULT 0,
+    VoucherDate datetime, DepartmentNo nvarchar(100) DEFAULT '', SectionNo nvarchar(100) DEFAULT '',
+    VoucherNote nvarchar(100) DEFAULT '', VoucherObjNo nvarchar(100) DEFAULT '',
+    VoucherBankNo nvarchar(100) DEFAULT '', VCdtDbtType int DEFAULT 0,
+    VInitFeeAmount float DEFAULT 0, VInitCurrType int DEFAULT 0, USDExchangRate float DEFAULT 0,
+    VBankFeeAmount float DEFAULT 0, VBankFeeCurrType int DEFAULT 0, PrePayAmount float DEFAULT 0,
+    VPayMakeAmount float DEFAULT 0, VPayMakeCreditAmount float DEFAULT 0,
+    VOverFeeAmount float DEFAULT 0, VOverFlag int DEFAULT 0, VOverDate datetime,
+    VOverPersonNo nvarchar(100) DEFAULT '', VConfirmFlag int DEFAULT 0, VConfirmDate datetime,
+    VConfirmPersonNo nvarchar(100) DEFAULT '', TransFlag int DEFAULT 0, TransDate datetime,
+    TransPersonNo nvarchar(100) DEFAULT '', MakingDate datetime,
+    MakingPersonNo nvarchar(100) DEFAULT ''
+);
+CREATE TABLE FinVoucherFee (
+    VoucherFeeID INTEGER PRIMARY KEY,
+    VoucherID int DEFAULT -1, FinFeeTypeNo nvarchar(100) DEFAULT '',
+    FeeTypeName nvarchar(100) DEFAULT '', FeeNote nvarchar(100) DEFAULT '',
+    FeeAmount float DEFAULT 0, VouFeeAmount float DEFAULT 0, CurrencyType int DEFAULT 0,
+    VouExchRate float DEFAULT 0, CreditDebitType int DEFAULT 0, VouDebitFee float DEFAULT 0,
+    VouCreditFee float DEFAULT 0, VouFromType int DEFAULT 0,
+    VouDepartmentNo nvarchar(100) DEFAULT '', VouSessionNo nvarchar(100) DEFAULT '',
+    VouUserNo nvarchar(100) DEFAULT '', VouCostCenterNo nvarchar(100) DEFAULT '',
+    VouObjectNo nvarchar(100) DEFAULT '', FinItemProjectType int DEFAULT 0, MakingDate datetime,
+    MakingPersonNo nvarchar(100) DEFAULT '', LatestDate datetime,
+    LatestPersonNo nvarchar(100) DEFAULT ''
+);
+CREATE TABLE SysAccOverLog (
+    AccOverLogID INTEGER PRIMARY KEY,
+    AccountID int DEFAULT -1, VoucherID int DEFAULT -1, AccOverType int DEFAULT 0,
+    OPOverDate datetime, OverFee float DEFAULT 0, OverCurrType int DEFAULT 0,
+    OverPayType int DEFAULT 0, PayAmount float DEFAULT 0, PayCurrencyType int DEFAULT 0,
+    MakingDate datetime, MakingPersonNo nvarchar(100) DEFAULT ''
+);
+CREATE TABLE FinMonthlyCloseDetail (
+    MonthlyCloseDetailID INTEGER PRIMARY KEY,
+    CloseYear nvarchar(100) DEFAULT '', CloseMonth nvarchar(100) DEFAULT '',
+    CloseFinItem nvarchar(100) DEFAULT '', CloseFinItemName nvarchar(100) DEFAULT '',
+    CloseFinItemDRType int DEFAULT 0, CloseCurrency int DEFAULT 0, CloseInitOrgAmt float DEFAULT 0,
+    CloseInitRate float DEFAULT 0, CloseInitAmt float DEFAULT 0, CloseDRGenOrgAmt float DEFAULT 0,
+    CloseDRGenAmt float DEFAULT 0, CloseCRGenOrgAmt float DEFAULT 0, CloseCRGenAmt float DEFAULT 0,
+    CloseFinOrgAmt float DEFAULT 0, CloseFinRate float DEFAULT 0, CloseFinAmt float DEFAULT 0,
+    CloseDepartment nvarchar(100) DEFAULT '', CloseSession nvarchar(100) DEFAULT '',
+    CloseUser nvarchar(100) DEFAULT '', CloseCostCenter nvarchar(100) DEFAULT '',
+    CloseObject nvarchar(100) DEFAULT '', FinItemProjectType int DEFAULT 0
+);
+CREATE TABLE SystemSet (
+    SetIndex int PRIMARY KEY, SetValue nvarchar(100) DEFAULT ''
+);
+CREATE TABLE MTFinItem (
+    FinItemNo nvarchar(20) PRIMARY KEY, FinItemNameC nvarchar(100) DEFAULT '', validflag int DEFAULT 1,
+    FinItemCDType int DEFAULT 0, FinItemType int DEFAULT 0, Finitemexchangeflag int DEFAULT 0,
+    FinItemDepartmentFlag int DEFAULT 0, FinItemSessionFlag int DEFAULT 0, FinItemUserFlag int DEFAULT 0,
+    FinItemCostCenterFlag int DEFAULT 0, FinItemObjectFlag int DEFAULT 0, FinItemProjectFlag int DEFAULT 0
+);
+CREATE TABLE MTAccountingRate (
+    AccountingRateID INTEGER PRIMARY KEY,
+    StandardCurrency int DEFAULT 0, AccountingCurrency int DEFAULT 0, AccountingRate float DEFAULT 0, AccountingRateDate datetime
 );
 
 -- Employees, their user groups, business partners and their contacts.
@@ -207,7 +267,7 @@ CREATE TABLE SvcHBill (
     StatusHBillType int DEFAULT 0, AirSeaType int DEFAULT 0, ImExType int DEFAULT 0,
     MBLCloseFlag int DEFAULT 0, DeleteFlag int DEFAULT 0, MakingDate datetime,
     FinancialOKflag int DEFAULT 0, FinancialOKDate datetime, FinancialOKPerSonNo nvarchar(20) DEFAULT '',
-    MasterCode nvarchar(50) DEFAULT '', BLCode nvarchar(50) DEFAULT '', HBLSalesNo nvarchar(50) DEFAULT '', OrderPortID int DEFAULT -1
+    HBLCloseFlag int DEFAULT 0, HBLCloseDate datetime, MBLCloseDate datetime, MasterCode nvarchar(50) DEFAULT '', BLCode nvarchar(50) DEFAULT '', HBLSalesNo nvarchar(50) DEFAULT '', OrderPortID int DEFAULT -1
 );
 CREATE TABLE SvcOrderBill (
     OrderBillID INTEGER PRIMARY KEY,

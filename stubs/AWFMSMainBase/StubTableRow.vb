@@ -153,6 +153,24 @@ Namespace AWFMSMainBase
             End Try
         End Function
 
+        ''' <summary>
+        ''' The INSERT of the current values as SQL text, key left out, for the callers that batch
+        ''' several rows into one statement list: text quoted, dates yyyy-MM-dd HH:mm:ss, numbers invariant.
+        ''' </summary>
+        Public Function GetInsertSQL() As String
+            Dim cols As List(Of PropertyInfo) = Columns().Where(Function(p) p.Name <> strKey).ToList()
+            Return "insert into " & strTable & " (" & String.Join(",", cols.Select(Function(p) p.Name)) & ") values (" &
+                String.Join(",", cols.Select(Function(p) SqlLiteral(p.GetValue(Me)))) & ")"
+        End Function
+
+        Private Shared Function SqlLiteral(v As Object) As String
+            If v Is Nothing Then Return "null"
+            If TypeOf v Is String Then Return "'" & CStr(v).Replace("'", "''") & "'"
+            If TypeOf v Is Date Then Return "'" & CDate(v).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) & "'"
+            If TypeOf v Is Boolean Then Return If(CBool(v), "1", "0")
+            Return Convert.ToString(v, CultureInfo.InvariantCulture)
+        End Function
+
         Public Overridable Function Delete(Optional lKey As Integer = -1) As Boolean
             If lKey < 0 Then lKey = KeyValue()
             If lKey < 0 Then

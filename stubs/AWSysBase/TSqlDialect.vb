@@ -50,6 +50,9 @@ Namespace AWSysBase
             ' len(x) -> length(x)
             s = Regex.Replace(s, "\blen\s*\(", "length(", RX)
             s = ConvertCalls(s)
+            s = DatePartCalls(s)
+            ' getdate() -> the local time now
+            s = Regex.Replace(s, "\bgetdate\s*\(\s*\)", "datetime('now','localtime')", RX)
             s = TopToLimit(s)
             s = UpdateFrom(s)
             Return s
@@ -57,7 +60,7 @@ Namespace AWSysBase
 
         ''' <summary>
         ''' update T set ... from A, B, T where ...: SQLite's UPDATE ... FROM names the target only
-        ''' after UPDATE, so T leaves the FROM list. from A inner join T on C [where W] (or T join A)
+        ''' after UPDATE, so T leaves the FROM list (and a FROM of T alone goes). from A inner join T on C [where W] (or T join A)
         ''' becomes from A where (C) [and (W)]; a SET column qualified with T loses the qualifier.
         ''' </summary>
         Private Function UpdateFrom(s As String) As String
@@ -76,9 +79,9 @@ Namespace AWSysBase
                 Return strHead & "from " & strOther & " where (" & j.Groups(3).Value & ")" & If(lWhere < 0, "", " and (" & s.Substring(lWhere + 5) & ")")
             End If
             Dim tables As List(Of String) = strFrom.Split(","c).Select(Function(x) x.Trim()).ToList()
-            If tables.Count < 2 OrElse Not tables.Any(Function(x) String.Equals(x, strTarget, StringComparison.OrdinalIgnoreCase)) Then Return s
+            If Not tables.Any(Function(x) String.Equals(x, strTarget, StringComparison.OrdinalIgnoreCase)) Then Return s
             tables.RemoveAll(Function(x) String.Equals(x, strTarget, StringComparison.OrdinalIgnoreCase))
-            Return strHead & "from " & String.Join(",", tables) & " " & s.Substring(lEnd)
+            Return strHead & If(tables.Count = 0, "", "from " & String.Join(",", tables)) & " " & s.Substring(lEnd)
         End Function
 
         ''' <summary>
@@ -88,24 +91,18 @@ Namespace AWSysBase
         Private Function ConvertCalls(s As String) As String
             Dim m As Match = Regex.Match(s, "\bconvert\s*\(", RX)
             While m.Success
-                Dim lArgs As Integer = m.Index + m.Length
-                Dim lEnd As Integer = QueryEnd(s, lArgs)
+                Dim lEnd As Integer
+                Dim args As List(Of String) = CallArgs(s, m.Index + m.Length, lEnd)
                 If lEnd >= s.Length Then Exit While
-                Dim args As New List(Of String)
-                Dim lStart As Integer = lArgs
-                For Each p As KeyValuePair(Of Integer, Integer) In Unquoted(s, lArgs)
-                    If p.Key >= lEnd Then Exit For
-                    If p.Value = 0 AndAlso s(p.Key) = ","c Then
-                        args.Add(s.Substring(lStart, p.Key - lStart))
-                        lStart = p.Key + 1
-                    End If
-                Next
-                args.Add(s.Substring(lStart, lEnd - lStart))
                 Dim t As Match = Regex.Match(args(0).Trim(), "^(\w+)\s*(\(\s*(\d+)\s*(,\s*(\d+)\s*)?\))?$", RX)
                 Dim strExpr As String = args(1)
                 Dim strType As String = t.Groups(1).Value.ToLowerInvariant()
                 Dim strNew As String
-                If strType.EndsWith("char") Then
+                If strType.EndsWith("char") AndAlso args.Count > 2 AndAlso Not t.Groups(3).Success Then
+                    ' a date style without a length: 23 yyyy-mm-dd, 120 yyyy-mm-dd hh:mi:ss, 112 yyyymmdd
+                    Dim strStyle As String = args(2).Trim()
+                    strNew = If(strStyle = "112", "replace(substr(" & strExpr & ",1,10),'-','')", "substr(" & strExpr & ",1," & If(strStyle = "120", "19", "10") & ")")
+                ElseIf strType.EndsWith("char") Then
                     strNew = If(t.Groups(3).Success, "substr(cast(" & strExpr & " as text),1," & t.Groups(3).Value & ")", "cast(" & strExpr & " as text)")
                 ElseIf strType = "decimal" OrElse strType = "numeric" Then
                     strNew = "round(cast(" & strExpr & " as real)," & If(t.Groups(5).Success, t.Groups(5).Value, "0") & ")"
@@ -116,6 +113,36 @@ Namespace AWSysBase
                 End If
                 s = s.Substring(0, m.Index) & strNew & s.Substring(lEnd + 1)
                 m = Regex.Match(s, "\bconvert\s*\(", RX)
+            End While
+            Return s
+        End Function
+
+        ''' <summary>The arguments of the call whose bracket opens before lArgs, and where it closes.</summary>
+        Private Function CallArgs(s As String, lArgs As Integer, ByRef lEnd As Integer) As List(Of String)
+            lEnd = QueryEnd(s, lArgs)
+            Dim args As New List(Of String)
+            Dim lStart As Integer = lArgs
+            For Each p As KeyValuePair(Of Integer, Integer) In Unquoted(s, lArgs)
+                If p.Key >= lEnd Then Exit For
+                If p.Value = 0 AndAlso s(p.Key) = ","c Then
+                    args.Add(s.Substring(lStart, p.Key - lStart))
+                    lStart = p.Key + 1
+                End If
+            Next
+            args.Add(s.Substring(lStart, lEnd - lStart))
+            Return args
+        End Function
+
+        ''' <summary>year(x), month(x), day(x) -> the part as an integer (strftime).</summary>
+        Private Function DatePartCalls(s As String) As String
+            Dim m As Match = Regex.Match(s, "\b(year|month|day)\s*\(", RX)
+            While m.Success
+                Dim lEnd As Integer
+                Dim args As List(Of String) = CallArgs(s, m.Index + m.Length, lEnd)
+                If lEnd >= s.Length Then Exit While
+                Dim strFormat As String = If(m.Groups(1).Value.ToLowerInvariant() = "year", "%Y", If(m.Groups(1).Value.ToLowerInvariant() = "month", "%m", "%d"))
+                s = s.Substring(0, m.Index) & "cast(strftime('" & strFormat & "'," & args(0) & ") as integer)" & s.Substring(lEnd + 1)
+                m = Regex.Match(s, "\b(year|month|day)\s*\(", RX)
             End While
             Return s
         End Function
