@@ -145,7 +145,7 @@ Module FinHost
             ElseIf values(k) IsNot Nothing AndAlso Not values(k).GetType().IsValueType AndAlso Not TypeOf values(k) Is String AndAlso
                    Not TypeOf values(k) Is IEnumerable AndAlso Not TypeOf values(k) Is SysServer Then
                 ' An object handed in (@CLASS...), as the call left it.
-                Console.WriteLine("arg " & pars(k).Name & ": " & ToJson(SimpleProperties(values(k))))
+                Console.WriteLine("arg " & pars(k).Name & ": " & ToJson(If(TypeOf values(k) Is DataTable, values(k), SimpleProperties(values(k)))))
             End If
         Next
         Return 0
@@ -205,7 +205,8 @@ Module FinHost
             ElseIf pars(j).IsOptional Then
                 values(j) = pars(j).DefaultValue
             ElseIf pars(j).ParameterType.IsByRef Then
-                values(j) = If(pt.IsValueType, Activator.CreateInstance(pt), Nothing)
+                ' An omitted ByRef argument starts as the type's default, or a new object (an empty DataTable).
+                values(j) = If(pt.IsValueType OrElse (pt.IsClass AndAlso pt IsNot GetType(Object) AndAlso pt.GetConstructor(Type.EmptyTypes) IsNot Nothing), Activator.CreateInstance(pt), Nothing)
             Else
                 Return Nothing
             End If
@@ -244,6 +245,8 @@ Module FinHost
         If strArg.StartsWith("@") AndAlso Not t Is GetType(String) Then
             Dim parts As String() = strArg.Substring(1).Split(":"c)
             Dim ot As Type = FindType(parts(0))
+            ' @DataTable (or another framework class named as the parameter's type): a new one.
+            If ot Is Nothing AndAlso parts.Length = 1 AndAlso String.Equals(t.Name, parts(0), StringComparison.OrdinalIgnoreCase) AndAlso t.GetConstructor(Type.EmptyTypes) IsNot Nothing Then Return Activator.CreateInstance(t)
             If ot Is Nothing OrElse Not t.IsAssignableFrom(ot) Then Throw New ArgumentException(strArg)
             Dim obj As Object = CreateObject(ot)
             If parts.Length > 1 Then ot.InvokeMember("LoadFromDB", BindingFlags.InvokeMethod, Nothing, obj, {CInt(parts(1))})

@@ -46,7 +46,7 @@ Partial Public Class FinBalanceStatement
     ''' [Coder（作成）]2015/10/27<para></para>
     ''' [Reviewer（レビューア）]<para></para>
     ''' </remarks>
-    Private Function GET_MTObject(ByVal ParamArray arrObjectNo() As String) As DataTable
+    Friend Function GET_MTObject(ByVal ParamArray arrObjectNo() As String) As DataTable
         Dim dtReturn As DataTable = Nothing
         Dim strSQL As String
 
@@ -94,7 +94,7 @@ Partial Public Class FinBalanceStatement
     ''' [Coder（作成）]2015/10/27<para></para>
     ''' [Reviewer（レビューア）]<para></para>
     ''' </remarks>
-    Private Function GET_Const(ByVal lConverIdx As Integer) As DataTable
+    Friend Function GET_Const(ByVal lConverIdx As Integer) As DataTable
         Dim dtReturn As DataTable = Nothing
         Dim strSQL As String
 
@@ -124,7 +124,7 @@ Partial Public Class FinBalanceStatement
     ''' [Coder（作成）]2015/10/27<para></para>
     ''' [Reviewer（レビューア）]<para></para>
     ''' </remarks>
-    Private Function GET_MTEmployee(ByVal ParamArray arrEmployee() As String) As DataTable
+    Friend Function GET_MTEmployee(ByVal ParamArray arrEmployee() As String) As DataTable
         Dim dtReturn As DataTable = Nothing
         Dim strSQL As String
 
@@ -169,7 +169,7 @@ Partial Public Class FinBalanceStatement
     ''' [Coder（作成）]2015/10/27<para></para>
     ''' [Reviewer（レビューア）]<para></para>
     ''' </remarks>
-    Private Function GET_MTDepartment(ByVal ParamArray arrDepartmentNo() As String) As DataTable
+    Friend Function GET_MTDepartment(ByVal ParamArray arrDepartmentNo() As String) As DataTable
         Dim dtReturn As DataTable = Nothing
         Dim strSQL As String
 
@@ -212,7 +212,7 @@ Partial Public Class FinBalanceStatement
     ''' [Coder（作成）]2015/10/27<para></para>
     ''' [Reviewer（レビューア）]<para></para>
     ''' </remarks>
-    Private Function GET_MTSection(ByVal ParamArray arrSectionNo() As String) As DataTable
+    Friend Function GET_MTSection(ByVal ParamArray arrSectionNo() As String) As DataTable
         Dim dtReturn As DataTable = Nothing
         Dim strSQL As String
 
@@ -255,7 +255,7 @@ Partial Public Class FinBalanceStatement
     ''' [Coder（作成）]2015/10/27<para></para>
     ''' [Reviewer（レビューア）]<para></para>
     ''' </remarks>
-    Private Function GET_MTProfitCenter(ByVal ParamArray arrProfitCenterNo() As String) As DataTable
+    Friend Function GET_MTProfitCenter(ByVal ParamArray arrProfitCenterNo() As String) As DataTable
         Dim dtReturn As DataTable = Nothing
         Dim strSQL As String
 
@@ -298,7 +298,7 @@ Partial Public Class FinBalanceStatement
     ''' [Coder（作成）]2015/10/27<para></para>
     ''' [Reviewer（レビューア）]<para></para>
     ''' </remarks>
-    Private Function GET_MTFinItem(ByVal ParamArray arrFinItemNo() As String) As DataTable
+    Friend Function GET_MTFinItem(ByVal ParamArray arrFinItemNo() As String) As DataTable
         Dim dtReturn As DataTable = Nothing
         Dim strSQL As String
 

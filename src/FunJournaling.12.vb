@@ -312,10 +312,9 @@ Partial Public Class FunJournaling
                          VouDebitFee_Last = Sum(row.Field(Of Decimal)("VouDebitFee_Last")),
                          VouCreditFee_Last = Sum(row.Field(Of Decimal)("VouCreditFee_Last"))
 
-                ' This Total row goes straight into dtNew, while every other row built by this
-                ' method goes into dtTempReportData.
-                drTotal = dtNew.NewRow() '实例一行，但是不在DataTable中
-                dtNew.Rows.Add(drTotal) '  写入一行
+                ' The Total row goes after the detail and subtotal rows in dtTempReportData.
+                drTotal = dtTempReportData.NewRow() '实例一行，但是不在DataTable中
+                dtTempReportData.Rows.Add(drTotal) '  写入一行
                 drTotal("FinItemNo") = "Total:"
                 drTotal("FinItemType") = -1
                 drTotal("FinItemCDType") = -1
@@ -343,16 +342,15 @@ Partial Public Class FunJournaling
                 drTotal("VouObjectNo") = ""
                 drTotal("FinItemProjectType") = -1
             Catch ex As Exception
-                ' The Total row is already in dtNew when an assignment after it fails, but this
-                ' path still returns dtNew directly, without the call that follows part three.
+                ' A failure here returns dtNew as it stands, without the call that follows part
+                ' three.
                 Me.G_objService.Sys_WriteDebug("生成含辅助末及科目余额表异常", ex.Message)
                 Return dtNew
             End Try
         End If
 
-        ' At this point dtNew holds at most the Total row. Detail and subtotal rows exist only in
-        ' dtTempReportData, and this method never copies them into dtNew itself; they are passed
-        ' to the call below. AcceptChanges marks the Total row Unchanged before that call.
+        ' Detail, subtotal and Total rows exist only in dtTempReportData; the call below copies
+        ' them, with their names, into dtNew.
         dtNew.AcceptChanges()
         '1.匹配项目类型
         _GETReport_MatchMT(dtNew, dtTempReportData)

@@ -45,15 +45,16 @@ Partial Public Class FunJournaling
         End Select
         If iMaxResultLen > 0 Then
             Try
-                ' All rows in a group share one FinItemNo, so MaxLen is just that code's length.
+                ' Rows group by their code cut to the level's length; MaxLen is the longest code.
                 Dim Query_1 = From row In dataSource
-                    Group By FinItemNo = row.Field(Of String)("FinItemNo"),
+                    Group By FinItemNo = Left(row.Field(Of String)("FinItemNo"), iMaxResultLen),
                         CurrencyType = row.Field(Of Integer)("CurrencyType")
                     Into Group, MaxLen = Max(row.Field(Of String)("FinItemNo").Length)
 
-                ' Example: a code of length 8 entered at level 1 is written at level 1 (8 > 4),
-                ' again at level 2 (8 > 6), and finally at level 3 (8 is not > 8). The recursion
-                ' ends by level 5 at the latest, since that level maps to 0.
+                ' Example: a code of length 8 entered at level 1 is summed under its 4-character
+                ' parent at level 1 (8 > 4), under its 6-character parent at level 2 (8 > 6), and
+                ' written in full at level 3 (8 is not > 8). The recursion ends by level 5 at the
+                ' latest, since that level maps to 0.
                 For Each r In Query_1
                     If r.MaxLen > iMaxResultLen Then '如果是大于等于三级(含三级)的，则第三极分类取明细，小于三级部分的，直接实施汇总
                         If Not _GETRePort_FullDetailLine_ForeignCurrency(ResultData, r.Group.ToArray, bIsVouCostCenterNo, bIsVouObjectNo, bIsVouDepartmentNo, bIsVouSessionNo, bIsVouUserNo, bIsFinItemProjectType, strFinItemPrefix, False, r.FinItemNo) Then
@@ -87,8 +88,9 @@ Partial Public Class FunJournaling
     End Function
 
     ''' <summary>
-    ''' Adds one ResultData row per distinct account, currency, type and dimension combination. Null
-    ''' string dimensions group together as Nothing.
+    ''' Adds one ResultData row per distinct account, currency, type and dimension combination (the
+    ''' dimensions asked). A summary (bIsSubLeve False) puts the rows under strFinItemNo with blank
+    ''' dimensions. Null string dimensions group together as Nothing.
     ''' </summary>
     Private Function _GETRePort_FullDetailLine_ForeignCurrency(ByVal ResultData As DataTable,
                                             ByVal dataSource As DataRow(),
@@ -111,16 +113,16 @@ Partial Public Class FunJournaling
             ' Decimal and Integer columns must not hold DBNull, or Field throws and the method
             ' returns False.
             Dim Query_1 = From row In dataSource
-                Group By FinItemNo = row.Field(Of String)("FinItemNo"),
+                Group By FinItemNo = If(bIsSubLeve, row.Field(Of String)("FinItemNo"), strFinItemNo),
                     CurrencyType = row.Field(Of Integer)("CurrencyType"),
                     FinItemType = row.Field(Of Integer)("FinItemType"),
                     FinItemCDType = row.Field(Of Integer)("FinItemCDType"),
-                    VouCostCenterNo = row.Field(Of String)("VouCostCenterNo"),
-                    VouObjectNo = row.Field(Of String)("VouObjectNo"),
-                    VouDepartmentNo = row.Field(Of String)("VouDepartmentNo"),
-                    VouSessionNo = row.Field(Of String)("VouSessionNo"),
-                    VouUserNo = row.Field(Of String)("VouUserNo"),
-                    FinItemProjectType = row.Field(Of Integer)("FinItemProjectType")
+                    VouCostCenterNo = If(bIsSubLeve AndAlso bIsVouCostCenterNo, row.Field(Of String)("VouCostCenterNo"), ""),
+                    VouObjectNo = If(bIsSubLeve AndAlso bIsVouObjectNo, row.Field(Of String)("VouObjectNo"), ""),
+                    VouDepartmentNo = If(bIsSubLeve AndAlso bIsVouDepartmentNo, row.Field(Of String)("VouDepartmentNo"), ""),
+                    VouSessionNo = If(bIsSubLeve AndAlso bIsVouSessionNo, row.Field(Of String)("VouSessionNo"), ""),
+                    VouUserNo = If(bIsSubLeve AndAlso bIsVouUserNo, row.Field(Of String)("VouUserNo"), ""),
+                    FinItemProjectType = If(bIsFinItemProjectType, row.Field(Of Integer)("FinItemProjectType"), 0)
                     Into Group,
                         FeeAmount_Debit_Before = Sum(row.Field(Of Decimal)("FeeAmount_Debit_Before")),
                         FeeAmount_Credit_Before = Sum(row.Field(Of Decimal)("FeeAmount_Credit_Before")),

@@ -165,8 +165,7 @@ Partial Public Class FunJournaling
             End Try
         End If
 
-        ' The Total row goes straight into dtReport_BMS_List, not the detail table. It is
-        ' therefore already in the list before _GETReport_MatchMT runs.
+        ' The Total row goes after the detail and subtotal rows in the detail table.
         If bIsTotal = True Then
             Try
                 With Aggregate DatarowTemp As DataRow In dtReport_BMS_DataBasic.Rows()
@@ -176,8 +175,8 @@ Partial Public Class FunJournaling
                         VouCreditFee_Current = Sum(DatarowTemp.Field(Of Decimal)("VouCreditFee_Current")),
                         VouDebitFee_Last = Sum(DatarowTemp.Field(Of Decimal)("VouDebitFee_Last")),
                         VouCreditFee_Last = Sum(DatarowTemp.Field(Of Decimal)("VouCreditFee_Last"))
-                    Dim RowTotal = dtReport_BMS_List.NewRow
-                    dtReport_BMS_List.Rows.Add(RowTotal)
+                    Dim RowTotal = dtReport_BMS_DataBasic_detail.NewRow
+                    dtReport_BMS_DataBasic_detail.Rows.Add(RowTotal)
                     RowTotal("FinItemNo") = "Total:"
                     RowTotal("FinItemType") = -1
                     RowTotal("FinItemCDType") = -1
@@ -208,8 +207,8 @@ Partial Public Class FunJournaling
                 Return dtReport_BMS_List
             End Try
         End If
-        ' This runs before _GETReport_MatchMT. Only rows already in the list at this point, which
-        ' is at most the Total row, are marked unchanged.
+        ' This runs before _GETReport_MatchMT, which copies the detail, subtotal and Total rows
+        ' into the list.
         dtReport_BMS_List.AcceptChanges()
         _GETReport_MatchMT(dtReport_BMS_List, dtReport_BMS_DataBasic_detail)
         Return dtReport_BMS_List

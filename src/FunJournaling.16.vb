@@ -34,10 +34,10 @@ Partial Public Class FunJournaling
         End Select
         If intSubjectLeveLen > 0 Then
             Try
-                ' Each group holds rows of a single FinItemNo, so MaxLen is that code's
-                ' length.
+                ' Rows group by their code cut to the level's length; MaxLen is the longest
+                ' code.
                 Dim query_1 = From row In dataSource _
-                              Group By FinItemNo = row.Field(Of String)("FinItemNo") _
+                              Group By FinItemNo = Left(row.Field(Of String)("FinItemNo"), intSubjectLeveLen) _
                               Into MaxLen = Max(row.Field(Of String)("FinItemNo").Length), _
                                    Group
 

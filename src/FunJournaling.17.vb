@@ -41,7 +41,7 @@ Partial Public Class FunJournaling
         strsqls = strsqls & " sum(case when FinFeeTypeNo like '%5401%' then VouDebitFee-VouCreditFee else 0 end)zhuni,sum(case when FinFeeTypeNo like '%5402%' then VouDebitFee-VouCreditFee else 0 end ) cost from FinVoucherFee ,FinVoucher ,MTProfitCenter where VouCostCenterNo=MTProfitCenter.ProfitCenterNo and   FinVoucherFee.VoucherID =FinVoucher.VoucherID  "
         strsqls = strsqls & "   and VouCostCenterNo <> '' " & nextyear1 & "   group by VouCostCenterNo)b on a.v1=b.v2  where v1<>'' order by a.v1"
         Dim dtin As DataTable = G_objService.DB_ExecSelectSQLTable(strsqls, False)
-        If dtin.Rows.Count < 0 Then
+        If dtin.Rows.Count = 0 Then
             Eorr = "无数据源，请重新输入数据检索条件"
             Return False
         End If

@@ -47,7 +47,7 @@ Partial Public Class FunJournaling
 
 
         Dim resultdtone As DataTable = G_objService.DB_ExecSelectSQLTable(SelectSql, False)
-        If resultdtone.Rows.Count < 0 Then
+        If resultdtone.Rows.Count = 0 Then
             Eorr = "无数据源，请重新输入数据检索条件"
             Return False
         End If

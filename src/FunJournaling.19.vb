@@ -183,7 +183,7 @@ Partial Public Class FunJournaling
                 dt1.Rows(i)("totalmarginMoney") = Format((Val(dt1.Rows(i)("totalmarginMoney"))) / 10000, "0.00")
 
             End If
-            Dim quo = From r In dtinformations Where r("v2").ToString() = dt1.Rows(i)("Session").ToString() And r("d1").ToString() = dt1.Rows(i)("Year").ToString() And r("d2").ToString() = dt1.Rows(i)("Month").ToString() Select r
+            Dim quo = From r In dtinformations Where r("v2").ToString() = dt1.Rows(i)("Session").ToString() And Val(r("d1").ToString()) = Val(dt1.Rows(i)("Year").ToString()) - 1 And r("d2").ToString() = dt1.Rows(i)("Month").ToString() Select r
             If quo.ToList.Count > 0 Then
                 If dt1.Rows(i)("Session").ToString() = "044" Then
                     dt1.Rows(i)("onsalesmoney") = Val(quo.First()("zhushounew").ToString()) - Val(quo.First()("costnew").ToString())
@@ -193,7 +193,7 @@ Partial Public Class FunJournaling
                     dt1.Rows(i)("onmarginmoney") = Val(quo.First()("zhushounew").ToString()) + Val(quo.First()("incomenew").ToString()) - Val(quo.First()("costnew").ToString()) - Val(quo.First()("zhuninew").ToString())
                 End If
             End If
-            Dim que = From r In dtfees Where r("Costcenter1").ToString() = dt1.Rows(i)("Session").ToString() And r("d1").ToString() = dt1.Rows(i)("Year").ToString() And r("d2").ToString() = dt1.Rows(i)("Month").ToString() Select r
+            Dim que = From r In dtfees Where r("Costcenter1").ToString() = dt1.Rows(i)("Session").ToString() And Val(r("d1").ToString()) = Val(dt1.Rows(i)("Year").ToString()) - 1 And r("d2").ToString() = dt1.Rows(i)("Month").ToString() Select r
             If que.ToList.Count > 0 Then
                 dt1.Rows(i)("onsalesmoney") = Format(((Val(dt1.Rows(i)("onsalesmoney")) + Val(que.First()("m1").ToString())) / 10000), "0.00")
                 dt1.Rows(i)("onmarginmoney") = Format(((Val(dt1.Rows(i)("onmarginmoney")) + Val(que.First()("m1").ToString())) / 10000), "0.00")

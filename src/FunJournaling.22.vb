@@ -37,20 +37,20 @@ Partial Public Class FunJournaling
 
 
     End Class
-    Friend NotInheritable Class da
-        Public aip As String
+    Friend NotInheritable Class QueryAccountBalance
+        Public OtherSubjects As String
         ''' <summary>
         ''' Copies only the text built so far, so the next instance keeps appending to it.
         ''' </summary>
-        Public Sub New(arg0 As da)
-            If arg0 IsNot Nothing Then aip = arg0.aip
+        Public Sub New(Optional arg0 As QueryAccountBalance = Nothing)
+            If arg0 IsNot Nothing Then OtherSubjects = arg0.OtherSubjects
         End Sub
         ''' <summary>
-        ''' Appends with no separator. With aip "F01(Fee)", code "F02" and name "Tax", aip becomes
-        ''' "F01(Fee)F02(Tax)".
+        ''' Appends with no separator. With OtherSubjects "F01(Fee)", code "F02" and name "Tax", it
+        ''' becomes "F01(Fee)F02(Tax)".
         ''' </summary>
-        Friend Sub aiq(orow As DataRow)
-            aip = aip & orow("FinFeeTypeN").ToString & "(" & orow("FeeTypeNam").ToString & ")"
+        Friend Sub getOtherSubjects(orow As DataRow)
+            OtherSubjects = OtherSubjects & orow("FinFeeTypeN").ToString & "(" & orow("FeeTypeNam").ToString & ")"
         End Sub
     End Class
     Friend NotInheritable Class db

@@ -57,7 +57,7 @@ Partial Public Class FunJournaling : Inherits SvcHBill
             strSQLvou = " select finvoucherFee.FinFeeTypeNo FinFeeTypeN,MTFinItem.FinItemNameC  FeeTypeNam from finvoucherFee,MTFinItem,FinVoucher where finvoucher.voucherid =finvoucherfee.voucherID and  MTFinItem.FinItemNo=FinVoucherFee.FinFeeTypeNo  and finvoucher.voucherID='" & g_objService.SB_MyVal(dtenq.Rows(i)("VoucherID").ToString) & "'"
             Dim tablesvou As DataTable
             tablesvou = g_objService.DB_ExecSelectSQLTable(strSQLvou, False)
-            Dim Queryvou = From q In tablesvou.AsEnumerable Where q.Field(Of String)("FinFeeTypeN") = dtenq.Rows(i)("FinFeeTypeNo").ToString
+            Dim Queryvou = From q In tablesvou.AsEnumerable Where q.Field(Of String)("FinFeeTypeN") <> dtenq.Rows(i)("FinFeeTypeNo").ToString
 
             Dim tip = ""
 

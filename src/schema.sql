@@ -71,7 +71,7 @@ CREATE TABLE SvcAccount (
     OverFlag int DEFAULT 0, OverDate datetime, OverPersonNo nvarchar(20) DEFAULT '', OverFeeAmount float DEFAULT 0,
     FinOverFlag int DEFAULT 0, FinOverDate datetime, FinOverPersonNo nvarchar(20) DEFAULT '', FinCloseFlag int DEFAULT 0,
     FinCloseDate datetime, FinClosePersonNo nvarchar(20) DEFAULT '', Zhangqi nvarchar(6) DEFAULT '',
-    VoucherID int DEFAULT -1,
+    VoucherID int DEFAULT -1, Costcenter nvarchar(20) DEFAULT '',
     AccFeeCategoryType int DEFAULT 0, OldInvoID int DEFAULT -1, ProfitID int DEFAULT -1, ProInvoceID nvarchar(20) DEFAULT '',
     RedFlag int DEFAULT 0, RedDate datetime, RedPersonNo nvarchar(20) DEFAULT '',
     AccVoucherID int DEFAULT -1, InvoID int DEFAULT -1, InvPreID int DEFAULT -1, HBillID int DEFAULT -1, OrderBillID int DEFAULT -1,
@@ -176,6 +176,7 @@ CREATE TABLE SystemSet (
 CREATE TABLE MTFinItem (
     FinItemNo nvarchar(20) PRIMARY KEY, FinItemNameC nvarchar(100) DEFAULT '', validflag int DEFAULT 1,
     FinItemCDType int DEFAULT 0, FinItemType int DEFAULT 0, Finitemexchangeflag int DEFAULT 0,
+    FinItemLevel int DEFAULT 0, FinItemNewNameC nvarchar(100) DEFAULT '', DebitCreditFlag int DEFAULT 0,
     FinItemDepartmentFlag int DEFAULT 0, FinItemSessionFlag int DEFAULT 0, FinItemUserFlag int DEFAULT 0,
     FinItemCostCenterFlag int DEFAULT 0, FinItemObjectFlag int DEFAULT 0, FinItemProjectFlag int DEFAULT 0
 );
@@ -196,10 +197,12 @@ CREATE TABLE MTObject (
     MTObjectID INTEGER PRIMARY KEY,
     ObjectNo nvarchar(20) DEFAULT '', DebitCount float DEFAULT 0,
     ObjectNameC nvarchar(200) DEFAULT '', customcode nvarchar(50) DEFAULT '', TaxCode nvarchar(50) DEFAULT '',
-    EMail3 nvarchar(200) DEFAULT '', RMBBankCode nvarchar(100) DEFAULT '', RMBBankName nvarchar(200) DEFAULT ''
+    EMail3 nvarchar(200) DEFAULT '', RMBBankCode nvarchar(100) DEFAULT '', RMBBankName nvarchar(200) DEFAULT '',
+    ProfitCenterNo nvarchar(20) DEFAULT ''
 );
 CREATE TABLE MTDepartment (
-    DepartmentNo nvarchar(20) PRIMARY KEY, CompanyNo nvarchar(50) DEFAULT '', DepartmentNameE nvarchar(100) DEFAULT ''
+    DepartmentNo nvarchar(20) PRIMARY KEY, CompanyNo nvarchar(50) DEFAULT '', DepartmentNameE nvarchar(100) DEFAULT '',
+    DepartmentNameC nvarchar(100) DEFAULT ''
 );
 CREATE TABLE MTContact (
     ContactID INTEGER PRIMARY KEY,
@@ -267,13 +270,30 @@ CREATE TABLE SvcHBill (
     StatusHBillType int DEFAULT 0, AirSeaType int DEFAULT 0, ImExType int DEFAULT 0,
     MBLCloseFlag int DEFAULT 0, DeleteFlag int DEFAULT 0, MakingDate datetime,
     FinancialOKflag int DEFAULT 0, FinancialOKDate datetime, FinancialOKPerSonNo nvarchar(20) DEFAULT '',
-    HBLCloseFlag int DEFAULT 0, HBLCloseDate datetime, MBLCloseDate datetime, MasterCode nvarchar(50) DEFAULT '', BLCode nvarchar(50) DEFAULT '', HBLSalesNo nvarchar(50) DEFAULT '', OrderPortID int DEFAULT -1
+    HBLCloseFlag int DEFAULT 0, HBLCloseDate datetime, MBLCloseDate datetime, MasterCode nvarchar(50) DEFAULT '',
+    OrderCustomerID int DEFAULT -1, OPSessionNo nvarchar(20) DEFAULT '', SectionNo nvarchar(20) DEFAULT '', OPDepNo nvarchar(20) DEFAULT '',
+    OrderSeaID int DEFAULT -1, OMSLSOrderID int DEFAULT -1, PreFeeWeightCount float DEFAULT 0, ETDDate datetime, ETADate datetime, BLCode nvarchar(50) DEFAULT '', HBLSalesNo nvarchar(50) DEFAULT '', OrderPortID int DEFAULT -1
 );
 CREATE TABLE SvcOrderBill (
     OrderBillID INTEGER PRIMARY KEY,
     AgentNo nvarchar(20) DEFAULT '', CarrierNo nvarchar(20) DEFAULT '', BookingAgentNo nvarchar(20) DEFAULT '',
     WearHouseNo nvarchar(20) DEFAULT '', StatusOrderBillType int DEFAULT 0,
-    VessleName nvarchar(100) DEFAULT '', Voyage nvarchar(100) DEFAULT '', ShippingDate datetime, DRCode nvarchar(50) DEFAULT ''
+    VessleName nvarchar(100) DEFAULT '', Voyage nvarchar(100) DEFAULT '', ShippingDate datetime, DRCode nvarchar(50) DEFAULT '',
+    OrderBillCode nvarchar(50) DEFAULT '', AirCarrierCode nvarchar(20) DEFAULT '', DepartmentNo nvarchar(20) DEFAULT '',
+    OrderCustomerID int DEFAULT -1, OrderQuantityID int DEFAULT -1, MakingDate datetime
+);
+CREATE TABLE SvcOrderCustomer (
+    OrderCustomerID INTEGER PRIMARY KEY, CustomerNo nvarchar(20) DEFAULT ''
+);
+CREATE TABLE SvcOrderSea (
+    OrderSeaID INTEGER PRIMARY KEY
+);
+CREATE TABLE SvcOrderQuantity (
+    OrderQuantityID INTEGER PRIMARY KEY, QuantityCount float DEFAULT 0, WeightCount float DEFAULT 0,
+    VolumnCount float DEFAULT 0, FeeWeightCount float DEFAULT 0
+);
+CREATE TABLE OMSLSOrder (
+    OMSLSOrderID INTEGER PRIMARY KEY, CustomerCode nvarchar(50) DEFAULT '', POSONo nvarchar(50) DEFAULT ''
 );
 CREATE TABLE SvcOrderPort (
     OrderPortID INTEGER PRIMARY KEY, LoadingPortName nvarchar(100) DEFAULT '', DeliveryPortName nvarchar(100) DEFAULT ''
@@ -409,8 +429,20 @@ CREATE TABLE SvcInvoiceSupplierTB (
     Other1 nvarchar(100) DEFAULT '', Other2 nvarchar(100) DEFAULT ''
 );
 CREATE TABLE SysConst (
-    ConvertIdx int, ConstValue int, Language0 nvarchar(50) DEFAULT ''
+    ConvertIdx int, ConstValue int, Language0 nvarchar(50) DEFAULT '', Language1 nvarchar(50) DEFAULT '',
+    Language2 nvarchar(50) DEFAULT ''
+);
+CREATE TABLE MTProfitCenter (
+    ProfitCenterNo nvarchar(20) PRIMARY KEY, ProfitCenterNameC nvarchar(100) DEFAULT ''
+);
+CREATE TABLE MTSection (
+    SectionNo nvarchar(20) PRIMARY KEY, SectionNameC nvarchar(100) DEFAULT '', ProfitCenterNo nvarchar(20) DEFAULT ''
 );
 CREATE TABLE CRMBase (
     CRMBaseID INTEGER PRIMARY KEY, CRMBaseNameC nvarchar(100) DEFAULT '', StandarCode nvarchar(50) DEFAULT ''
+);
+-- Sales plans of profit centres, in ten thousands.
+CREATE TABLE SvcSalesPlan (
+    SalesPlanID INTEGER PRIMARY KEY, SalesPlansessionNo nvarchar(20) DEFAULT '', SalesPlanYear int DEFAULT 0,
+    SalesPlanMonth int DEFAULT 0, SalesPlanAmount float DEFAULT 0, SalesPlanMarginAcount float DEFAULT 0
 );

@@ -20,4 +20,18 @@ Namespace AWSysBase
         End Function
     End Class
 
+    ''' <summary>
+    ''' FUN_FMSGETEQUALTOCOUNT(HBillID): the house bill's containers in twenty-foot equivalents
+    ''' (20GP 1, 40GP and 40HC 2 each, table SvcSea); 0 when it has none.
+    ''' </summary>
+    <SqliteFunction(Name:="FUN_FMSGETEQUALTOCOUNT", Arguments:=1, FuncType:=FunctionType.Scalar)>
+    Friend Class FunFMSGetEqualToCount
+        Inherits SqliteFunction
+
+        Public Overrides Function Invoke(args As Object()) As Object
+            Dim tab As DataTable = SysServer.QueryTable("select ifnull(sum(Con20GPCount + 2 * Con40GPCount + 2 * Con40HCCount), 0) from SvcSea where HBillID=@p0", {args(0)})
+            Return tab.Rows(0)(0)
+        End Function
+    End Class
+
 End Namespace

@@ -4,7 +4,7 @@ Namespace AWSysBase
 
     Public Class SysBaseCargo
 
-        Protected G_objService As SysServer
+        Public G_objService As SysServer
 
     End Class
 

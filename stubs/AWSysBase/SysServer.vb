@@ -30,7 +30,10 @@ Namespace AWSysBase
                 objConnection.Close()
             End If
             strDatabaseFile = strFile
-            If Not bFunctions Then SqliteFunction.RegisterFunction(GetType(FunFMSCheckNote))
+            If Not bFunctions Then
+                SqliteFunction.RegisterFunction(GetType(FunFMSCheckNote))
+                SqliteFunction.RegisterFunction(GetType(FunFMSGetEqualToCount))
+            End If
             bFunctions = True
             objConnection = New SqliteConnection("Data Source=" & strFile & ";Version=3;DateTimeFormat=ISO8601")
             objConnection.Open()

@@ -47,10 +47,16 @@ Namespace AWSysBase
                               "(select group_concat(v, ',') from (select $1$2 as v from $3))", RX)
             ' ifnull(x, N) = 'M' -> ifnull(x, N) = M: a number in quotes compared with a numeric expression
             s = Regex.Replace(s, "\bifnull\(([^()']*),\s*(-?\d+)\s*\)\s*(=|<>)\s*'\s*(-?\d+(\.\d+)?)\s*'", "ifnull($1,$2) $3 $4", RX)
+            ' trim(a) + trim(b), trim(a) + 'text': string concatenation -> ||
+            s = Regex.Replace(s, "((?:\b[lr]trim\s*\([^()]*\))|'[^']*')\s*\+\s*(?=\b[lr]trim\s*\(|')", "$1 || ", RX)
+            ' 'yyyy-mm-dd hh:mi:ss.000' -> 'yyyy-mm-dd hh:mi:ss', as the dates are stored
+            s = Regex.Replace(s, "'(\d{4}-\d{2}-\d{2} \d{2}:\d{2}:\d{2})\.000'", "'$1'", RX)
             ' len(x) -> length(x)
             s = Regex.Replace(s, "\blen\s*\(", "length(", RX)
+            s = OldOuterJoins(s)
             s = ConvertCalls(s)
             s = DatePartCalls(s)
+            s = LeftRightCalls(s)
             ' getdate() -> the local time now
             s = Regex.Replace(s, "\bgetdate\s*\(\s*\)", "datetime('now','localtime')", RX)
             s = TopToLimit(s)
@@ -145,6 +151,55 @@ Namespace AWSysBase
                 m = Regex.Match(s, "\b(year|month|day)\s*\(", RX)
             End While
             Return s
+        End Function
+
+        ''' <summary>left(x, n) -> substr(x, 1, n); right(x, n) -> substr(x, -n).</summary>
+        Private Function LeftRightCalls(s As String) As String
+            Dim m As Match = Regex.Match(s, "\b(left|right)\s*\(", RX)
+            While m.Success
+                Dim lEnd As Integer
+                Dim args As List(Of String) = CallArgs(s, m.Index + m.Length, lEnd)
+                If lEnd >= s.Length OrElse args.Count <> 2 Then Exit While
+                Dim strNew As String = If(m.Groups(1).Value.ToLowerInvariant() = "left",
+                    "substr(" & args(0) & ",1," & args(1) & ")", "substr(" & args(0) & ",-(" & args(1) & "))")
+                s = s.Substring(0, m.Index) & strNew & s.Substring(lEnd + 1)
+                m = Regex.Match(s, "\b(left|right)\s*\(", RX)
+            End While
+            Return s
+        End Function
+
+        ''' <summary>
+        ''' Old outer joins: from A, B, C alias where A.x *= C.y -> from A, B left join C alias on A.x = C.y
+        ''' (the condition leaves the WHERE as 1=1).
+        ''' </summary>
+        Private Function OldOuterJoins(s As String) As String
+            Dim joins As MatchCollection = Regex.Matches(s, "([\w\.]+)\s*\*=\s*(\w+)\.(\w+)", RX)
+            If joins.Count = 0 Then Return s
+            Dim lFrom As Integer = TopLevelWord(s, "from", 0)
+            Dim lWhere As Integer = If(lFrom < 0, -1, TopLevelWord(s, "where", lFrom + 4))
+            If lWhere < 0 Then Return s
+            Dim items As New List(Of String)
+            Dim lStart As Integer = lFrom + 4
+            For Each p As KeyValuePair(Of Integer, Integer) In Unquoted(s, lStart)
+                If p.Key >= lWhere Then Exit For
+                If p.Value = 0 AndAlso s(p.Key) = ","c Then
+                    items.Add(s.Substring(lStart, p.Key - lStart).Trim())
+                    lStart = p.Key + 1
+                End If
+            Next
+            items.Add(s.Substring(lStart, lWhere - lStart).Trim())
+            Dim outer As New List(Of KeyValuePair(Of String, String))
+            For Each m As Match In joins
+                Dim strAlias As String = m.Groups(2).Value
+                Dim strItem As String = items.FirstOrDefault(Function(x) String.Equals(Regex.Match(x, "(\w+)\s*$").Groups(1).Value, strAlias, StringComparison.OrdinalIgnoreCase))
+                If strItem Is Nothing Then Return s
+                items.Remove(strItem)
+                Dim strOn As String = m.Groups(1).Value & " = " & strAlias & "." & m.Groups(3).Value
+                Dim lIndex As Integer = outer.FindIndex(Function(x) String.Equals(Regex.Match(x.Key, "(\w+)\s*$").Groups(1).Value, strAlias, StringComparison.OrdinalIgnoreCase))
+                If lIndex < 0 Then outer.Add(New KeyValuePair(Of String, String)(strItem, strOn)) Else outer(lIndex) = New KeyValuePair(Of String, String)(outer(lIndex).Key, outer(lIndex).Value & " and " & strOn)
+            Next
+            Dim strWhere As String = Regex.Replace(s.Substring(lWhere), "([\w\.]+)\s*\*=\s*(\w+)\.(\w+)", "1=1", RX)
+            Return s.Substring(0, lFrom) & "from " & String.Join(", ", items) & String.Concat(outer.Select(Function(x) " left join " & x.Key & " on " & x.Value)) & " " & strWhere
         End Function
 
         ''' <summary>Where a keyword stands outside brackets and quotes, from lStart on; -1 when it does not.</summary>
