@@ -129,7 +129,7 @@ Partial Public Class FinBalanceStatement : Inherits SvcHBill
                     ' The account must exist in the account master. Rows(0) is read without a
                     ' count check, so a missing account throws here, and the same holds for every
                     ' GET_MTFinItem call below.
-                    dtFinItem = Me.GET_MTFinItem({Val(dt_BalanceBasic.Rows(index)("FinItemNo").ToString)})
+                    dtFinItem = Me.GET_MTFinItem({CStr(Val(dt_BalanceBasic.Rows(index)("FinItemNo").ToString))})
                     NewRow("FinItemLevel") = dtFinItem.Rows(0)("FinItemLevel").ToString()
                     NewRow("FinItemNo") = Val(dt_BalanceBasic.Rows(index)("FinItemNo").ToString)
                     NewRow("FinItemName") = dtFinItem.Rows(0)("FinItemNewNameC").ToString()
@@ -266,7 +266,7 @@ Partial Public Class FinBalanceStatement : Inherits SvcHBill
                     End If
 
                     Dim dtFinItem As New DataTable
-                    dtFinItem = Me.GET_MTFinItem({Val(dt_BalanceBasic.Rows(index)("FinItemNo").ToString)})
+                    dtFinItem = Me.GET_MTFinItem({CStr(Val(dt_BalanceBasic.Rows(index)("FinItemNo").ToString))})
                     NewRow("FinItemLevel") = dtFinItem.Rows(0)("FinItemLevel").ToString()
                     NewRow("FinItemNo") = Val(dt_BalanceBasic.Rows(index)("FinItemNo").ToString)
                     NewRow("FinItemName") = dtFinItem.Rows(0)("FinItemNewNameC").ToString()
@@ -401,7 +401,7 @@ Partial Public Class FinBalanceStatement : Inherits SvcHBill
                 Dim data = From bucket In dt_Balance_Before Where bucket("FinItemNo") = Val(dt_Balance_Before.Rows(index)("FinItemNo").ToString) And bucket("VouDepartment") = Val(dt_Balance_Before.Rows(index)("VouDepartment").ToString) And bucket("VouSession") = Val(dt_Balance_Before.Rows(index)("VouSession").ToString) And bucket("VouUser") = Val(dt_Balance_Before.Rows(index)("VouUser").ToString) And bucket("VouCostObject") = Val(dt_Balance_Before.Rows(index)("VouCostObject").ToString) And bucket("VouObject") = Val(dt_Balance_Before.Rows(index)("VouObject").ToString) And bucket("VouProject") = Val(dt_Balance_Before.Rows(index)("VouProject").ToString)
 
                 Dim dtFinItem As New DataTable
-                dtFinItem = Me.GET_MTFinItem({Val(dt_Balance_Before.Rows(index)("FinItemNo").ToString)})
+                dtFinItem = Me.GET_MTFinItem({CStr(Val(dt_Balance_Before.Rows(index)("FinItemNo").ToString))})
 
                 NewRow("FinItemLevel") = dtFinItem.Rows(0)("FinItemLevel").ToString()
                 NewRow("FinItemNo") = Val(dt_Balance_Before.Rows(index)("FinItemNo").ToString)
@@ -525,7 +525,7 @@ Partial Public Class FinBalanceStatement : Inherits SvcHBill
                     Continue For
                 End If
                 Dim dtFinItem As New DataTable
-                dtFinItem = Me.GET_MTFinItem({Val(dt_Balance_Before.Rows(index)("FinItemNo").ToString)})
+                dtFinItem = Me.GET_MTFinItem({CStr(Val(dt_Balance_Before.Rows(index)("FinItemNo").ToString))})
 
                 NewRow("FinItemLevel") = dtFinItem.Rows(0)("FinItemLevel").ToString()
                 NewRow("FinItemNo") = Val(dt_Balance_Before.Rows(index)("FinItemNo").ToString)
@@ -637,7 +637,7 @@ Partial Public Class FinBalanceStatement : Inherits SvcHBill
                 Dim data = From bucket In dt_Balance_Before_N Where bucket("FinItemNo") = Val(dt_Balance_Before_N.Rows(index)("FinItemNo").ToString)
 
                 Dim dtFinItem As New DataTable
-                dtFinItem = Me.GET_MTFinItem({Val(dt_Balance_Before_N.Rows(index)("FinItemNo").ToString)})
+                dtFinItem = Me.GET_MTFinItem({CStr(Val(dt_Balance_Before_N.Rows(index)("FinItemNo").ToString))})
 
                 NewRow("FinItemLevel") = dtFinItem.Rows(0)("FinItemLevel").ToString()
                 NewRow("FinItemNo") = Val(dt_Balance_Before_N.Rows(index)("FinItemNo").ToString)
@@ -754,7 +754,7 @@ Partial Public Class FinBalanceStatement : Inherits SvcHBill
                     Continue For
                 End If
                 Dim dtFinItem As New DataTable
-                dtFinItem = Me.GET_MTFinItem({Val(dt_Balance_Before_N.Rows(index)("FinItemNo").ToString)})
+                dtFinItem = Me.GET_MTFinItem({CStr(Val(dt_Balance_Before_N.Rows(index)("FinItemNo").ToString))})
 
                 NewRow("FinItemLevel") = dtFinItem.Rows(0)("FinItemLevel").ToString()
                 NewRow("FinItemNo") = Val(dt_Balance_Before_N.Rows(index)("FinItemNo").ToString)
@@ -866,7 +866,7 @@ Partial Public Class FinBalanceStatement : Inherits SvcHBill
                 Dim data = From bucket In dt_Balance_Current_N Where bucket("FinItemNo") = Val(dt_Balance_Current_N.Rows(index)("FinItemNo").ToString)
 
                 Dim dtFinItem As New DataTable
-                dtFinItem = Me.GET_MTFinItem({Val(dt_Balance_Current_N.Rows(index)("FinItemNo").ToString)})
+                dtFinItem = Me.GET_MTFinItem({CStr(Val(dt_Balance_Current_N.Rows(index)("FinItemNo").ToString))})
 
                 NewRow("FinItemLevel") = dtFinItem.Rows(0)("FinItemLevel").ToString()
                 NewRow("FinItemNo") = Val(dt_Balance_Current_N.Rows(index)("FinItemNo").ToString)
@@ -980,7 +980,7 @@ Partial Public Class FinBalanceStatement : Inherits SvcHBill
                     Continue For
                 End If
                 Dim dtFinItem As New DataTable
-                dtFinItem = Me.GET_MTFinItem({Val(dt_Balance_Current_N.Rows(index)("FinItemNo").ToString)})
+                dtFinItem = Me.GET_MTFinItem({CStr(Val(dt_Balance_Current_N.Rows(index)("FinItemNo").ToString))})
 
                 NewRow("FinItemLevel") = dtFinItem.Rows(0)("FinItemLevel").ToString()
                 NewRow("FinItemNo") = Val(dt_Balance_Current_N.Rows(index)("FinItemNo").ToString)

@@ -123,7 +123,10 @@ Partial Public Class FunReport
 
 		'科目明细金额来源于表头类型房、劳、业、固、促进闸所发生额，只有科目类型必需是折旧、人力、费用、资产才需要维护
 		'直接把多个来源表头发生数等于科目编码数，必需在财务子系统维护明细展开条件！！！！！
-		Dim objFinItemTree As List(Of clsFinItemTreeEntityVou)
+		Dim objFinItemTree As List(Of clsFinItemTreeEntityVou) = objMTFinItemAmount.Select(Function(x) New clsFinItemTreeEntityVou With {
+			.FinItemNo = x.FinItemNo, .FinItemName = x.FinItemName, .VouFeeCDType = x.VouFeeCDType, .VouCherCode = x.VouCherCode,
+			.Currency = x.Currency, .VouDepartment = x.VouDepartment, .VouSession = x.VouSession, .VouUser = x.VouUser,
+			.VouCostObject = x.VouCostObject, .VouObject = x.VouObject, .VouProject = x.VouProject}).ToList()
 
 		Return objFinItemTree
 	End Function

@@ -446,3 +446,12 @@ CREATE TABLE SvcSalesPlan (
     SalesPlanID INTEGER PRIMARY KEY, SalesPlansessionNo nvarchar(20) DEFAULT '', SalesPlanYear int DEFAULT 0,
     SalesPlanMonth int DEFAULT 0, SalesPlanAmount float DEFAULT 0, SalesPlanMarginAcount float DEFAULT 0
 );
+-- Budget lines of a company's book and period (the budget fee-subject tree).
+CREATE TABLE MTVoBudget (
+    MTVoBudgetID INTEGER PRIMARY KEY,
+    CoCode nvarchar(20) DEFAULT '', CoHold nvarchar(20) DEFAULT '', BCoCode nvarchar(20) DEFAULT '', BookCode nvarchar(20) DEFAULT '',
+    Fiscal nvarchar(10) DEFAULT '', PrdSeq nvarchar(10) DEFAULT '', SeqScope nvarchar(10) DEFAULT '',
+    FinItemNo nvarchar(20) DEFAULT '', Currency int DEFAULT 0, VouDepartment nvarchar(20) DEFAULT '', VouSession nvarchar(20) DEFAULT '',
+    VouUser nvarchar(20) DEFAULT '', VouCostObject nvarchar(20) DEFAULT '', VouObject nvarchar(20) DEFAULT '', VouProject int DEFAULT 0,
+    VouFeeCDType int DEFAULT 0, VoucherCode nvarchar(30) DEFAULT '', BudgetAmount float DEFAULT 0
+);

@@ -3,6 +3,7 @@
 ' and hands each statement through TSqlDialect, so the T-SQL that the library writes runs unchanged.
 ' Only the members that the library calls are here.
 Imports System.Globalization
+Imports System.Text.RegularExpressions
 Imports Mono.Data.Sqlite
 
 Namespace AWSysBase
@@ -128,6 +129,13 @@ Namespace AWSysBase
         ''' <summary>The server's time now, as the library puts it into SQL text (yyyy-MM-dd HH:mm:ss).</summary>
         Public Function SB_GetTimeNow() As String
             Return Now.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
+        End Function
+
+        ''' <summary>strSQL with a further condition: none for a blank one, " And " before one that does not start with And or Or.</summary>
+        Public Function SB_AddSQLString(strSQL As String, strAdd As String) As String
+            If String.IsNullOrWhiteSpace(strAdd) Then Return strSQL
+            If Regex.IsMatch(strAdd, "^\s*(and|or)\b", RegexOptions.IgnoreCase) Then Return strSQL & " " & strAdd
+            Return strSQL & " And " & strAdd
         End Function
 
         Public Function DB_MyDate(v As Object) As Date
