@@ -37,7 +37,7 @@ Partial Public Class FinBusinessAnalysis
         sqlstr = sqlstr & " sum(case when FinFeeTypeNo like '%5401%' then VouDebitFee-VouCreditFee else 0 end)zhuni,sum(case when FinFeeTypeNo like '%5402%' then VouDebitFee-VouCreditFee else 0 end ) cost from FinVoucherFee ,FinVoucher ,MTProfitCenter where VouCostCenterNo=MTProfitCenter.ProfitCenterNo and   FinVoucherFee.VoucherID =FinVoucher.VoucherID  "
         sqlstr &= "    " & Strsqls & "   group by VouCostCenterNo)b on a.v1=b.v2   order by a.v1"
         Dim temp As DataTable = G_objService.DB_ExecSelectSQLTable(sqlstr, False)
-        If temp.Rows.Count < 0 Then
+        If temp.Rows.Count = 0 Then
             Eorr = "无数据源，请重新输入数据检索条件"
             Return False
         End If

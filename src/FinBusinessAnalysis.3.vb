@@ -51,7 +51,7 @@ Partial Public Class FinBusinessAnalysis
         strsqls = strsqls & " sum(case when FinFeeTypeNo like '%5401%' then VouDebitFee-VouCreditFee else 0 end)zhuni,sum(case when FinFeeTypeNo like '%5402%' then VouDebitFee-VouCreditFee else 0 end ) cost from FinVoucherFee ,FinVoucher ,MTProfitCenter where VouCostCenterNo=MTProfitCenter.ProfitCenterNo and   FinVoucherFee.VoucherID =FinVoucher.VoucherID  "
         strsqls = strsqls & "    " & sstastrsql & "   group by VouCostCenterNo)b on a.v1=b.v2    order by a.d1,a.d2" '当期主营利润
         Dim dttemp As DataTable = G_objService.DB_ExecSelectSQLTable(strsqls, False)
-        If dttemp.Rows.Count < 0 Then
+        If dttemp.Rows.Count = 0 Then
             Eorr = "无数据源，请重新输入数据检索条件"
             Return False
         Else
@@ -352,16 +352,16 @@ Partial Public Class FinBusinessAnalysis
                             dt.Rows(28)("amoney" & j & "") = Format(Val(dt.Rows(24)("amoney" & j & "")) / IIf(Val(dt.Rows(27)("amoney" & j & "")) <> 0, Val(dt.Rows(27)("amoney" & j & "")), 1) * 100 - 100, "0.00") '比上同期增长
                             '营业部管理费明细
                             dt.Rows(31)("amoney" & j & "") = Format(Val(dt.Rows(29)("amoney" & j & "")) / IIf(Val(dt.Rows(30)("amoney" & j & "")) <> 0, Val(dt.Rows(30)("amoney" & j & "")), 1) * 100, "0.00") '执行率
-                            dt.Rows(33)("amoney" & j & "") = Format(Val(dt.Rows(29)("amoney" & j & "")) / IIf(Val(dt.Rows(32)("amoney" & j & "")) <> 0, Val(dt.Rows(32)("amoney" & j & "")), 1) * 100, "0.00") '比上同期增长
+                            dt.Rows(33)("amoney" & j & "") = Format(Val(dt.Rows(29)("amoney" & j & "")) / IIf(Val(dt.Rows(32)("amoney" & j & "")) <> 0, Val(dt.Rows(32)("amoney" & j & "")), 1) * 100 - 100, "0.00") '比上同期增长
 
                             dt.Rows(34)("amoney" & j & "") = Format(Val(dt.Rows(7)("amoney" & j & "")) - Val(dt.Rows(19)("amoney" & j & "")) - Val(dt.Rows(24)("amoney" & j & "")) - Val(dt.Rows(29)("amoney" & j & "")), "0.00") '经营性利润
                             dt.Rows(35)("amoney" & j & "") = Format(Val(dt.Rows(8)("amoney" & j & "")) - Val(dt.Rows(20)("amoney" & j & "")) - Val(dt.Rows(25)("amoney" & j & "")) - Val(dt.Rows(30)("amoney" & j & "")), "0.00") '经营性利润(计划)
                             dt.Rows(36)("amoney" & j & "") = Format(Val(dt.Rows(34)("amoney" & j & "")) / IIf(Val(dt.Rows(35)("amoney" & j & "")) <> 0, Val(dt.Rows(35)("amoney" & j & "")), 1) * 100, "0.00") '经营性利润占收入比
 
                             dt.Rows(37)("amoney" & j & "") = Format(Val(dt.Rows(10)("amoney" & j & "")) - Val(dt.Rows(22)("amoney" & j & "")) - Val(dt.Rows(27)("amoney" & j & "")) - Val(dt.Rows(32)("amoney" & j & "")), "0.00") '经营性利润-上年金额
-                            dt.Rows(38)("amoney" & j & "") = Format(Val(dt.Rows(34)("amoney" & j & "")) / IIf(Val(dt.Rows(37)("amoney" & j & "")) <> 0, Val(dt.Rows(37)("amoney" & j & "")), 1) * 100, "0.00") '增长率
+                            dt.Rows(38)("amoney" & j & "") = Format(Val(dt.Rows(34)("amoney" & j & "")) / IIf(Val(dt.Rows(37)("amoney" & j & "")) <> 0, Val(dt.Rows(37)("amoney" & j & "")), 1) * 100 - 100, "0.00") '增长率
                             '去税后利润
-                            dt.Rows(41)("amoney" & j & "") = Format(Val(dt.Rows(39)("amoney" & j & "")) / IIf(Val(dt.Rows(40)("amoney" & j & "")) <> 0, Val(dt.Rows(40)("amoney" & j & "")), 1) * 100, "0.00")
+                            dt.Rows(41)("amoney" & j & "") = Format(Val(dt.Rows(39)("amoney" & j & "")) / IIf(Val(dt.Rows(40)("amoney" & j & "")) <> 0, Val(dt.Rows(40)("amoney" & j & "")), 1) * 100 - 100, "0.00")
                             dt.Rows(42)("amoney" & j & "") = Format(Val(dt.Rows(7)("amoney" & j & "")) - Val(dt.Rows(19)("amoney" & j & "")) - Val(dt.Rows(24)("amoney" & j & "")) - Val(dt.Rows(29)("amoney" & j & "")) - Val(dt.Rows(39)("amoney" & j & "")), "0.00") ''去奖金利润
 
                             dt.Rows(21)("amoney" & j & "") = "" & dt.Rows(21)("amoney" & j & "") & "%"
@@ -388,16 +388,16 @@ Partial Public Class FinBusinessAnalysis
                         dt.Rows(28)("totalmoney") = Format(Val(dt.Rows(24)("totalmoney")) / IIf(Val(dt.Rows(27)("totalmoney")) <> 0, Val(dt.Rows(27)("totalmoney")), 1) * 100 - 100, "0.00") '比上同期增长
                         '32汗
                         dt.Rows(31)("totalmoney") = Format(Val(dt.Rows(29)("totalmoney")) / IIf(Val(dt.Rows(30)("totalmoney")) <> 0, Val(dt.Rows(30)("totalmoney")), 1) * 100, "0.00") '执行率
-                        dt.Rows(33)("totalmoney") = Format(Val(dt.Rows(29)("totalmoney")) / IIf(Val(dt.Rows(32)("totalmoney")) <> 0, Val(dt.Rows(32)("totalmoney")), 1) * 100, "0.00") '比上同期增长
+                        dt.Rows(33)("totalmoney") = Format(Val(dt.Rows(29)("totalmoney")) / IIf(Val(dt.Rows(32)("totalmoney")) <> 0, Val(dt.Rows(32)("totalmoney")), 1) * 100 - 100, "0.00") '比上同期增长
                         '37
                         dt.Rows(34)("totalmoney") = Format(Val(dt.Rows(7)("totalmoney")) - Val(dt.Rows(19)("totalmoney")) - Val(dt.Rows(24)("totalmoney")) - Val(dt.Rows(29)("totalmoney")), "0.00") '经营性利润
                         dt.Rows(35)("totalmoney") = Format(Val(dt.Rows(8)("totalmoney")) - Val(dt.Rows(20)("totalmoney")) - Val(dt.Rows(25)("totalmoney")) - Val(dt.Rows(30)("totalmoney")), "0.00") '经营性利润(计划)
                         dt.Rows(36)("totalmoney") = Format(Val(dt.Rows(34)("totalmoney")) / IIf(Val(dt.Rows(35)("totalmoney")) <> 0, dt.Rows(35)("totalmoney"), 1) * 100, "0.00") '经营性利润占收入比
 
                         dt.Rows(37)("totalmoney") = Format(Val(dt.Rows(10)("totalmoney")) - Val(dt.Rows(22)("totalmoney")) - Val(dt.Rows(27)("totalmoney")) - Val(dt.Rows(32)("totalmoney")), "0.00") '经营性利润-上年金额
-                        dt.Rows(38)("totalmoney") = Format(Val(dt.Rows(34)("totalmoney")) / IIf(Val(dt.Rows(37)("totalmoney")) <> 0, Val(dt.Rows(37)("totalmoney")), 1) * 100, "0.00") '增长率
+                        dt.Rows(38)("totalmoney") = Format(Val(dt.Rows(34)("totalmoney")) / IIf(Val(dt.Rows(37)("totalmoney")) <> 0, Val(dt.Rows(37)("totalmoney")), 1) * 100 - 100, "0.00") '增长率
                         '去税后利润
-                        dt.Rows(41)("totalmoney") = Format(Val(dt.Rows(39)("totalmoney")) / IIf(Val(dt.Rows(40)("totalmoney")) <> 0, Val(dt.Rows(40)("totalmoney")), 1) * 100, "0.00")
+                        dt.Rows(41)("totalmoney") = Format(Val(dt.Rows(39)("totalmoney")) / IIf(Val(dt.Rows(40)("totalmoney")) <> 0, Val(dt.Rows(40)("totalmoney")), 1) * 100 - 100, "0.00")
                         dt.Rows(42)("totalmoney") = Format(Val(dt.Rows(7)("totalmoney")) - Val(dt.Rows(19)("totalmoney")) - Val(dt.Rows(24)("totalmoney")) - Val(dt.Rows(29)("totalmoney")) - Val(dt.Rows(39)("totalmoney")), "0.00") ''去奖金利润
 
                         dt.Rows(21)("totalmoney") = "" & dt.Rows(21)("totalmoney") & "%"

@@ -68,7 +68,7 @@ Partial Public Class FinBusinessAnalysis
         strs = strs & vbCrLf & " and (left(FinFeeTypeNo,4)='5501' or left(FinFeeTypeNo,4)='5502') "
         strs = strs & vbCrLf & Shtime
         strs = strs & vbCrLf & " group by year(finvoucher.voucherdate) ,month(finvoucher.voucherdate))b "
-        strs = strs & vbCrLf & " on a.d1=b.d1 and a.d2=b.d2 "
+        strs = strs & vbCrLf & " on a.d1=b.d1+1 and a.d2=b.d2 "
         strs = strs & vbCrLf & " left join (select FeePlanYear d1,FeeFinItemNo,FeePlanMonth d2,SUM(FeePlanAmount) moneysss from FinFeePlan "
         strs = strs & vbCrLf & "left join MTSection on FinFeePlan.SessionNo=MTSection.SectionNo left join MTProfitCenter on MTSection.ProfitCenterNo=MTProfitCenter.ProfitCenterNo"
         strs = strs & vbCrLf & "  where FeeFinItemNo <>'55020102' and FeeFinItemNo <>'550221' and FeeFinItemNo <>'550222' and FeeFinItemNo <>'550299' and (left(FeeFinItemNo,4)='5501' or left(FeeFinItemNo,4)='5502')  "
@@ -88,7 +88,7 @@ Partial Public Class FinBusinessAnalysis
         str2 = str2 & vbCrLf & " and (left(FinFeeTypeNo,4)='5501' or left(FinFeeTypeNo,4)='5502') "
         str2 = str2 & vbCrLf & EndShtime
         str2 = str2 & vbCrLf & " group by year(finvoucher.voucherdate) ,month(finvoucher.voucherdate))b "
-        str2 = str2 & vbCrLf & " on  a.d1=b.d1 and a.d2=b.d2 "
+        str2 = str2 & vbCrLf & " on  a.d1=b.d1+1 and a.d2=b.d2 "
         str2 = str2 & vbCrLf & " left join (select FeePlanYear d1,FeeFinItemNo,FeePlanMonth d2,SUM(FeePlanAmount) moneysss from FinFeePlan "
         str2 = str2 & vbCrLf & "left join MTSection on FinFeePlan.SessionNo=MTSection.SectionNo left join MTProfitCenter on MTSection.ProfitCenterNo=MTProfitCenter.ProfitCenterNo"
         str2 = str2 & vbCrLf & "  where FeeFinItemNo <>'55020102' and FeeFinItemNo <>'550221' and FeeFinItemNo <>'550222' and FeeFinItemNo <>'550299' and (left(FeeFinItemNo,4)='5501' or left(FeeFinItemNo,4)='5502')  "
@@ -105,7 +105,7 @@ Partial Public Class FinBusinessAnalysis
         strs = strs & vbCrLf & " from  FinVoucherFee  inner join FinVoucher on FinVoucherFee.VoucherID=FinVoucher.VoucherID left join MTSection on FinVoucherFee.VouSessionNo=MTSection.SectionNo left join MTProfitCenter on MTSection.ProfitCenterNo=MTProfitCenter.ProfitCenterNo where  FinFeeTypeNo ='550221' "
         strs = strs & vbCrLf & Shtime
         strs = strs & vbCrLf & " group by year(finvoucher.voucherdate) ,month(finvoucher.voucherdate)  )b "
-        strs = strs & vbCrLf & " on a.d1=b.d1 and a.d2=b.d2 "
+        strs = strs & vbCrLf & " on a.d1=b.d1+1 and a.d2=b.d2 "
         strs = strs & vbCrLf & " left join (select FeePlanYear d1,FeeFinItemNo,FeePlanMonth d2,SUM(FeePlanAmount) moneysss from FinFeePlan "
         strs = strs & vbCrLf & " left join MTSection on FinFeePlan.SessionNo=MTSection.SectionNo left join MTProfitCenter on MTSection.ProfitCenterNo=MTProfitCenter.ProfitCenterNo  "
         strs = strs & vbCrLf & "  where  FeeFinItemNo ='550221' "
@@ -123,7 +123,7 @@ Partial Public Class FinBusinessAnalysis
         str2 = str2 & vbCrLf & " left join MTProfitCenter on MTSection.ProfitCenterNo=MTProfitCenter.ProfitCenterNo where  FinFeeTypeNo ='550221' "
         str2 = str2 & vbCrLf & EndShtime
         str2 = str2 & vbCrLf & " group by year(finvoucher.voucherdate) ,month(finvoucher.voucherdate)  )b "
-        str2 = str2 & vbCrLf & " on a.d1=b.d1 and a.d2=b.d2 "
+        str2 = str2 & vbCrLf & " on a.d1=b.d1+1 and a.d2=b.d2 "
         str2 = str2 & vbCrLf & " left join (select FeePlanYear d1,FeeFinItemNo,FeePlanMonth d2,SUM(FeePlanAmount) moneysss from FinFeePlan "
         str2 = str2 & vbCrLf & " left join MTSection on FinFeePlan.SessionNo=MTSection.SectionNo left join MTProfitCenter on MTSection.ProfitCenterNo=MTProfitCenter.ProfitCenterNo  "
         str2 = str2 & vbCrLf & "  where  FeeFinItemNo ='550221' "
@@ -142,7 +142,7 @@ Partial Public Class FinBusinessAnalysis
         strs = strs & vbCrLf & " where  FinFeeTypeNo ='550222' "
         strs = strs & vbCrLf & Shtime
         strs = strs & vbCrLf & " group by year(finvoucher.voucherdate) ,month(finvoucher.voucherdate)  )b "
-        strs = strs & vbCrLf & " on  a.d1=b.d1 and a.d2=b.d2 "
+        strs = strs & vbCrLf & " on  a.d1=b.d1+1 and a.d2=b.d2 "
         strs = strs & vbCrLf & " left join (select FeePlanYear d1,FeeFinItemNo,FeePlanMonth d2,SUM(FeePlanAmount) moneysss from FinFeePlan "
         strs = strs & vbCrLf & " left join MTSection on FinFeePlan.SessionNo=MTSection.SectionNo left join MTProfitCenter on MTSection.ProfitCenterNo=MTProfitCenter.ProfitCenterNo  "
         strs = strs & vbCrLf & " where  FeeFinItemNo ='550222' "
@@ -160,7 +160,7 @@ Partial Public Class FinBusinessAnalysis
         str2 = str2 & vbCrLf & " left join MTProfitCenter on MTSection.ProfitCenterNo=MTProfitCenter.ProfitCenterNo where  FinFeeTypeNo ='550222' "
         str2 = str2 & vbCrLf & EndShtime
         str2 = str2 & vbCrLf & " group by year(finvoucher.voucherdate) ,month(finvoucher.voucherdate)  )b "
-        str2 = str2 & vbCrLf & " on  a.d1=b.d1 and a.d2=b.d2 "
+        str2 = str2 & vbCrLf & " on  a.d1=b.d1+1 and a.d2=b.d2 "
         str2 = str2 & vbCrLf & " left join (select FeePlanYear d1,FeeFinItemNo,FeePlanMonth d2,SUM(FeePlanAmount) moneysss from FinFeePlan "
         str2 = str2 & vbCrLf & " left join MTSection on FinFeePlan.SessionNo=MTSection.SectionNo left join MTProfitCenter on MTSection.ProfitCenterNo=MTProfitCenter.ProfitCenterNo "
         str2 = str2 & vbCrLf & "   where   FeeFinItemNo ='550222'  "
@@ -179,7 +179,7 @@ Partial Public Class FinBusinessAnalysis
         str2 = str2 & vbCrLf & " left join MTProfitCenter on MTSection.ProfitCenterNo=MTProfitCenter.ProfitCenterNo where  FinFeeTypeNo ='55020102' "
         str2 = str2 & vbCrLf & Shtime
         str2 = str2 & vbCrLf & " group by year(finvoucher.voucherdate) ,month(finvoucher.voucherdate)  )b "
-        str2 = str2 & vbCrLf & " on  a.d1=b.d1 and a.d2=b.d2 "
+        str2 = str2 & vbCrLf & " on  a.d1=b.d1+1 and a.d2=b.d2 "
         Dim dat5 As DataTable = G_objService.DB_ExecSelectSQLTable(str2, False)
 
 
@@ -191,7 +191,7 @@ Partial Public Class FinBusinessAnalysis
         strs = strs & vbCrLf & " from  FinVoucherFee  inner join FinVoucher on FinVoucherFee.VoucherID=FinVoucher.VoucherID left join MTSection on FinVoucherFee.VouSessionNo=MTSection.SectionNo left join MTProfitCenter on MTSection.ProfitCenterNo=MTProfitCenter.ProfitCenterNo where  FinFeeTypeNo ='55020102' "
         strs = strs & vbCrLf & EndShtime
         strs = strs & vbCrLf & " group by year(finvoucher.voucherdate) ,month(finvoucher.voucherdate)  )b "
-        strs = strs & vbCrLf & " on  a.d1=b.d1 and a.d2=b.d2 "
+        strs = strs & vbCrLf & " on  a.d1=b.d1+1 and a.d2=b.d2 "
         Dim dat6 As DataTable = G_objService.DB_ExecSelectSQLTable(strs, False)
 
 
@@ -394,7 +394,7 @@ Partial Public Class FinBusinessAnalysis
 
         dt = dtU
 
-        Return False
+        Return True
     End Function
 
 End Class

@@ -134,7 +134,7 @@ Partial Public Class FinBusinessAnalysis
         rowz("FinFeeTypeName") = "小计"
         Dim j As Integer
         For j = 0 To totac - 1
-            rowz("amoney" & Bgin1 + j & "") = dt1.AsEnumerable().Sum(Function(r) Val(r("amoney" & Bgin1 + j & "")))
+            rowz("amoney" & Bgin1 + j & "") = dt1.AsEnumerable().Sum(Function(r) G_objService.SB_MyVal(r("amoney" & Bgin1 + j & "")))
 
         Next
         rowz("totalamoney") = dt1.AsEnumerable().Sum(Function(r) G_objService.SB_MyVal(r("totalamoney")))
@@ -181,7 +181,7 @@ Partial Public Class FinBusinessAnalysis
         dt1.Rows.Add(rowz0)
 
         Dim rowz1 As DataRow = dt1.NewRow
-        rowz1("FinFeeTypeName") = "管理费用分摊"
+        rowz1("FinFeeTypeName") = "操作费用分摊"
         rowz1("totalamoney") = 0
         For j = 0 To dtboc.Rows.Count - 1
             Dim i2 As Integer
@@ -198,8 +198,8 @@ Partial Public Class FinBusinessAnalysis
 
         dt1.Rows.Add(rowh)
 
-
-        Return False
+        dt = dt1
+        Return True
     End Function
 
 

@@ -455,3 +455,8 @@ CREATE TABLE MTVoBudget (
     VouUser nvarchar(20) DEFAULT '', VouCostObject nvarchar(20) DEFAULT '', VouObject nvarchar(20) DEFAULT '', VouProject int DEFAULT 0,
     VouFeeCDType int DEFAULT 0, VoucherCode nvarchar(30) DEFAULT '', BudgetAmount float DEFAULT 0
 );
+-- Expense plans by section, account and month (business analysis).
+CREATE TABLE FinFeePlan (
+    FeePlanID INTEGER PRIMARY KEY, FeePlanYear int DEFAULT 0, FeePlanMonth int DEFAULT 0,
+    FeeFinItemNo nvarchar(20) DEFAULT '', FeePlanAmount float DEFAULT 0, SessionNo nvarchar(20) DEFAULT ''
+);
