@@ -8,11 +8,12 @@ Public Class FinTsVoucherItem
     End Sub
 
     ''' <summary>
-    ''' Read-only to callers; only code inside this class can set it.
+    ''' Read-only to callers; only code inside this class can set it. Else the base's message.
     ''' </summary>
     Public ReadOnly Property ErrorMessage As String
         Get
-            Return strErrorMsg
+            ' A failure that the base class reports is in MyBase.ErrorMessage.
+            Return If(String.IsNullOrEmpty(strErrorMsg), MyBase.ErrorMessage, strErrorMsg)
         End Get
     End Property
 

@@ -11,7 +11,8 @@ Public Class FinTsVoucherMain
     Private strErrorMsg As String
     Public ReadOnly Property ErrorMessage() As String
         Get
-            Return strErrorMsg
+            ' A failure that the base class reports is in MyBase.ErrorMessage.
+            Return If(String.IsNullOrEmpty(strErrorMsg), MyBase.ErrorMessage, strErrorMsg)
         End Get
     End Property
 #End Region

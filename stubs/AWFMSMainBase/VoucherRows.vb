@@ -1,6 +1,7 @@
 ' Stand-ins for the maker's generated one-table row classes AWFMSMainBase.FinVoucher (an accounting
 ' voucher), FinVoucherFee (a voucher line), SysAccOverLog (an account settled on a voucher) and
-' FinMonthlyCloseDetail (a month-close balance row), and FinBase with the line's project states.
+' FinMonthlyCloseDetail (a month-close balance row), FinTsVoucherMain and FinTsVoucherItem (a
+' voucher template and its items), and FinBase with the line's project states.
 ' Each property is the column of the same name.
 Imports System.ComponentModel
 
@@ -132,6 +133,47 @@ Namespace AWFMSMainBase
         Public Property CloseCostCenter As String
         Public Property CloseObject As String
         Public Property FinItemProjectType As Integer
+
+    End Class
+
+    Public Class FinTsVoucherMain
+        Inherits StubTableRow
+
+        Public Sub New()
+            MyBase.New("FinTsVoucherMain", "VoucherMainID")
+        End Sub
+
+        Public Property VoucherMainID As Integer
+        Public Property VoucherMainName As String
+        Public Property VoucherFinType As Integer
+        Public Property VCdtDbtType As Integer
+
+    End Class
+
+    Public Class FinTsVoucherItem
+        Inherits StubTableRow
+
+        Public Sub New()
+            MyBase.New("FinTsVoucherItem", "VoucherItemID")
+        End Sub
+
+        Public Property VoucherItemID As Integer
+        <DefaultValue(-1)> Public Property VoucherMainID As Integer
+        Public Property ItemOrderIdx As Integer
+        Public Property ItemCdtDbtType As Integer
+        Public Property ItemCacuType As Integer
+        Public Property ItemFeeTypeNo As String
+        Public Property ItemFeeNote As String
+        Public Property ItemBankNo As String
+        <DefaultValue(-1)> Public Property ItemAccType As Integer
+        <DefaultValue(-1)> Public Property ItemCurrency As Integer
+        <DefaultValue(-1)> Public Property ItemAccCdtDbtType As Integer
+        <DefaultValue(-1)> Public Property AccInnerType As Integer
+        Public Property CostCenterNo As String
+        Public Property ItemACCFeeTypeNo As String
+        Public Property SumByBillTo As Integer
+        Public Property SumByCostcenter As Integer
+        Public Property SumByStdCurr As Integer
 
     End Class
 

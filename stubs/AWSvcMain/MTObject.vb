@@ -1,24 +1,10 @@
-' Stand-in for the maker's AWSvcMain.MTObject: a business partner (table MTObject), found by its
-' object number.
-Imports AWFMSMainBase
+' Stand-in for the maker's AWSvcMain.MTObject: the partner row class AWFMSMainBase.MTObject under
+' the name the service library gives it.
 
 Namespace AWSvcMain
 
     Public Class MTObject
-        Inherits StubTableRow
-
-        Public Sub New()
-            MyBase.New("MTObject", "MTObjectID")
-        End Sub
-
-        Public Property MTObjectID As Integer
-        Public Property ObjectNo As String
-        Public Property DebitCount As Decimal
-
-        Public Overloads Function LoadFromDB(strObjectNo As String) As Boolean
-            Return LoadWhere("ObjectNo=@p0", {strObjectNo})
-        End Function
-
+        Inherits AWFMSMainBase.MTObject
     End Class
 
 End Namespace

@@ -132,6 +132,65 @@ Namespace AWSysBase
             svcFeePayTypeNormal = 0
         End Enum
 
+        ''' <summary>The side of a voucher line or template item: 0 credit (AP), 1 debit (AR).</summary>
+        Public Enum SysFinCDType
+            fccCredit = 0
+            fccDebit = 1
+        End Enum
+
+        ''' <summary>The kind of a voucher (FinVoucher.VoucherFinType): 0 business, 1 settlement.</summary>
+        Public Enum SysFinVoucherTypeConstants
+            fvtBusiness = 0
+            fvtOver = 1
+        End Enum
+
+        ''' <summary>FinVoucher.VoucherType of the internal clearing voucher.</summary>
+        Public Enum SysFinVoucherType
+            fvt_Ins_PingZhang = 3
+        End Enum
+
+        ''' <summary>How a template item builds its lines: per account, the header total, bank fee, prepayment.</summary>
+        Public Enum SysFinVoucherItemCacuType
+            vticFlightNO = 0
+            vticTotal = 1
+            vticBank = 3
+            vticOverFeeObject = 4
+        End Enum
+
+        ''' <summary>The header amounts of a settlement voucher, matched against the items' ItemCacuType.</summary>
+        Public Enum SysFinAccountInnerType
+            fcaiti_system = SysFinVoucherItemCacuType.vticTotal
+            fcaiti_bank = SysFinVoucherItemCacuType.vticBank
+            fcaiti_prepay = SysFinVoucherItemCacuType.vticOverFeeObject
+        End Enum
+
+        Public Enum SysFinCurNoConstants
+            fcnRMB = 0
+            fcnUSD = 1
+        End Enum
+
+        ''' <summary>FinVoucherFee.VouFromType of the lines the system makes.</summary>
+        Public Enum SysFinVoucherFeeFromType
+            vfft_Sys = 1
+        End Enum
+
+        ''' <summary>Account numbers (MTFinItem.FinItemNo) with lines of their own: accounts receivable, other receivables.</summary>
+        Public Class SysFinAccFeeItemNoConstants
+            Public Const fanic_YSZK_Hotel As String = "1122"
+            Public Const fanic_Other_Collection As String = "1221"
+        End Class
+
+    End Module
+
+End Namespace
+
+Namespace AWSysBase
+
+    ''' <summary>The login parameter numbers (LG_GetParaStr) and the yes value of the flags.</summary>
+    Public Module DbConst
+        Public Const sgliDepartmentNo As Integer = 100
+        Public Const sgliEmployeeNo As Integer = 101
+        Public Const sgiYes As Integer = 1
     End Module
 
 End Namespace
