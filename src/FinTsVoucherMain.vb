@@ -1440,7 +1440,7 @@ Public Class FinTsVoucherMain
 
         Dim DTstrjibenchk As DataTable = G_objService.DB_ExecSelectSQLTable(strjibenchk, False)
 
-        Dim strdelsql As String = " Select VoucherID from finvoucher where VoucherNote like '%" & Replace(strzhangqi, "'", "''") & "平帐凭证%'"
+        Dim strdelsql As String = " Select VoucherID from finvoucher where VoucherNote like '%" & Replace(strzhangqi, "'", "''") & "%平帐凭证%'"
         Dim Dtdel As DataTable = G_objService.DB_ExecSelectSQLTable(strdelsql, False)
 
         If Dtdel.Rows.Count > 0 Then
@@ -1711,9 +1711,9 @@ Public Class FinTsVoucherMain
                 Dim decdiudu As Decimal = 0
                 Dim dectotaludb As Decimal = 0
 
-                strexchangeRate = lalalal.First.Field(Of Decimal)("kmqmyb")
-                deccucy = lalalal.First.Field(Of Decimal)("kmqmbwb")
-                intcucde = GetAccountingRate(strZhangQi, GetCurrID(Myrow("CurrencyType")))
+                strexchangeRate = lalalal.First.Field(Of String)("kmqmyb")
+                deccucy = lalalal.First.Field(Of String)("kmqmbwb")
+                intcucde = GetAccountingRate(strZhangQi, GetCurrID(lalalal.First()("CurrencyType")))
 
                 decdiudu = intcucde * strexchangeRate
                 dectotaludb = decdiudu - deccucy
@@ -1731,10 +1731,11 @@ Public Class FinTsVoucherMain
                     dectotalcredit += dectotaludb
                 End If
 
-                objVoucherfFooete.FinFeeTypeNo = Myrow("FinFeeTypeNo")
-                objVoucherfFooete.FeeTypeName = Myrow("FeTypeNoName")
+                objVoucherfFooete.VoucherID = voucherid
+                objVoucherfFooete.FinFeeTypeNo = lalalal.First()("FinFeeTypeNo")
+                objVoucherfFooete.FeeTypeName = lalalal.First()("FeTypeNoName")
                 objVoucherfFooete.FeeNote = "汇兑损益结转"
-                objVoucherfFooete.CurrencyType = GetCurrID(Myrow("CurrencyType"))
+                objVoucherfFooete.CurrencyType = GetCurrID(lalalal.First()("CurrencyType"))
                 objVoucherfFooete.VouFeeAmount = strexchangeRate
 
                 objVoucherfFooete.MakingDate = Now()
@@ -1906,16 +1907,16 @@ Public Class FinTsVoucherMain
                         objvoucherforfinotherOver.FinItemProjectType = CInt(pandun.Rows(i)("FinItemProjectType").ToString)
                         If Val(pandun.Rows(i)("a1").ToString) > Val(pandun.Rows(i)("a2").ToString) Then
                             objvoucherforfinotherOver.CreditDebitType = 0
-                            objvoucherforfinotherOver.VouDebitFee = 0
-                            objvoucherforfinotherOver.VouCreditFee = Val(pandun.Rows(i)("a1").ToString) - Val(pandun.Rows(i)("a2").ToString)
+                            objvoucherforfinotherOver.VouDebitFee = Val(pandun.Rows(i)("a1").ToString) - Val(pandun.Rows(i)("a2").ToString)
+                            objvoucherforfinotherOver.VouCreditFee = 0
                             objvoucherforfinotherOver.FeeAmount = Val(pandun.Rows(i)("a4").ToString) - Val(pandun.Rows(i)("a3").ToString)
-                            dectotalgoin += objvoucherforfinotherOver.VouCreditFee
+                            dectotalgoin += objvoucherforfinotherOver.VouDebitFee
                         Else
                             objvoucherforfinotherOver.CreditDebitType = 1
-                            objvoucherforfinotherOver.VouDebitFee = Val(pandun.Rows(i)("a2").ToString) - Val(pandun.Rows(i)("a1").ToString)
-                            objvoucherforfinotherOver.VouCreditFee = 0
+                            objvoucherforfinotherOver.VouDebitFee = 0
+                            objvoucherforfinotherOver.VouCreditFee = Val(pandun.Rows(i)("a2").ToString) - Val(pandun.Rows(i)("a1").ToString)
                             objvoucherforfinotherOver.FeeAmount = Val(pandun.Rows(i)("a3").ToString) - Val(pandun.Rows(i)("a4").ToString)
-                            dectotalloss += objvoucherforfinotherOver.VouDebitFee
+                            dectotalloss += objvoucherforfinotherOver.VouCreditFee
                         End If
                         objvoucherforfinotherOver.FeeNote = "损益结转"
                         listvoucher.Add(objvoucherforfinotherOver)
@@ -1933,14 +1934,14 @@ Public Class FinTsVoucherMain
             Dim objvoucherforfin As New FinVoucherFee
             objvoucherforfin.SetService(G_objService)
             Dim dectotal As Decimal = 0
-            dectotal = dectotalloss - dectotalgoin
+            dectotal = dectotalgoin - dectotalloss
             If dectotal > 0 Then
                 objvoucherforfin.CreditDebitType = 1
                 objvoucherforfin.VouDebitFee = 0
-                objvoucherforfin.VouCreditFee = dectotalloss - dectotalgoin
+                objvoucherforfin.VouCreditFee = dectotalgoin - dectotalloss
             Else
                 objvoucherforfin.CreditDebitType = 0
-                objvoucherforfin.VouDebitFee = dectotalgoin - dectotalloss
+                objvoucherforfin.VouDebitFee = dectotalloss - dectotalgoin
                 objvoucherforfin.VouCreditFee = 0
             End If
 

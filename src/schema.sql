@@ -72,6 +72,9 @@ CREATE TABLE SvcAccount (
     FinOverFlag int DEFAULT 0, FinOverDate datetime, FinOverPersonNo nvarchar(20) DEFAULT '', FinCloseFlag int DEFAULT 0,
     FinCloseDate datetime, FinClosePersonNo nvarchar(20) DEFAULT '', Zhangqi nvarchar(6) DEFAULT '',
     VoucherID int DEFAULT -1, Costcenter nvarchar(20) DEFAULT '',
+    TaxRate float DEFAULT 0, FinItemProjectType int DEFAULT 0, MgrcostFeeTypeNo nvarchar(20) DEFAULT '', MgrcostFeeRemark nvarchar(200) DEFAULT '',
+    MgrcostFeeDepartmentNo nvarchar(20) DEFAULT '', MgrcostFeeSessionNo nvarchar(20) DEFAULT '', MgrcostFeeUserNo nvarchar(20) DEFAULT '',
+    MgrcostFeeCostCenterNo nvarchar(20) DEFAULT '', MgrcostFeeObjectNo nvarchar(20) DEFAULT '',
     AccFeeCategoryType int DEFAULT 0, OldInvoID int DEFAULT -1, ProfitID int DEFAULT -1, ProInvoceID nvarchar(20) DEFAULT '',
     RedFlag int DEFAULT 0, RedDate datetime, RedPersonNo nvarchar(20) DEFAULT '',
     AccVoucherID int DEFAULT -1, InvoID int DEFAULT -1, InvPreID int DEFAULT -1, HBillID int DEFAULT -1, OrderBillID int DEFAULT -1,
@@ -182,7 +185,8 @@ CREATE TABLE MTFinItem (
 );
 CREATE TABLE MTAccountingRate (
     AccountingRateID INTEGER PRIMARY KEY,
-    StandardCurrency int DEFAULT 0, AccountingCurrency int DEFAULT 0, AccountingRate float DEFAULT 0, AccountingRateDate datetime
+    StandardCurrency int DEFAULT 0, AccountingCurrency int DEFAULT 0, AccountingRate float DEFAULT 0, AccountingRateDate datetime,
+    exchDate datetime, month nvarchar(2) DEFAULT '', CurrTo int DEFAULT 0, ExchRate float DEFAULT 0
 );
 
 -- Employees, their user groups, business partners and their contacts.
@@ -459,4 +463,20 @@ CREATE TABLE MTVoBudget (
 CREATE TABLE FinFeePlan (
     FeePlanID INTEGER PRIMARY KEY, FeePlanYear int DEFAULT 0, FeePlanMonth int DEFAULT 0,
     FeeFinItemNo nvarchar(20) DEFAULT '', FeePlanAmount float DEFAULT 0, SessionNo nvarchar(20) DEFAULT ''
+);
+-- Voucher templates and their items.
+CREATE TABLE FinTsVoucherMain (
+    VoucherMainID INTEGER PRIMARY KEY,
+    VoucherMainName nvarchar(100) DEFAULT '', VoucherFinType int DEFAULT 0,
+    VCdtDbtType int DEFAULT 0
+);
+CREATE TABLE FinTsVoucherItem (
+    VoucherItemID INTEGER PRIMARY KEY,
+    VoucherMainID int DEFAULT -1, ItemOrderIdx int DEFAULT 0, ItemCdtDbtType int DEFAULT 0,
+    ItemCacuType int DEFAULT 0, ItemFeeTypeNo nvarchar(100) DEFAULT '',
+    ItemFeeNote nvarchar(100) DEFAULT '', ItemBankNo nvarchar(100) DEFAULT '',
+    ItemAccType int DEFAULT -1, ItemCurrency int DEFAULT -1, ItemAccCdtDbtType int DEFAULT -1,
+    AccInnerType int DEFAULT -1, CostCenterNo nvarchar(100) DEFAULT '',
+    ItemACCFeeTypeNo nvarchar(100) DEFAULT '', SumByBillTo int DEFAULT 0,
+    SumByCostcenter int DEFAULT 0, SumByStdCurr int DEFAULT 0
 );

@@ -42,9 +42,9 @@ Namespace AWSysBase
             s = Regex.Replace(s, "\bdelete\s+(?!from\b)([\w\.\[\]]+)", "delete from $1", RX)
             ' dbo.[NAME](...) -> NAME(...), a function registered with SQLite (DbFunctions)
             s = Regex.Replace(s, "\bdbo\.\[?(\w+)\]?\s*\(", "$1(", RX)
-            ' STUFF((SELECT [distinct] ',' + x FROM ... FOR XML PATH('')),1,1,'') -> the values of x joined with ','
-            s = Regex.Replace(s, "\bSTUFF\s*\(\s*\(\s*SELECT\s+(distinct\s+)?','\s*\+\s*(.+?)\s+FROM\s+(.+?)\s+FOR\s+XML\s+path\s*\(\s*''\s*\)\s*\)\s*,\s*1\s*,\s*1\s*,\s*''\s*\)",
-                              "(select group_concat(v, ',') from (select $1$2 as v from $3))", RX)
+            ' STUFF((SELECT [distinct] ',' + x FROM ... FOR XML PATH('')),1,1,'') -> the values of x joined with ',' (or the separator given)
+            s = Regex.Replace(s, "\bSTUFF\s*\(\s*\(\s*SELECT\s+(distinct\s+)?'(.)'\s*\+\s*(.+?)\s+FROM\s+(.+?)\s+FOR\s+XML\s+path\s*\(\s*''\s*\)\s*\)\s*,\s*1\s*,\s*1\s*,\s*''\s*\)",
+                              "(select group_concat(v, '$2') from (select $1$3 as v from $4))", RX)
             ' ifnull(x, N) = 'M' -> ifnull(x, N) = M: a number in quotes compared with a numeric expression
             s = Regex.Replace(s, "\bifnull\(([^()']*),\s*(-?\d+)\s*\)\s*(=|<>)\s*'\s*(-?\d+(\.\d+)?)\s*'", "ifnull($1,$2) $3 $4", RX)
             ' trim(a) + trim(b), trim(a) + 'text': string concatenation -> ||
