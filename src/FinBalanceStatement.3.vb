@@ -120,10 +120,10 @@ Partial Public Class FinBalanceStatement : Inherits SvcHBill
         If lcurr = 0 Then
             For index = 0 To dt_BalanceBasic.Rows.Count - 1
                 Dim NewRow As DataRow = lrecordT.NewRow
-                ' Rows with BeginFlag = 1 are handled in this pass and rows with BeginFlag = 0 in
-                ' the next one, so the two kinds never share a pass.
-                If Val(dt_BalanceBasic.Rows(index)("BeginFlag").ToString) = 1 Then
-                    Dim data = From bucket In lrecordT Where bucket("FinItemNo") = Val(dt_BalanceBasic.Rows(index)("FinItemNo").ToString)
+                ' Period rows (BeginFlag 0) are handled in this pass, with their opening from the
+                ' opening rows of the same key; opening rows left alone follow in the next one.
+                If Val(dt_BalanceBasic.Rows(index)("BeginFlag").ToString) = 0 Then
+                    Dim data = From bucket In dt_BalanceBasic Where Val(bucket("BeginFlag").ToString) = 1 AndAlso SameBalanceKey(bucket, dt_BalanceBasic.Rows(index))
 
                     Dim dtFinItem As New DataTable
                     ' The account must exist in the account master. Rows(0) is read without a
@@ -257,8 +257,8 @@ Partial Public Class FinBalanceStatement : Inherits SvcHBill
 
             For index = 0 To dt_BalanceBasic.Rows.Count - 1
                 Dim NewRow As DataRow = lrecordT.NewRow
-                If Val(dt_BalanceBasic.Rows(index)("BeginFlag").ToString) = 0 Then
-                    Dim data = From bucket In dt_BalanceBasic Where bucket("FinItemNo") = Val(dt_BalanceBasic.Rows(index)("FinItemNo").ToString) And bucket("VouDepartment") = Val(dt_BalanceBasic.Rows(index)("VouDepartment").ToString) And bucket("VouSession") = Val(dt_BalanceBasic.Rows(index)("VouSession").ToString) And bucket("VouUser") = Val(dt_BalanceBasic.Rows(index)("VouUser").ToString) And bucket("VouCostObject") = Val(dt_BalanceBasic.Rows(index)("VouCostObject").ToString) And bucket("VouObject") = Val(dt_BalanceBasic.Rows(index)("VouObject").ToString) And bucket("VouProject") = Val(dt_BalanceBasic.Rows(index)("VouProject").ToString)
+                If Val(dt_BalanceBasic.Rows(index)("BeginFlag").ToString) = 1 Then
+                    Dim data = From bucket In dt_BalanceBasic Where Val(bucket("BeginFlag").ToString) = 0 AndAlso SameBalanceKey(bucket, dt_BalanceBasic.Rows(index))
 
 
                     If data.Count > 0 Then
@@ -305,14 +305,14 @@ Partial Public Class FinBalanceStatement : Inherits SvcHBill
                         NewRow("Initial_Debit_BEN") = Val(data.First()("Local_Debit"))
                         NewRow("Initial_Credit_BEN") = Val(data.First()("Local_Credit"))
                     Else
-                        NewRow("Initial_Debit_BEN") = 0
-                        NewRow("Initial_Credit_BEN") = 0
+                        NewRow("Initial_Debit_BEN") = Val(dt_BalanceBasic.Rows(index)("Local_Debit").ToString)
+                        NewRow("Initial_Credit_BEN") = Val(dt_BalanceBasic.Rows(index)("Local_Credit").ToString)
 
                     End If
 
 
-                    NewRow("Current_Debit_BEN") = Val(dt_BalanceBasic.Rows(index)("Local_Debit").ToString)
-                    NewRow("Current_Credit_BEN") = Val(dt_BalanceBasic.Rows(index)("Local_Credit").ToString)
+                    NewRow("Current_Debit_BEN") = 0
+                    NewRow("Current_Credit_BEN") = 0
                     If dtFinItem.Rows(0)("DebitCreditFlag").ToString = 0 Then
                         Dim lFinal_Balance As Decimal
                         lFinal_Balance = Val(NewRow("Initial_Debit_BEN")) + Val(NewRow("Current_Debit_BEN")) - Val(NewRow("Initial_Credit_BEN")) - Val(NewRow("Current_Credit_BEN"))
@@ -398,7 +398,7 @@ Partial Public Class FinBalanceStatement : Inherits SvcHBill
 
             If Val(dt_Balance_Before.Rows(index)("BeginFlag").ToString) = 0 Then
 
-                Dim data = From bucket In dt_Balance_Before Where bucket("FinItemNo") = Val(dt_Balance_Before.Rows(index)("FinItemNo").ToString) And bucket("VouDepartment") = Val(dt_Balance_Before.Rows(index)("VouDepartment").ToString) And bucket("VouSession") = Val(dt_Balance_Before.Rows(index)("VouSession").ToString) And bucket("VouUser") = Val(dt_Balance_Before.Rows(index)("VouUser").ToString) And bucket("VouCostObject") = Val(dt_Balance_Before.Rows(index)("VouCostObject").ToString) And bucket("VouObject") = Val(dt_Balance_Before.Rows(index)("VouObject").ToString) And bucket("VouProject") = Val(dt_Balance_Before.Rows(index)("VouProject").ToString)
+                Dim data = From bucket In dt_Balance_Before Where Val(bucket("BeginFlag").ToString) = 1 AndAlso SameBalanceKey(bucket, dt_Balance_Before.Rows(index))
 
                 Dim dtFinItem As New DataTable
                 dtFinItem = Me.GET_MTFinItem({CStr(Val(dt_Balance_Before.Rows(index)("FinItemNo").ToString))})
@@ -519,7 +519,7 @@ Partial Public Class FinBalanceStatement : Inherits SvcHBill
             If Val(dt_Balance_Before.Rows(index)("BeginFlag").ToString) = 1 Then
 
 
-                Dim data = From bucket In dt_CurrentT Where bucket("FinItemNo") = Val(dt_Balance_Before.Rows(index)("FinItemNo").ToString) And bucket("VouDepartment") = Val(dt_Balance_Before.Rows(index)("VouDepartment").ToString) And bucket("VouSession") = Val(dt_Balance_Before.Rows(index)("VouSession").ToString) And bucket("VouUser") = Val(dt_Balance_Before.Rows(index)("VouUser").ToString) And bucket("VouCostObject") = Val(dt_Balance_Before.Rows(index)("VouCostObject").ToString) And bucket("VouObject") = Val(dt_Balance_Before.Rows(index)("VouObject").ToString) And bucket("VouProject") = Val(dt_Balance_Before.Rows(index)("VouProject").ToString)
+                Dim data = From bucket In dt_Balance_Before Where Val(bucket("BeginFlag").ToString) = 0 AndAlso SameBalanceKey(bucket, dt_Balance_Before.Rows(index))
 
                 If data.Count > 0 Then
                     Continue For
@@ -625,7 +625,7 @@ Partial Public Class FinBalanceStatement : Inherits SvcHBill
         Next
 
         ' dt_BalancePeriod is built from dt_Balance_Before_N in two passes: period rows first,
-        ' then opening-only rows. Unlike dt_CurrentT, matching here is by account number alone.
+        ' then opening-only rows, matched by account and the dimensions carried, as for dt_CurrentT.
         Dim dt_BalancePeriod As DataTable = dt_Balance_Resule.Clone
 
         For index As Integer = 0 To dt_Balance_Before_N.Rows.Count - 1
@@ -634,7 +634,7 @@ Partial Public Class FinBalanceStatement : Inherits SvcHBill
             If Val(dt_Balance_Before_N.Rows(index)("BeginFlag").ToString) = 0 Then
 
 
-                Dim data = From bucket In dt_Balance_Before_N Where bucket("FinItemNo") = Val(dt_Balance_Before_N.Rows(index)("FinItemNo").ToString)
+                Dim data = From bucket In dt_Balance_Before_N Where Val(bucket("BeginFlag").ToString) = 1 AndAlso SameBalanceKey(bucket, dt_Balance_Before_N.Rows(index))
 
                 Dim dtFinItem As New DataTable
                 dtFinItem = Me.GET_MTFinItem({CStr(Val(dt_Balance_Before_N.Rows(index)("FinItemNo").ToString))})
@@ -745,9 +745,7 @@ Partial Public Class FinBalanceStatement : Inherits SvcHBill
 
             If Val(dt_Balance_Before_N.Rows(index)("BeginFlag").ToString) = 1 Then
 
-                ' Matching is by account number only, so an account that already has any period
-                ' row gets no opening-only row, whatever its dimensions.
-                Dim data = From bucket In dt_BalancePeriod Where bucket("FinItemNo") = Val(dt_Balance_Before_N.Rows(index)("FinItemNo").ToString)
+                Dim data = From bucket In dt_Balance_Before_N Where Val(bucket("BeginFlag").ToString) = 0 AndAlso SameBalanceKey(bucket, dt_Balance_Before_N.Rows(index))
 
 
                 If data.Count > 0 Then
@@ -863,7 +861,7 @@ Partial Public Class FinBalanceStatement : Inherits SvcHBill
             If Val(dt_Balance_Current_N.Rows(index)("BeginFlag").ToString) = 0 Then
 
 
-                Dim data = From bucket In dt_Balance_Current_N Where bucket("FinItemNo") = Val(dt_Balance_Current_N.Rows(index)("FinItemNo").ToString)
+                Dim data = From bucket In dt_Balance_Current_N Where Val(bucket("BeginFlag").ToString) = 1 AndAlso SameBalanceKey(bucket, dt_Balance_Current_N.Rows(index))
 
                 Dim dtFinItem As New DataTable
                 dtFinItem = Me.GET_MTFinItem({CStr(Val(dt_Balance_Current_N.Rows(index)("FinItemNo").ToString))})
@@ -973,7 +971,7 @@ Partial Public Class FinBalanceStatement : Inherits SvcHBill
             If Val(dt_Balance_Current_N.Rows(index)("BeginFlag").ToString) = 1 Then
 
 
-                Dim data = From bucket In dt_BalanceTotal Where bucket("FinItemNo") = Val(dt_Balance_Current_N.Rows(index)("FinItemNo").ToString)
+                Dim data = From bucket In dt_Balance_Current_N Where Val(bucket("BeginFlag").ToString) = 0 AndAlso SameBalanceKey(bucket, dt_Balance_Current_N.Rows(index))
 
 
                 If data.Count > 0 Then
@@ -1077,10 +1075,10 @@ Partial Public Class FinBalanceStatement : Inherits SvcHBill
 
         Next
 
-        ' Only accounts that also occur in dt_CurrentT are carried into the result. A period row
-        ' for any other account is dropped.
+        ' A roll-up row is carried into the result when an account of dt_CurrentT lies under it
+        ' (its number starts with the roll-up's).
         For index As Integer = 0 To dt_BalancePeriod.Rows.Count - 1
-            Dim data = From bucket In dt_CurrentT Where bucket("FinItemNo") = Val(dt_BalancePeriod.Rows(index)("FinItemNo").ToString)
+            Dim data = From bucket In dt_CurrentT Where bucket("FinItemNo").ToString.StartsWith(CStr(Val(dt_BalancePeriod.Rows(index)("FinItemNo").ToString)))
             If data.Count > 0 Then
 
                 Dim NewRow As DataRow = dt_Balance_Resule.NewRow
@@ -1134,9 +1132,9 @@ Partial Public Class FinBalanceStatement : Inherits SvcHBill
         Next
 
         For index As Integer = 0 To dt_BalanceTotal.Rows.Count - 1
-            Dim data = From bucket In dt_CurrentT Where bucket("FinItemNo") = Val(dt_BalanceTotal.Rows(index)("FinItemNo").ToString)
-            ' Total rows follow the same rule as period rows: accounts absent from dt_CurrentT are
-            ' skipped.
+            Dim data = From bucket In dt_CurrentT Where bucket("FinItemNo").ToString.StartsWith(CStr(Val(dt_BalanceTotal.Rows(index)("FinItemNo").ToString)))
+            ' Total rows follow the same rule as period rows: roll-ups with no account of
+            ' dt_CurrentT under them are skipped.
             If data.Count > 0 Then
 
                 ' Total amounts are added into the first result row with the same account number.
@@ -1266,7 +1264,7 @@ Partial Public Class FinBalanceStatement : Inherits SvcHBill
             ' The asset and liability subtotals leave out level-one accounts whose name contains
             ' the marker text in this filter. The equity and profit-and-loss subtotals apply no
             ' such exclusion.
-            dt_Balance_Resule.DefaultView.RowFilter = " FinItemNo like '1%' and  FinItemLevel='1级科目'  and FinItemName not like '%拟内部%'"
+            dt_Balance_Resule.DefaultView.RowFilter = " FinItemNo like '1%' and  FinItemLevel='1级科目'  and FinItemName not like '%拟内部%' and Currency='本位币'"
             dt_FinItemStatistic = New DataTable
             dt_FinItemStatistic = dt_Balance_Resule.DefaultView.ToTable
             If dt_FinItemStatistic.Rows.Count > 0 Then
@@ -1312,7 +1310,7 @@ Partial Public Class FinBalanceStatement : Inherits SvcHBill
 
             End If
             ' Same as the asset subtotal, for account numbers starting with 2.
-            dt_Balance_Resule.DefaultView.RowFilter = " FinItemNo like '2%' and  FinItemLevel='1级科目'  and FinItemName not like '%拟内部%' "
+            dt_Balance_Resule.DefaultView.RowFilter = " FinItemNo like '2%' and  FinItemLevel='1级科目'  and FinItemName not like '%拟内部%'  and Currency='本位币'"
 
             dt_FinItemStatistic = New DataTable
             dt_FinItemStatistic = dt_Balance_Resule.DefaultView.ToTable
@@ -1346,7 +1344,7 @@ Partial Public Class FinBalanceStatement : Inherits SvcHBill
 
             End If
             ' Equity subtotal for account numbers starting with 3, with no name exclusion.
-            dt_Balance_Resule.DefaultView.RowFilter = " FinItemNo like '3%' and  FinItemLevel='1级科目' "
+            dt_Balance_Resule.DefaultView.RowFilter = " FinItemNo like '3%' and  FinItemLevel='1级科目'  and Currency='本位币'"
             dt_FinItemStatistic = New DataTable
             dt_FinItemStatistic = dt_Balance_Resule.DefaultView.ToTable
 
@@ -1384,7 +1382,7 @@ Partial Public Class FinBalanceStatement : Inherits SvcHBill
 
             ' Profit-and-loss subtotal for account numbers starting with 5, with no name
             ' exclusion. Its sort code 599999 places it after every account starting with 5.
-            dt_Balance_Resule.DefaultView.RowFilter = " FinItemNo like '5%' and  FinItemLevel='1级科目' "
+            dt_Balance_Resule.DefaultView.RowFilter = " FinItemNo like '5%' and  FinItemLevel='1级科目'  and Currency='本位币'"
 
             dt_FinItemStatistic = New DataTable
             dt_FinItemStatistic = dt_Balance_Resule.DefaultView.ToTable
@@ -1471,5 +1469,13 @@ Partial Public Class FinBalanceStatement : Inherits SvcHBill
 
     End Function
 
+
+    ''' <summary>True when two balance source rows are of the same account, currency and the dimensions the source carries.</summary>
+    Private Function SameBalanceKey(rowA As DataRow, rowB As DataRow) As Boolean
+        For Each strColumn As String In {"FinItemNo", "Currency", "VouDepartment", "VouSession", "VouUser", "VouCostObject", "VouObject", "VouProject"}
+            If rowA.Table.Columns.Contains(strColumn) AndAlso G_objService.SB_MyTrim(rowA(strColumn)) <> G_objService.SB_MyTrim(rowB(strColumn)) Then Return False
+        Next
+        Return True
+    End Function
 
 End Class

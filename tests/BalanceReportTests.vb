@@ -24,6 +24,32 @@ Public Class BalanceReportTests
         Return String.Join(";", tab.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", cols.Select(Function(c) r(c).ToString()))))
     End Function
 
+    Private Shared Function Balance(svc As SysServer, lcurr As Integer, lDepartment As Integer, lDetail As Integer, lLevel As Integer) As String
+        Dim tab = New FinBalanceStatement With {.G_objService = svc}._BMS_Blance_report(Opening, Movement, lcurr, lDepartment, 0, 0, 0, 0, 0, "", "", 0, lDetail, lLevel)
+        Return String.Join(";", tab.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", {r("FinItemNo"), r("Currency"), If(tab.Columns.Contains("VouDepartment"), r("VouDepartment"), ""),
+                                                                                                r("Initial_Debit_BEN"), r("Initial_Credit_BEN"), r("Current_Debit_BEN"), r("Current_Credit_BEN"), r("Final_Debit_BEN"), r("Final_Credit_BEN")}.Where(Function(x) x.ToString() <> ""))))
+    End Function
+
+    <Fact>
+    Public Sub _BMS_Blance_report_OpeningPlusPeriodIsClosing_ByLevelCurrencyAndDepartment()
+        Dim svc = Seed()
+        Exec(svc, "insert into MTDepartment (DepartmentNo, DepartmentNameC) values ('D1','Sales'),('D2','Ops')")
+        Exec(svc, "update FinVoucherFee set VouDepartmentNo='D1' where VoucherID=1")
+        Exec(svc, "update FinVoucherFee set VouDepartmentNo='D2' where VoucherID=2")
+        Exec(svc, "update FinMonthlyCloseDetail set CloseDepartment='D1'")
+        ' Local currency: the first-level 1122 over its 112201, the subtotals of assets and liabilities.
+        Assert.Equal("1002 本位币 0.00 0.00 350.00 0.00 350.00 0.00;1122 本位币 500.00 0.00 100.00 350.00 250.00 0.00;112201 本位币 500.00 0.00 100.00 350.00 250.00 0.00;" &
+                     "500.00 0.00 450.00 350.00 600.00 0.00;2202 本位币 0.00 80.00 0.00 0.00 0.00 80.00;0.00 80.00 0.00 0.00 0.00 80.00;6001 本位币 0.00 0.00 0.00 100.00 0.00 100.00",
+                     Balance(svc, 1, 0, 0, 0))
+        ' With foreign currency each account also has its rows by currency; the subtotals count the local rows once.
+        Dim strForeign = Balance(svc, 0, 0, 0, 0)
+        Assert.Contains("1002 USD 0.00 0.00 350.00 0.00 350.00 0.00;1002 本位币", strForeign)
+        Assert.Contains(";500.00 0.00 450.00 350.00 600.00 0.00;", strForeign)
+        ' By department at level 1: each department with its own opening.
+        Assert.Equal("1002 本位币 Ops 0.00 0.00 350.00 0.00 350.00 0.00;1122 本位币 Sales 500.00 0.00 100.00 0.00 600.00 0.00;1122 本位币 Ops 0.00 0.00 0.00 350.00 0.00 350.00",
+                     String.Join(";", Balance(svc, 1, 1, 1, 1).Split(";"c).Take(3)))
+    End Sub
+
     <Fact>
     Public Sub GetCurrAndGetFinpro()
         Dim f As New FinBalanceStatement
