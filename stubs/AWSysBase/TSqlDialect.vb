@@ -91,81 +91,82 @@ Namespace AWSysBase
         End Function
 
         ''' <summary>
+        ''' Each call to a function that strNames names (a regex alternation) rewritten: rewrite takes
+        ''' the match, its name in group 1, and the call's arguments, and gives the call's replacement,
+        ''' or Nothing to leave the rest of the text as it stands.
+        ''' </summary>
+        Private Function RewriteCalls(s As String, strNames As String, rewrite As Func(Of Match, List(Of String), String)) As String
+            Dim rxCall As New Regex("\b(" & strNames & ")\s*\(", RX)
+            Dim m As Match = rxCall.Match(s)
+            While m.Success
+                Dim lArgs As Integer = m.Index + m.Length
+                Dim lEnd As Integer = QueryEnd(s, lArgs)
+                If lEnd >= s.Length Then Exit While
+                Dim strNew As String = rewrite(m, SplitTopLevel(s, lArgs, lEnd))
+                If strNew Is Nothing Then Exit While
+                s = s.Substring(0, m.Index) & strNew & s.Substring(lEnd + 1)
+                m = rxCall.Match(s)
+            End While
+            Return s
+        End Function
+
+        ''' <summary>The text from lStart to lEnd split at the commas that stand outside brackets and quotes.</summary>
+        Private Function SplitTopLevel(s As String, lStart As Integer, lEnd As Integer) As List(Of String)
+            Dim parts As New List(Of String)
+            Dim lPart As Integer = lStart
+            For Each p As KeyValuePair(Of Integer, Integer) In Unquoted(s, lStart)
+                If p.Key >= lEnd Then Exit For
+                If p.Value = 0 AndAlso s(p.Key) = ","c Then
+                    parts.Add(s.Substring(lPart, p.Key - lPart))
+                    lPart = p.Key + 1
+                End If
+            Next
+            parts.Add(s.Substring(lPart, lEnd - lPart))
+            Return parts
+        End Function
+
+        ''' <summary>
         ''' convert(type, x [, style]) -> cast: text types of length N keep the first N characters,
         ''' as SQL Server cuts them; decimal(p, s) rounds to s places; int casts to integer.
         ''' </summary>
         Private Function ConvertCalls(s As String) As String
-            Dim m As Match = Regex.Match(s, "\bconvert\s*\(", RX)
-            While m.Success
-                Dim lEnd As Integer
-                Dim args As List(Of String) = CallArgs(s, m.Index + m.Length, lEnd)
-                If lEnd >= s.Length Then Exit While
-                Dim t As Match = Regex.Match(args(0).Trim(), "^(\w+)\s*(\(\s*(\d+)\s*(,\s*(\d+)\s*)?\))?$", RX)
-                Dim strExpr As String = args(1)
-                Dim strType As String = t.Groups(1).Value.ToLowerInvariant()
-                Dim strNew As String
-                If strType.EndsWith("char") AndAlso args.Count > 2 AndAlso Not t.Groups(3).Success Then
-                    ' a date style without a length: 23 yyyy-mm-dd, 120 yyyy-mm-dd hh:mi:ss, 112 yyyymmdd
-                    Dim strStyle As String = args(2).Trim()
-                    strNew = If(strStyle = "112", "replace(substr(" & strExpr & ",1,10),'-','')", "substr(" & strExpr & ",1," & If(strStyle = "120", "19", "10") & ")")
-                ElseIf strType.EndsWith("char") Then
-                    strNew = If(t.Groups(3).Success, "substr(cast(" & strExpr & " as text),1," & t.Groups(3).Value & ")", "cast(" & strExpr & " as text)")
-                ElseIf strType = "decimal" OrElse strType = "numeric" Then
-                    strNew = "round(cast(" & strExpr & " as real)," & If(t.Groups(5).Success, t.Groups(5).Value, "0") & ")"
-                ElseIf strType.EndsWith("int") Then
-                    strNew = "cast(" & strExpr & " as integer)"
-                Else
-                    strNew = "cast(" & strExpr & " as " & strType & ")"
-                End If
-                s = s.Substring(0, m.Index) & strNew & s.Substring(lEnd + 1)
-                m = Regex.Match(s, "\bconvert\s*\(", RX)
-            End While
-            Return s
-        End Function
-
-        ''' <summary>The arguments of the call whose bracket opens before lArgs, and where it closes.</summary>
-        Private Function CallArgs(s As String, lArgs As Integer, ByRef lEnd As Integer) As List(Of String)
-            lEnd = QueryEnd(s, lArgs)
-            Dim args As New List(Of String)
-            Dim lStart As Integer = lArgs
-            For Each p As KeyValuePair(Of Integer, Integer) In Unquoted(s, lArgs)
-                If p.Key >= lEnd Then Exit For
-                If p.Value = 0 AndAlso s(p.Key) = ","c Then
-                    args.Add(s.Substring(lStart, p.Key - lStart))
-                    lStart = p.Key + 1
-                End If
-            Next
-            args.Add(s.Substring(lStart, lEnd - lStart))
-            Return args
+            Return RewriteCalls(s, "convert",
+                Function(m, args)
+                    Dim t As Match = Regex.Match(args(0).Trim(), "^(\w+)\s*(\(\s*(\d+)\s*(,\s*(\d+)\s*)?\))?$", RX)
+                    Dim strExpr As String = args(1)
+                    Dim strType As String = t.Groups(1).Value.ToLowerInvariant()
+                    If strType.EndsWith("char") AndAlso args.Count > 2 AndAlso Not t.Groups(3).Success Then
+                        ' a date style without a length: 23 yyyy-mm-dd, 120 yyyy-mm-dd hh:mi:ss, 112 yyyymmdd
+                        Dim strStyle As String = args(2).Trim()
+                        Return If(strStyle = "112", "replace(substr(" & strExpr & ",1,10),'-','')", "substr(" & strExpr & ",1," & If(strStyle = "120", "19", "10") & ")")
+                    ElseIf strType.EndsWith("char") Then
+                        Return If(t.Groups(3).Success, "substr(cast(" & strExpr & " as text),1," & t.Groups(3).Value & ")", "cast(" & strExpr & " as text)")
+                    ElseIf strType = "decimal" OrElse strType = "numeric" Then
+                        Return "round(cast(" & strExpr & " as real)," & If(t.Groups(5).Success, t.Groups(5).Value, "0") & ")"
+                    ElseIf strType.EndsWith("int") Then
+                        Return "cast(" & strExpr & " as integer)"
+                    End If
+                    Return "cast(" & strExpr & " as " & strType & ")"
+                End Function)
         End Function
 
         ''' <summary>year(x), month(x), day(x) -> the part as an integer (strftime).</summary>
         Private Function DatePartCalls(s As String) As String
-            Dim m As Match = Regex.Match(s, "\b(year|month|day)\s*\(", RX)
-            While m.Success
-                Dim lEnd As Integer
-                Dim args As List(Of String) = CallArgs(s, m.Index + m.Length, lEnd)
-                If lEnd >= s.Length Then Exit While
-                Dim strFormat As String = If(m.Groups(1).Value.ToLowerInvariant() = "year", "%Y", If(m.Groups(1).Value.ToLowerInvariant() = "month", "%m", "%d"))
-                s = s.Substring(0, m.Index) & "cast(strftime('" & strFormat & "'," & args(0) & ") as integer)" & s.Substring(lEnd + 1)
-                m = Regex.Match(s, "\b(year|month|day)\s*\(", RX)
-            End While
-            Return s
+            Return RewriteCalls(s, "year|month|day",
+                Function(m, args)
+                    Dim strFormat As String = If(m.Groups(1).Value.ToLowerInvariant() = "year", "%Y", If(m.Groups(1).Value.ToLowerInvariant() = "month", "%m", "%d"))
+                    Return "cast(strftime('" & strFormat & "'," & args(0) & ") as integer)"
+                End Function)
         End Function
 
         ''' <summary>left(x, n) -> substr(x, 1, n); right(x, n) -> substr(x, -n).</summary>
         Private Function LeftRightCalls(s As String) As String
-            Dim m As Match = Regex.Match(s, "\b(left|right)\s*\(", RX)
-            While m.Success
-                Dim lEnd As Integer
-                Dim args As List(Of String) = CallArgs(s, m.Index + m.Length, lEnd)
-                If lEnd >= s.Length OrElse args.Count <> 2 Then Exit While
-                Dim strNew As String = If(m.Groups(1).Value.ToLowerInvariant() = "left",
-                    "substr(" & args(0) & ",1," & args(1) & ")", "substr(" & args(0) & ",-(" & args(1) & "))")
-                s = s.Substring(0, m.Index) & strNew & s.Substring(lEnd + 1)
-                m = Regex.Match(s, "\b(left|right)\s*\(", RX)
-            End While
-            Return s
+            Return RewriteCalls(s, "left|right",
+                Function(m, args)
+                    If args.Count <> 2 Then Return Nothing
+                    Return If(m.Groups(1).Value.ToLowerInvariant() = "left",
+                        "substr(" & args(0) & ",1," & args(1) & ")", "substr(" & args(0) & ",-(" & args(1) & "))")
+                End Function)
         End Function
 
         ''' <summary>
@@ -178,16 +179,7 @@ Namespace AWSysBase
             Dim lFrom As Integer = TopLevelWord(s, "from", 0)
             Dim lWhere As Integer = If(lFrom < 0, -1, TopLevelWord(s, "where", lFrom + 4))
             If lWhere < 0 Then Return s
-            Dim items As New List(Of String)
-            Dim lStart As Integer = lFrom + 4
-            For Each p As KeyValuePair(Of Integer, Integer) In Unquoted(s, lStart)
-                If p.Key >= lWhere Then Exit For
-                If p.Value = 0 AndAlso s(p.Key) = ","c Then
-                    items.Add(s.Substring(lStart, p.Key - lStart).Trim())
-                    lStart = p.Key + 1
-                End If
-            Next
-            items.Add(s.Substring(lStart, lWhere - lStart).Trim())
+            Dim items As List(Of String) = SplitTopLevel(s, lFrom + 4, lWhere).Select(Function(x) x.Trim()).ToList()
             Dim outer As New List(Of KeyValuePair(Of String, String))
             For Each m As Match In joins
                 Dim strAlias As String = m.Groups(2).Value
