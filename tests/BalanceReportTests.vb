@@ -20,10 +20,6 @@ Public Class BalanceReportTests
         Return svc
     End Function
 
-    Private Shared Function Lines(tab As DataTable, ParamArray cols() As String) As String
-        Return String.Join(";", tab.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", cols.Select(Function(c) r(c).ToString()))))
-    End Function
-
     Private Shared Function Balance(svc As SysServer, lcurr As Integer, lDepartment As Integer, lDetail As Integer, lLevel As Integer) As String
         Dim tab = New FinBalanceStatement With {.G_objService = svc}._BMS_Blance_report(Opening, Movement, lcurr, lDepartment, 0, 0, 0, 0, 0, "", "", 0, lDetail, lLevel)
         Return String.Join(";", tab.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", {r("FinItemNo"), r("Currency"), If(tab.Columns.Contains("VouDepartment"), r("VouDepartment"), ""),

@@ -26,10 +26,6 @@ Public Class LedgerReportTests
         Return o
     End Function
 
-    Private Shared Function Lines(tab As DataTable, ParamArray cols() As String) As String
-        Return String.Join(";", tab.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", cols.Select(Function(c) r(c).ToString()))))
-    End Function
-
     <Fact>
     Public Sub getYE_TrialBalanceOfFirstLevelAccounts_ClassAndCurrencyTotals()
         Dim tab = Report(Seed()).getYE(Opening, Movement)

@@ -37,4 +37,9 @@ Public Module TestDb
         Return svc.DB_ExecSelectSQLTable(strSQL).Rows(0)(0)
     End Function
 
+    ''' <summary>A table's rows, the columns asked joined by spaces, the rows by ';'.</summary>
+    Public Function Lines(tab As DataTable, ParamArray cols() As String) As String
+        Return String.Join(";", tab.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", cols.Select(Function(c) r(c).ToString()))))
+    End Function
+
 End Module
