@@ -102,10 +102,7 @@ Namespace AWSysBase
         ''' <summary>Runs an INSERT and returns the new identity key, or -1 when it fails.</summary>
         Public Function DB_GetInsertID(strSQL As String, Optional bFlag As Boolean = False) As Integer
             Try
-                ExecNonQuery(TSqlDialect.Translate(strSQL))
-                Using cmd As New SqliteCommand("select last_insert_rowid()", objConnection)
-                    Return CInt(cmd.ExecuteScalar())
-                End Using
+                Return ExecInsert(TSqlDialect.Translate(strSQL), Nothing)
             Catch ex As Exception
                 Sys_WriteDebug("DB_GetInsertID", ex.Message & " : " & strSQL)
                 Return -1
