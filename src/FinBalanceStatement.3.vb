@@ -1137,11 +1137,9 @@ Partial Public Class FinBalanceStatement : Inherits SvcHBill
             ' dt_CurrentT under them are skipped.
             If data.Count > 0 Then
 
-                ' Total amounts are added into the first result row with the same account number.
-                ' With a breakdown, the other rows for that account keep only the amounts they
-                ' were built with. If the account has no result row yet, the total row is added as
-                ' its own row.
-                Dim dataResult = From bucket In dt_Balance_Resule Where bucket("FinItemNo") = Val(dt_BalanceTotal.Rows(index)("FinItemNo").ToString)
+                ' Total amounts are added into the result row with the same account and breakdown.
+                ' If there is no such row yet, the total row is added as its own row.
+                Dim dataResult = From bucket In dt_Balance_Resule Where SameBalanceKey(bucket, dt_BalanceTotal.Rows(index))
                 If dataResult.Count > 0 Then
                     If lcurr = 0 Then
                         ' The columns hold text, so each stored value is read back and added as a

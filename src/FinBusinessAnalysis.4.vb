@@ -69,11 +69,11 @@ Partial Public Class FinBusinessAnalysis
         strs = strs & vbCrLf & Shtime
         strs = strs & vbCrLf & " group by year(finvoucher.voucherdate) ,month(finvoucher.voucherdate))b "
         strs = strs & vbCrLf & " on a.d1=b.d1+1 and a.d2=b.d2 "
-        strs = strs & vbCrLf & " left join (select FeePlanYear d1,FeeFinItemNo,FeePlanMonth d2,SUM(FeePlanAmount) moneysss from FinFeePlan "
+        strs = strs & vbCrLf & " left join (select FeePlanYear d1,FeePlanMonth d2,SUM(FeePlanAmount) moneysss from FinFeePlan "
         strs = strs & vbCrLf & "left join MTSection on FinFeePlan.SessionNo=MTSection.SectionNo left join MTProfitCenter on MTSection.ProfitCenterNo=MTProfitCenter.ProfitCenterNo"
         strs = strs & vbCrLf & "  where FeeFinItemNo <>'55020102' and FeeFinItemNo <>'550221' and FeeFinItemNo <>'550222' and FeeFinItemNo <>'550299' and (left(FeeFinItemNo,4)='5501' or left(FeeFinItemNo,4)='5502')  "
         strs = strs & vbCrLf & StrPlan
-        strs = strs & vbCrLf & " group by FeePlanYear,FeePlanMonth,FeeFinItemNo)Plans on  a.d1=Plans.d1 and a.d2=Plans.d2 "
+        strs = strs & vbCrLf & " group by FeePlanYear,FeePlanMonth)Plans on  a.d1=Plans.d1 and a.d2=Plans.d2 "
         Dim dat2 As DataTable = G_objService.DB_ExecSelectSQLTable(strs, False)
 
 
@@ -89,11 +89,11 @@ Partial Public Class FinBusinessAnalysis
         str2 = str2 & vbCrLf & EndShtime
         str2 = str2 & vbCrLf & " group by year(finvoucher.voucherdate) ,month(finvoucher.voucherdate))b "
         str2 = str2 & vbCrLf & " on  a.d1=b.d1+1 and a.d2=b.d2 "
-        str2 = str2 & vbCrLf & " left join (select FeePlanYear d1,FeeFinItemNo,FeePlanMonth d2,SUM(FeePlanAmount) moneysss from FinFeePlan "
+        str2 = str2 & vbCrLf & " left join (select FeePlanYear d1,FeePlanMonth d2,SUM(FeePlanAmount) moneysss from FinFeePlan "
         str2 = str2 & vbCrLf & "left join MTSection on FinFeePlan.SessionNo=MTSection.SectionNo left join MTProfitCenter on MTSection.ProfitCenterNo=MTProfitCenter.ProfitCenterNo"
         str2 = str2 & vbCrLf & "  where FeeFinItemNo <>'55020102' and FeeFinItemNo <>'550221' and FeeFinItemNo <>'550222' and FeeFinItemNo <>'550299' and (left(FeeFinItemNo,4)='5501' or left(FeeFinItemNo,4)='5502')  "
         str2 = str2 & vbCrLf & StrPlan
-        str2 = str2 & vbCrLf & " group by FeePlanYear,FeePlanMonth,FeeFinItemNo)Plans on  a.d1=Plans.d1 and a.d2=Plans.d2"
+        str2 = str2 & vbCrLf & " group by FeePlanYear,FeePlanMonth)Plans on  a.d1=Plans.d1 and a.d2=Plans.d2"
         Dim dat9 As DataTable = G_objService.DB_ExecSelectSQLTable(str2, False)
 
         strs = "  select *,isnull(moneys,0) m1,isnull(moneyss,0) m2,isnull(moneysss,0) m3 from (select year(finvoucher.voucherdate) d1,month(finvoucher.voucherdate) d2,  SUM( VouDebitFee) moneys "

@@ -312,8 +312,8 @@ Public Class FinMonthlyCloseDetail
             End If
         Next
 
-        ' Previous rows still flagged 0 had no movement this period. They are copied into this
-        ' period with their stored amounts, including the stored movement columns.
+        ' Previous rows still flagged 0 had no movement this period. They open at their previous
+        ' closing, move 0 and keep that closing.
         Dim tjlb = From r As DataRow In tbAll
                    Where r.Field(Of Integer)("ltype") = 0
                    Select r
@@ -327,14 +327,14 @@ Public Class FinMonthlyCloseDetail
                                 bklfinremote.CloseFinItemName = oRow("CloseFinItemName").ToString
                                 bklfinremote.CloseFinItemDRType = oRow("CloseFinItemDRType").ToString
                                 bklfinremote.CloseCurrency = Val(oRow("CloseCurrency").ToString)
-                                bklfinremote.CloseInitOrgAmt = oRow("CloseInitOrgAmt").ToString
-                                bklfinremote.CloseInitRate = oRow("CloseInitRate").ToString
-                                bklfinremote.CloseInitAmt = oRow("CloseInitAmt").ToString
+                                bklfinremote.CloseInitOrgAmt = oRow("CloseFinOrgAmt").ToString
+                                bklfinremote.CloseInitRate = oRow("CloseFinRate").ToString
+                                bklfinremote.CloseInitAmt = oRow("CloseFinAmt").ToString
                                 'y本期
-                                bklfinremote.CloseDRGenOrgAmt = Val(oRow("CloseDRGenOrgAmt").ToString)
-                                bklfinremote.CloseDRGenAmt = Val(oRow("CloseDRGenAmt").ToString)
-                                bklfinremote.CloseCRGenOrgAmt = Val(oRow("CloseCRGenOrgAmt").ToString)
-                                bklfinremote.CloseCRGenAmt = Val(oRow("CloseCRGenAmt").ToString)
+                                bklfinremote.CloseDRGenOrgAmt = 0
+                                bklfinremote.CloseDRGenAmt = 0
+                                bklfinremote.CloseCRGenOrgAmt = 0
+                                bklfinremote.CloseCRGenAmt = 0
                                 'y累计
                                 bklfinremote.CloseFinOrgAmt = Val(oRow("CloseFinOrgAmt").ToString)
                                 bklfinremote.CloseFinRate = 1

@@ -807,12 +807,12 @@ Public Class FinVoucher
             Next
         End If
         strsql = "select  * from(select  closeFinitem,CloseObject,CloseCurrency,closefinitemdrtype, sum(case when CloseFinItemDRType=0 then CloseFinOrgAmt else 0 end) a1,sum(case when CloseFinItemDRType=1 then CloseFinOrgAmt else 0 end) a2 from FinMonthlyCloseDetail where CloseObject='" & Replace(VoucherObjNo, "'", "''") & "' "
-        ' These passes group and join by direction as well, so one currency may yield one row per
-        ' direction.
+        ' This pass groups by direction as well, but joins on item, object and currency as the
+        ' first pass does, so a balance the first pass netted is not listed again.
         strsql &= " and closeFinitem=2140  and CloseYear='" & year1 & "' and CloseMonth='" & Month1 & "'   group by CloseObject,CloseCurrency,CloseFinItem,closefinitemdrtype)a right join "
         strsql &= " (select  VouObjectNo,FinFeeTypeNo,CreditDebitType,CurrencyType,SUM(VouDebitFee) borrow, SUM((case when CreditDebitType=0 then FeeAmount else 0 end)) lastborrow,SUM(VouCreditFee) loan ,"
         strsql &= "  SUM((case when CreditDebitType=1 then FeeAmount else 0 end)) lastloan  from FinVoucherFee,FinVoucher  where FinVoucher.VoucherID=FinVoucherFee.VoucherID and finvoucher.VOverFlag=1 "
-        strsql &= "  and year(VoucherDate)='" & strYear & "' and MONTH(VoucherDate)='" & strMonth & "'  and FinFeeTypeNo=2140   and FinVoucherFee.VouObjectNo='" & Replace(VoucherObjNo, "'", "''") & "' group by FinFeeTypeNo,CreditDebitType,CurrencyType,VouObjectNo)b on a.closeFinitem =b.FinFeeTypeNo and  a.CloseObject =b.VouObjectNo  and  a.CloseCurrency =b.CurrencyType  and b.CreditDebitType =a.closefinitemdrtype"
+        strsql &= "  and year(VoucherDate)='" & strYear & "' and MONTH(VoucherDate)='" & strMonth & "'  and FinFeeTypeNo=2140   and FinVoucherFee.VouObjectNo='" & Replace(VoucherObjNo, "'", "''") & "' group by FinFeeTypeNo,CreditDebitType,CurrencyType,VouObjectNo)b on a.closeFinitem =b.FinFeeTypeNo and  a.CloseObject =b.VouObjectNo  and  a.CloseCurrency =b.CurrencyType "
         okstep = G_objService.DB_ExecSelectSQLTable(strsql & " where a.closeFinitem is  null", False)
         If okstep.Rows.Count > 0 Then
             For k As Integer = 0 To okstep.Rows.Count - 1

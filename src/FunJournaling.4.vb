@@ -184,7 +184,7 @@ Partial Public Class FunJournaling : Inherits AWFMSMainBase.SvcHBill
                     drr("DEPARTMENTNAMEC") = dtt.Rows(i)("depname").ToString
                     drr("SECTIONNAMEC") = dtt.Rows(i)("sessionname").ToString
                     drr("EMPLOYEENAMEC") = dtt.Rows(i)("empname").ToString
-                    drr("FinItemProjectType") = dtt.Rows(i)("FinItemProjectFlag").ToString
+                    drr("FinItemProjectType") = dtt.Rows(i)("FinItemProjectFlag1").ToString
                     dt.Rows.Add(drr)
                 Next
             End If

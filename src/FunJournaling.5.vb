@@ -188,7 +188,7 @@ Partial Public Class FunJournaling
                     dr("DEPARTMENTNAMEC") = dt.Rows(i)("depname").ToString()
                     dr("SECTIONNAMEC") = dt.Rows(i)("sessionname").ToString()
                     dr("EMPLOYEENAMEC") = dt.Rows(i)("empname").ToString()
-                    dr("FinItemProjectType") = dt.Rows(i)("FinItemProjectFlag").ToString()
+                    dr("FinItemProjectType") = dt.Rows(i)("FinItemProjectFlag1").ToString()
                     nwdg.Rows.Add(dr)
                 Next
             End If

@@ -70,9 +70,9 @@ Partial Public Class FunJournaling : Inherits SvcHBill
             If Queryvou1.Count > 0 Then
 
 
-                orga = Queryvou1.First.Field(Of Decimal)("CloseinitOrgAmt")
+                orga = Queryvou1.Sum(Function(r) r.Field(Of Decimal)("CloseinitOrgAmt"))
 
-                chge = Queryvou1.First.Field(Of Decimal)("CloseinitAmt")
+                chge = Queryvou1.Sum(Function(r) r.Field(Of Decimal)("CloseinitAmt"))
             End If
             If g_objService.SB_MyVal(dtenq.Rows(i)("FinItemCDType").ToString) = 0 Then
 

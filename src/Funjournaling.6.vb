@@ -67,8 +67,8 @@ Partial Public Class FunJournaling
             Dim clIniOrg As Decimal = 0.0
             Dim clIni As Decimal = 0.0
             If drs.Count > 0 Then
-                clIniOrg = drs.First().Field(Of Decimal)("CloseinitOrgAmt")
-                clIni = drs.First().Field(Of Decimal)("CloseinitAmt")
+                clIniOrg = drs.Sum(Function(r) r.Field(Of Decimal)("CloseinitOrgAmt"))
+                clIni = drs.Sum(Function(r) r.Field(Of Decimal)("CloseinitAmt"))
             End If
 
             If G_objService.SB_MyVal(dtTemp.Rows(Row)("FinItemCDType").ToString) = 0 Then 'jie

@@ -138,7 +138,7 @@ Public Class SvcInvoice
         strSQL = ""
         Dim rs As AdoDB.Recordset
 
-        strSQL = "Select SvcOrderFee.OrderFeeID,SvcOrderFee.AccountID,SvcAccount.InvoID,SvcOrderFee.OrderBillID From SvcOrderFee,SvcAccount Where SvcOrderFee.AccountID=SvcAccount.AccountID " & strTmpID
+        strSQL = "Select SvcOrderFee.OrderFeeID,SvcOrderFee.AccountID,SvcAccount.InvoID,SvcOrderFee.OrderBillID From SvcOrderFee Left Join SvcAccount On SvcOrderFee.AccountID=SvcAccount.AccountID Where 1=1 " & strTmpID
         rs = Me.G_objService.DB_ExecSelectSQL(strSQL, False)
 
         Do Until rs.EOF
@@ -2557,14 +2557,14 @@ Public Class SvcInvoice
             Dim lInvoiceId As Integer = Me.G_objService.SB_MyVal(dtb.Rows(0)("InvoiceId"))
             strSQL = ""
             strSQL += vbCrLf & " select"
-            strSQL += vbCrLf & " SUM(CASE WHEN SvcAccount.InvoID>0 THEN 1 ELSE 0 END)  AS  AccInvRealID"
+            strSQL += vbCrLf & " SUM(CASE WHEN SvcAccount.InvoID>0 and SvcAccount.InvoID<>" & lMyInvoiceID & " THEN 1 ELSE 0 END)  AS  AccInvRealID"
             strSQL += vbCrLf & " from  "
             strSQL += vbCrLf & "   SvcAccInvReal  "
             strSQL += vbCrLf & "   INNER JOIN SvcAccount ON SvcAccInvReal.AccountId=SvcAccount.AccountID   "
             strSQL += vbCrLf & " where "
-            ' The count covers every account of that SvcAccInvReal invoice still linked to any
-            ' invoice, the accounts of lMyInvoiceID included. The flag is written to
-            ' lInvoiceId, not to lMyInvoiceID.
+            ' The count covers every account of that SvcAccInvReal invoice still linked to
+            ' another invoice than lMyInvoiceID. The flag is written to lInvoiceId, not to
+            ' lMyInvoiceID.
             strSQL += vbCrLf & " SvcAccInvReal.InvoiceId =" & lInvoiceId
             dtb = Me.G_objService.DB_ExecSelectSQLTable(strSQL, False)
             If dtb.Rows.Count > 0 Then

@@ -252,15 +252,14 @@ Partial Public Class SvcInvoiceBase
                 objMainfee.ClearData(False)
                 objMainfee.ObjStatus = SysObjStatusConstants.S0_New
                 objMainfee.TaxRate = table.Rows(i)("TaxRateType").ToString()
-                ' This writes to the caller's template object, so this group and every later group
-                ' in the loop take InvoiceType 0.
-                If objMainfee.TaxRate = 1000 Then
-                    invocie.InvoiceType = 0
-                End If
                 ' Pre-invoice codes come from YFlowNo; real-invoice codes come from FlowNo.
                 objMainfee.InvoiceCode = objMainfee.YFlowNo()
                 objMainfee.InnerType = 2
                 objMainfee.InvoiceType = invocie.InvoiceType
+                ' A group at tax code 1000 takes InvoiceType 0; the template stays as it is.
+                If objMainfee.TaxRate = 1000 Then
+                    objMainfee.InvoiceType = 0
+                End If
                 objMainfee.AccountObjectNo = invocie.AccountObjectNo
                 objMainfee.OverObject = invocie.OverObject
                 objMainfee.USDExchangeRate = invocie.USDExchangeRate
@@ -400,7 +399,7 @@ Partial Public Class SvcInvoiceBase
 
         End If
         If Me.InnerType = 170 Then
-            strSQLQuery = strSQLQuery & "    select SvcAccount.CreditDebitType,SvcAccount.TaxRateType,"
+            strSQLQuery = "    select SvcAccount.CreditDebitType,SvcAccount.TaxRateType,"
             strSQLQuery = strSQLQuery & "  sum(isnull(SvcAccount.TotalFeeAmount,0)) TotalFeeAmount,isnull(SvcAccount.TaxRateType,0)TaxAmount  ,"
             strSQLQuery = strSQLQuery & "     SvcAccount.UnitPrice,(sum(isnull(SvcAccount.TotalFeeAmount,0))/SvcAccount.UnitPrice) Unit ,"
             strSQLQuery = strSQLQuery & " isnull(MTFeeType.OPSubjectCode,'') FeeTypeNameC,ROUND(sum(isnull(( case when isnull(SvcAccount.ExchangeRate,1) =0 then 1 else isnull(SvcAccount.ExchangeRate,1) end) *SvcAccount.TotalFeeAmount,0)),2) TotalAmount"

@@ -44,6 +44,11 @@ Public Class BalanceReportTests
         ' By department at level 1: each department with its own opening.
         Assert.Equal("1002 本位币 Ops 0.00 0.00 350.00 0.00 350.00 0.00;1122 本位币 Sales 500.00 0.00 100.00 0.00 600.00 0.00;1122 本位币 Ops 0.00 0.00 0.00 350.00 0.00 350.00",
                      String.Join(";", Balance(svc, 1, 1, 1, 1).Split(";"c).Take(3)))
+        ' A third-level account moved in both departments: each department's level-1 row takes its own.
+        Exec(svc, "insert into MTFinItem (FinItemNo, FinItemNameC, FinItemNewNameC, FinItemType, FinItemCDType, FinItemLevel) values ('11220101','AR sea','AR sea',0,0,3)")
+        Exec(svc, "insert into FinVoucherFee (VoucherID, FinFeeTypeNo, CreditDebitType, CurrencyType, FeeAmount, VouExchRate, VouDebitFee, VouCreditFee, VouDepartmentNo) values (1,'11220101',0,0,30,1,30,0,'D1'),(2,'11220101',1,0,20,1,0,20,'D2')")
+        Assert.Equal("1122 本位币 Sales 500.00 0.00 130.00 0.00 630.00 0.00;1122 本位币 Ops 0.00 0.00 0.00 370.00 0.00 370.00",
+                     String.Join(";", Balance(svc, 1, 1, 1, 1).Split(";"c).Where(Function(x) x.StartsWith("1122 "))))
     End Sub
 
     <Fact>

@@ -56,11 +56,14 @@ Public Class BusinessAnalysisTests
 
     <Fact>
     Public Sub PlanReportfee_MonthlyExpensesAgainstPlanAndPriorYear()
-        Dim f = Analysis(Seed())
+        Dim svc = Seed()
+        ' March has plans on two accounts: one plan of 2800 for the month.
+        Exec(svc, "insert into FinFeePlan (FeePlanYear, FeePlanMonth, FeeFinItemNo, FeePlanAmount, SessionNo) values (2026,3,'550201',300,'S1')")
+        Dim f = Analysis(svc)
         Dim dt As DataTable = Nothing
         Dim strErr As String = ""
         Assert.True(f.PlanReportfee(1, "2026-02", "2026-03", "", dt, strErr))
-        Assert.Equal("2 1000 1200 0 400 500 600;3 2300 2500 1500 400 500 600",
+        Assert.Equal("2 1000 1200 0 400 500 600;3 2300 2800 1500 400 500 600",
                      String.Join(";", dt.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r("Month"), r("FeeTaxMoney"), r("PlanFeeTaxMoney"), r("onFeeTaxMoney"), r("TotalManagementMoney"), r("TotalOperationMoney"), r("TotalBonusMoney")))))
         Assert.False(f.PlanReportfee(1, "2026-02", "2025-03", "", dt, strErr))
         Assert.Equal("请检查检索条件，范围开始年份需要和范围结束年份相等", strErr)

@@ -65,17 +65,19 @@ Public Class InvoiceTests
     <Fact>
     Public Sub MakeAddAccAndMakeAddFee_LinkFreeAccounts()
         Dim svc = Seed()
+        ' Fee 5 has no account yet; MakeAddFee makes one for it.
+        Exec(svc, "insert into SvcOrderFee (OrderFeeID, FeeAmount, ExchangeRate, FeeObjectNo, CreditDebitType, HBillID, OrderBillID) values (5,70,1,'C1',1,3,8)")
         Dim inv = Invoice(svc)
 #Disable Warning BC40000
         Assert.True(inv.MakeAddAcc(1, "1,2"))
-        Assert.True(inv.MakeAddFee(1, "3"))
+        Assert.True(inv.MakeAddFee(1, "3,5"))
         ' Accounts already invoiced are skipped.
         Assert.True(inv.MakeAddAcc(1, "1"))
         Assert.False(inv.MakeAddAcc(1, "x"))
 #Enable Warning BC40000
         Assert.Equal("不可没有AccountID值!", inv.ErrorMessage)
-        Assert.Equal(3, Scalar(svc, "select count(*) from SvcInvoAcc where InvoiceID=1"))
-        Assert.Equal(3, Scalar(svc, "select count(*) from SvcAccount where InvoID=1"))
+        Assert.Equal(4, Scalar(svc, "select count(*) from SvcInvoAcc where InvoiceID=1"))
+        Assert.Equal(4, Scalar(svc, "select count(*) from SvcAccount where InvoID=1"))
     End Sub
 
     <Fact>
@@ -215,7 +217,8 @@ Public Class InvoiceTests
         Exec(svc, "update SvcInvoice set ApplyFlag=0 where InvoiceID=1")
         Assert.True(inv.ChangeDeleteFlag(1, 1), inv.ErrorMessage)
         Assert.Equal({CObj(1), 0D}, Row(svc, "select DeleteFlag, TotalFeeAmount from SvcInvoice where InvoiceID=1").ItemArray)
-        Assert.Equal(2, Scalar(svc, "select PrintFlag from SvcInvoice where InvoiceID=5"))
+        ' No account of pre-invoice 5 is on another invoice any more, so it is reset.
+        Assert.Equal(0, Scalar(svc, "select PrintFlag from SvcInvoice where InvoiceID=5"))
         Assert.Equal(0, Scalar(svc, "select count(*) from SvcAccount where InvoID=1") + Scalar(svc, "select count(*) from SvcInvoiceFee"))
         Assert.False(inv.ChangeDeleteFlag(1, 0))
         Assert.Equal("发票已作废,相关费用已被移除,不可直接恢复为有效", inv.ErrorMessage)

@@ -40,19 +40,24 @@ Public Class LedgerReportTests
         Assert.Equal("1002 350;112201 250;1999999 250;1999999 350;2202 80;2999999 80;5999999 100;6001 100", Lines(Report(svc).getYEdetail(Opening, Movement), "FinFeeTypeNo", "kmqmbwb").Split(";"c).Take(8).Aggregate(Function(a, b) a & ";" & b))
         Exec(svc, "insert into MTProfitCenter values ('01','Ocean')")
         Exec(svc, "update FinVoucherFee set VouCostCenterNo='01' where VoucherID=1")
+        Exec(svc, "update MTFinItem set FinItemProjectFlag=1 where FinItemNo='6001'")
         Dim fz = Report(svc).getYEFZ(Opening, Movement)
-        Assert.Contains("6001 Ocean 100", Lines(fz, "FinFeeTypeNo", "PROFITCENTERNAMEC", "kmqmyb"))
-        Assert.Contains("6001 Ocean 100", Lines(Report(svc).getYEdetailFZ(Opening, Movement), "FinFeeTypeNo", "PROFITCENTERNAMEC", "kmqmyb"))
+        ' 6001 has only vouchers: its project flag comes from them.
+        Assert.Contains("6001 Ocean 100 1", Lines(fz, "FinFeeTypeNo", "PROFITCENTERNAMEC", "kmqmyb", "FinItemProjectType"))
+        Assert.Contains("6001 Ocean 100 1", Lines(Report(svc).getYEdetailFZ(Opening, Movement), "FinFeeTypeNo", "PROFITCENTERNAMEC", "kmqmyb", "FinItemProjectType"))
     End Sub
 
     <Fact>
     Public Sub getKMYE_LedgerWithRunningBalanceAndCounterAccounts()
-        Dim tab = Report(Seed()).getKMYE(Opening, Movement & " and FinVoucherFee.FinFeeTypeNo='112201'")
-        Assert.Equal("2026-11-0  500.00 0.00 500.00 ;2026-11-05 V1 100.00 0.00 600.00 6001(Revenue);2026-11-20 V2 0.00 350.00 250.00 1002(Bank);2026-11-32  100.00 350.00 250.00 ;2026-11-33  100.00 350.00 250.00 ",
+        Dim svc = Seed()
+        ' 112201 opens with 500 plus 20 on centre 01: the lines run from 520.
+        Exec(svc, "insert into FinMonthlyCloseDetail (CloseYear, CloseMonth, CloseFinItem, CloseFinItemDRType, CloseCurrency, CloseCostCenter, CloseInitOrgAmt, CloseInitAmt) values ('2026','11','112201',0,0,'01',20,20)")
+        Dim tab = Report(svc).getKMYE(Opening, Movement & " and FinVoucherFee.FinFeeTypeNo='112201'")
+        Assert.Equal("2026-11-0  520.00 0.00 520.00 ;2026-11-05 V1 100.00 0.00 620.00 6001(Revenue);2026-11-20 V2 0.00 350.00 270.00 1002(Bank);2026-11-32  100.00 350.00 270.00 ;2026-11-33  100.00 350.00 270.00 ",
                      Lines(tab, "VoucherDate", "VoucherCode", "jfje", "dfje", "yeje", "OtherSubjects"))
-        Dim wbz = Report(Seed()).getKMYEwbz(Opening, Movement & " and FinVoucherFee.FinFeeTypeNo='112201'")
+        Dim wbz = Report(svc).getKMYEwbz(Opening, Movement & " and FinVoucherFee.FinFeeTypeNo='112201'")
         ' The counter-accounts of each line, not the line's own account.
-        Assert.Equal("2026-11-05 600.00 Revenue,;2026-11-20 250.00 Bank,", Lines(wbz, "VoucherDate", "yeje", "OtherSubjects").Split(";"c).Where(Function(x) x.Contains("Revenue") OrElse x.Contains("Bank")).Aggregate(Function(a, b) a & ";" & b))
+        Assert.Equal("2026-11-05 620.00 Revenue,;2026-11-20 270.00 Bank,", Lines(wbz, "VoucherDate", "yeje", "OtherSubjects").Split(";"c).Where(Function(x) x.Contains("Revenue") OrElse x.Contains("Bank")).Aggregate(Function(a, b) a & ";" & b))
     End Sub
 
     <Fact>

@@ -78,6 +78,18 @@ Public Class PreInvoiceTests
         Assert.Equal({CObj(300D), 18D}, Row(svc, "select TotalFeeAmount, TotalTaxAmount from SvcInvoice where InvoiceID=3").ItemArray)
         Assert.Equal("False", p.MakeVerfiyInvoBase(svc, "1,2,3", tmpl, strCode))
         Assert.Equal("未找到可转预票的费用，请查询所选是否正确，或者寻求管理员的帮助！", p.ErrorMessage)
+        ' A receipt (InnerType 170) prints the fees that point at it.
+        Exec(svc, "update SvcInvoice set InnerType=170 where InvoiceID=3")
+        Exec(svc, "update SvcOrderFee set InvoiceID=3 where OrderFeeID in (1,2)")
+        Assert.True(p.VerfiyInvoiceAccToInvoiceFee(3), p.ErrorMessage)
+        Assert.Equal(300D, Scalar(svc, "select sum(FeeAmount) from SvcInvoiceFee where InvoiceID=3"))
+        ' Only the group at tax code 1000 takes InvoiceType 0; the template keeps its type.
+        Exec(svc, "insert into SvcAccount (AccountID, ConfirmFlag, CreditDebitType, TotalFeeAmount, AccountObjectNo, TaxRateType, UnitPrice) values (5,1,1,40,'C1',1000,40),(6,1,1,60,'C1',1060,60)")
+        Exec(svc, "insert into SvcOrderFee (OrderFeeID, AccountID, CreditDebitType) values (5,5,1),(6,6,1)")
+        tmpl.InvoiceType = 1
+        Assert.Equal("4,5", p.MakeVerfiyInvoBase(svc, "5,6", tmpl, strCode))
+        Assert.Equal({CObj(0), 1}, svc.DB_ExecSelectSQLTable("select InvoiceType from SvcInvoice where InvoiceID in (4,5) order by TaxRate").AsEnumerable().Select(Function(r) r(0)).ToArray())
+        Assert.Equal(1, tmpl.InvoiceType)
     End Sub
 
     <Fact>

@@ -173,9 +173,9 @@ Public Class VoucherTests
         Dim svc = Seed()
         Exec(svc, "insert into FinMonthlyCloseDetail (CloseYear, CloseMonth, CloseFinItem, CloseFinItemDRType, CloseCurrency, CloseObject, CloseFinOrgAmt) values ('2026','10','1136',0,0,'C1',500),('2026','10','2140',1,0,'C1',80)")
         Exec(svc, "insert into FinVoucher (VoucherID, VoucherDate, VOverFlag) values (4,'2026-11-15 00:00:00',1)")
-        Exec(svc, "insert into FinVoucherFee (VoucherID, FinFeeTypeNo, CreditDebitType, FeeAmount, VouObjectNo) values (4,'1136',0,40,'C1')")
+        Exec(svc, "insert into FinVoucherFee (VoucherID, FinFeeTypeNo, CreditDebitType, FeeAmount, VouObjectNo) values (4,'1136',0,40,'C1'),(4,'2140',0,30,'C1')")
         Dim tab = Voucher(svc).getAPAR(1)
-        Assert.Equal("2140 贷 80;1136 借 540", String.Join(";", tab.Rows.Cast(Of DataRow).Select(Function(r) r("closeFinitem") & " " & r("closefinitemdrtype") & " " & r("YBJE"))))
+        Assert.Equal("2140 贷 50;1136 借 540", String.Join(";", tab.Rows.Cast(Of DataRow).Select(Function(r) r("closeFinitem") & " " & r("closefinitemdrtype") & " " & r("YBJE"))))
         Assert.Equal("RMB", tab.Rows(0)("CloseCurrency"))
     End Sub
 
@@ -218,10 +218,13 @@ Public Class VoucherTests
         AddLines(svc)
         Exec(svc, "update FinVoucher set VOverFlag=1")
         Exec(svc, "insert into FinMonthlyCloseDetail (CloseYear, CloseMonth, CloseFinItem, CloseFinItemDRType, CloseObject, CloseDepartment, CloseFinOrgAmt, CloseFinAmt) values ('2026','10','1122',0,'C1','01',500,3500)")
+        ' Account 2202 did not move in November: it opens at October's closing and moves 0.
+        Exec(svc, "insert into FinMonthlyCloseDetail (CloseYear, CloseMonth, CloseFinItem, CloseFinItemDRType, CloseInitOrgAmt, CloseInitAmt, CloseCRGenOrgAmt, CloseFinOrgAmt, CloseFinRate, CloseFinAmt) values ('2026','10','2202',1,250,250,50,300,1,300)")
         Dim c As New FinMonthlyCloseDetail
         c.SetService(svc)
         Assert.True(c.FinMonthlyClosenewchange("202611"))
         Assert.Equal({CObj("C1"), 500D, 600D}, Row(svc, "select CloseObject, CloseInitOrgAmt, CloseFinOrgAmt from FinMonthlyCloseDetail where CloseMonth='11' and CloseFinItem='1122'").ItemArray)
+        Assert.Equal({CObj(300D), 300D, 0D, 300D}, Row(svc, "select CloseInitOrgAmt, CloseInitAmt, CloseCRGenOrgAmt, CloseFinOrgAmt from FinMonthlyCloseDetail where CloseMonth='11' and CloseFinItem='2202'").ItemArray)
         Exec(svc, "delete from FinMonthlyCloseDetail where CloseMonth='11'")
         Assert.True(c.FinMonthlyClose("202611"))
         Assert.Equal({CObj("C1"), 500D}, Row(svc, "select CloseObject, CloseInitOrgAmt from FinMonthlyCloseDetail where CloseMonth='11' and CloseFinItem='1122'").ItemArray)
