@@ -88,7 +88,7 @@ Public Class PreInvoiceTests
         Exec(svc, "insert into SvcOrderFee (OrderFeeID, AccountID, CreditDebitType) values (5,5,1),(6,6,1)")
         tmpl.InvoiceType = 1
         Assert.Equal("4,5", p.MakeVerfiyInvoBase(svc, "5,6", tmpl, strCode))
-        Assert.Equal({CObj(0), 1}, svc.DB_ExecSelectSQLTable("select InvoiceType from SvcInvoice where InvoiceID in (4,5) order by TaxRate").AsEnumerable().Select(Function(r) r(0)).ToArray())
+        Assert.Equal("1000 0;1060 1", Lines(svc.DB_ExecSelectSQLTable("select TaxRate, InvoiceType from SvcInvoice where InvoiceID in (4,5) order by TaxRate"), "TaxRate", "InvoiceType"))
         Assert.Equal(1, tmpl.InvoiceType)
     End Sub
 
