@@ -269,6 +269,7 @@ L1:
         ' clears the data.
         If rsTmp.EOF Then
             LoadDataFromDB = False
+            rsTmp.Close()
             Exit Function
         Else
             LoadDataFromDB = True
@@ -280,9 +281,13 @@ L1:
         dtMakingDate = G_objService.DB_MyDate(rsTmp.Fields("MakingDate").Value)
         strMakingPersonNo = G_objService.SB_MyTrim(rsTmp.Fields("MakingPersonNo").Value)
         lVoucherID = CInt(G_objService.SB_MyVal(rsTmp.Fields("VoucherID").Value))
+        rsTmp.Close()
 
         Exit Function
 L0:
+        If Not rsTmp Is Nothing AndAlso rsTmp.State = ADODB.ObjectStateEnum.adStateOpen Then
+            rsTmp.Close()
+        End If
         strErrorMsg = strErrorMsg & ErrorToString()
         Return False
     End Function

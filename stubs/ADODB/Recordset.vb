@@ -6,19 +6,29 @@ Namespace ADODB
 
         Private tab As New DataTable
         Private lRow As Integer
+        Private bOpen As Boolean
 
         Public Sub New()
         End Sub
 
         Public Sub New(tabData As DataTable)
             tab = tabData
+            bOpen = True
         End Sub
 
         ''' <summary>Takes the rows that SysServer.DB_GetRecordSet read.</summary>
         Friend Sub Open(tabData As DataTable)
             tab = tabData
             lRow = 0
+            bOpen = True
         End Sub
+
+        ''' <summary>As in ADO: open from the read until Close.</summary>
+        Public ReadOnly Property State As Integer
+            Get
+                Return If(bOpen, ObjectStateEnum.adStateOpen, ObjectStateEnum.adStateClosed)
+            End Get
+        End Property
 
         Public ReadOnly Property EOF As Boolean
             Get
@@ -66,6 +76,7 @@ Namespace ADODB
 
         ''' <summary>Nothing to release: the rows are in memory.</summary>
         Public Sub Close()
+            bOpen = False
         End Sub
 
     End Class
@@ -81,6 +92,11 @@ Namespace ADODB
         adLockReadOnly = 1
         adLockPessimistic = 2
         adLockOptimistic = 3
+    End Enum
+
+    Public Enum ObjectStateEnum
+        adStateClosed = 0
+        adStateOpen = 1
     End Enum
 
     Public Enum StringFormatEnum
