@@ -1397,6 +1397,7 @@ L0:
     End Function
 
     Public Function InsertInvoiceVoucherOutput(ByVal strInvoiceIDs As String) As Boolean
+        strErrorMsg = ""
 
         Dim strIDs() As String = Split(strInvoiceIDs, ",") '调整列表的INVOICEIDs拆装进数组
         For i As Integer = 0 To strIDs.Length - 1
@@ -1995,6 +1996,7 @@ L0:
     ''' already written.
     ''' </summary>
     Public Function InsertInvoiceVoucherInput(ByVal strInvoiceIDs As String) As Boolean
+        strErrorMsg = ""
 
         Dim strIDs() As String = Split(strInvoiceIDs, ",") '调整列表的INVOICEIDs拆装进数组
         For i As Integer = 0 To strIDs.Length - 1
