@@ -62,7 +62,7 @@ Public Class FinVoucherFee
             Return False
         End If
 
-        If Val(tblItem.Rows(0)("FinItemProjectFlag").ToString) = 1 And FinItemProjectType = AWFMSMainBase.FinBase.FinItemProjectTypeEnum.fipOK Then
+        If Val(tblItem.Rows(0)("FinItemProjectFlag").ToString) = 1 And FinItemProjectType <> AWFMSMainBase.FinBase.FinItemProjectTypeEnum.fipOK Then
             strErrorMsg = "请填写项目辅助项!"
             Return False
         End If

@@ -179,7 +179,7 @@ Namespace AWFMSMainBase
 
     Public Class FinBase
 
-        ''' <summary>The project state of a voucher line; fipOK (0) is the state of a line with no project chosen.</summary>
+        ''' <summary>The project state of a voucher line; fipOK (0): its project auxiliary is filled in correctly.</summary>
         Public Enum FinItemProjectTypeEnum
             fipOK = 0
         End Enum
