@@ -520,6 +520,7 @@ Public Class FunFeeItem : Inherits SysBaseCargo
         ' Both unit types default to lUnit, not 0. UnitType1 is an Integer and holds the
         ' numeric value of that member.
         lUnitType = SvcUnitTypeConstants.lUnit
+        cDiscount = 0
         cMinFee = 0
         cMaxFee = 0
         lUnitType1 = SvcUnitTypeConstants.lUnit
@@ -542,6 +543,8 @@ Public Class FunFeeItem : Inherits SysBaseCargo
         lStkFromDayCount = 0
         lStkToDayCount = 0
         lCarType = 0
+        lBusinessType = 0
+        strDepartmentNo = ""
         strProfitCenterNo = ""
     End Sub
 
