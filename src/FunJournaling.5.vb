@@ -96,7 +96,7 @@ Partial Public Class FunJournaling
                         dr("kmqmbwb") = Val(dt.Rows(i)("a33").ToString() - dt.Rows(i)("a44").ToString()) + Val(dt.Rows(i)("borrow").ToString()) - Val(dt.Rows(i)("loan").ToString())
 
 
-                        If dr("kmqmyb") < 0 Then
+                        If dr("kmqmbwb") < 0 Then
                             dr("kmqmyb") = 0 - dr("kmqmyb")
                             dr("kmqmbwb") = 0 - dr("kmqmbwb")
                             dr("CreditDebitTypes") = "贷"
