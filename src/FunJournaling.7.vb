@@ -17,7 +17,7 @@ Partial Public Class FunJournaling : Inherits SvcHBill
         dt1 = dt1 & "MTPROFITCENTER AS VOUCOSTCENTERNO,MTOBJECT AS VOUOBJECTNO,MTDEPARTMENT AS VOUDEPARTMENTNO,MTSECTION AS VOUSESSIONNO,MTEMPLOYEE AS VOUUSERNO where finvoucherfee.VoucherID =FinVoucher.VoucherID "
         dt1 = dt1 & "and MTFinItem.FinItemNo=FinVoucherFee.FinFeeTypeNo and FINVOUCHERFEE.VOUCOSTCENTERNO *= VOUCOSTCENTERNO.PROFITCENTERNO AND FINVOUCHERFEE.VOUOBJECTNO *= VOUOBJECTNO.OBJECTNO"
         dt1 = dt1 & " AND FINVOUCHERFEE.VOUDEPARTMENTNO *= VOUDEPARTMENTNO.DEPARTMENTNO AND FINVOUCHERFEE.VOUSESSIONNO *= VOUSESSIONNO.SECTIONNO AND FINVOUCHERFEE.VOUUSERNO *= VOUUSERNO.EMPLOYEENO    and finvoucher.VOverFlag=1  " & strattsql
-        dt1 = dt1 & "group by year(FinVoucher.VoucherDate),FinFeeTypeNo,month(FinVoucher.VoucherDate),FinItemCDType"
+        dt1 = dt1 & "group by year(FinVoucher.VoucherDate),FinFeeTypeNo,month(FinVoucher.VoucherDate),FinItemCDType order by FinFeeTypeNo,year(FinVoucher.VoucherDate),month(FinVoucher.VoucherDate),FinItemCDType"
         dt = "select finvoucherfee.FinFeeTypeNo, FinVoucher.VoucherID,FinVoucher.VoucherDate,FinVoucher.VoucherCode,FeeNote,SUM((case when CreditDebitType=0 then FeeAmount else 0 end)) jfybje,SUM(VouDebitFee) jfje,SUM((case when CreditDebitType=1 then FeeAmount else 0 end)) dfybje,SUM(VouCreditFee) dfje,"
         dt = dt & "FinItemCDType,VOUCOSTCENTERNO.PROFITCENTERNAMEC,VOUOBJECTNO.OBJECTNAMEC,VOUDEPARTMENTNO.DEPARTMENTNAMEC,VOUSESSIONNO.SECTIONNAMEC,VOUUSERNO.EMPLOYEENAMEC,VouSessionNo,VouDepartmentNo,VouObjectNo,VouCostCenterNo,VouUserNo,FinFeeTypeNo,FinItemProjectType from FinVoucherFee "
         dt = dt & ",FinVoucher,MTFinItem,MTPROFITCENTER AS VOUCOSTCENTERNO,MTOBJECT AS VOUOBJECTNO,MTDEPARTMENT AS VOUDEPARTMENTNO,MTSECTION AS VOUSESSIONNO,MTEMPLOYEE AS VOUUSERNO where finvoucherfee.VoucherID =FinVoucher.VoucherID and MTFinItem.FinItemNo=FinVoucherFee.FinFeeTypeNo "
@@ -191,6 +191,10 @@ Partial Public Class FunJournaling : Inherits SvcHBill
                 oria = Queryvou1.First.Field(Of Decimal)("endOriginal")
 
                 chgs = Queryvou1.First.Field(Of Decimal)("endchange")
+                Dim qc As Decimal = chgs
+                If i > 0 AndAlso Val(dtenn.Rows(i)("a1").ToString) = Val(dtenn.Rows(i - 1)("a1").ToString) Then
+                    qc = qc + VouB
+                End If
 
                 Dim nr As DataRow
                 nr = dis.NewRow()
@@ -201,15 +205,15 @@ Partial Public Class FunJournaling : Inherits SvcHBill
 
                 nr.Item("FinItemCDType") = Getcdt(Val(dtenn.Rows(i)("FinItemCDType").ToString))
                 If nr.Item("FinItemCDType") = "借" Then
-                    nr.Item("jfje") = Format(chgs, "0.00")
+                    nr.Item("jfje") = Format(qc, "0.00")
                     nr.Item("dfje") = Format(0, "0.00")
 
                 Else
                     nr.Item("jfje") = Format(0, "0.00")
-                    nr.Item("dfje") = Format(chgs, "0.00")
+                    nr.Item("dfje") = Format(qc, "0.00")
                 End If
 
-                nr.Item("yeje") = Format(chgs, "0.00")
+                nr.Item("yeje") = Format(qc, "0.00")
                 nr.Item("OtherSubjects") = ""
 
                 nr.Item("PROFITCENTERNAMEC") = ""
@@ -293,6 +297,8 @@ Partial Public Class FunJournaling : Inherits SvcHBill
         '季合
 
         Dim itotal1 As Decimal
+        Dim jfA1 As Decimal = 0
+        Dim dfA1 As Decimal = 0
         Dim VouA1 As Decimal
         itotal1 = 0
         VouA1 = 0
@@ -349,6 +355,13 @@ Partial Public Class FunJournaling : Inherits SvcHBill
                 End If
 
             End If
+            If i > 0 AndAlso Val(dtenn.Rows(i)("a1").ToString) = Val(dtenn.Rows(i - 1)("a1").ToString) Then
+                jfA1 = jfA1 + Val(dtenn.Rows(i)("jfje").ToString)
+                dfA1 = dfA1 + Val(dtenn.Rows(i)("dfje").ToString)
+            Else
+                jfA1 = Val(dtenn.Rows(i)("jfje").ToString)
+                dfA1 = Val(dtenn.Rows(i)("dfje").ToString)
+            End If
             Dim nr2 As DataRow
             nr2 = dis.NewRow()
             nr2.Item("VoucherDate") = dtenn.Rows(i)("a2").ToString & "-" & strmonth & "-33"
@@ -356,8 +369,8 @@ Partial Public Class FunJournaling : Inherits SvcHBill
             nr2.Item("VoucherCode") = ""
             nr2.Item("FeeNote") = ""
 
-            nr2.Item("jfje") = Format(Val(dtenn.Rows(i)("jfje").ToString), "0.00")
-            nr2.Item("dfje") = Format(Val(dtenn.Rows(i)("dfje").ToString), "0.00")
+            nr2.Item("jfje") = Format(jfA1, "0.00")
+            nr2.Item("dfje") = Format(dfA1, "0.00")
             nr2.Item("FinItemCDType") = Getcdt(Val(dtenn.Rows(i)("FinItemCDType").ToString))
 
             nr2.Item("yeje") = Format(VouA1 + chge1, "0.00")
