@@ -40,9 +40,13 @@ Partial Public Class FunJournaling
         Dim dt As DataTable = G_objService.DB_ExecSelectSQLTable(strprofit, False)
         If dt.Rows.Count > 0 Then
 
-            income = CDec(Format(Val(dt.Rows(0).Item("income").ToString), "0.00"))
+            income = 0
+            cost = 0
+            For Each row As DataRow In dt.Rows
+                income += CDec(Format(Val(row.Item("income").ToString), "0.00"))
 
-            cost = CDec(Format(Val(dt.Rows(0).Item("cost").ToString), "0.00"))
+                cost += CDec(Format(Val(row.Item("cost").ToString), "0.00"))
+            Next
         Else
             income = 0
             cost = 0
