@@ -232,7 +232,7 @@ Public Class FunMakeFee
                 ' becomes 50. An amount of zero stays zero, so a line with no quantity is not
                 ' billed the minimum.
                 If 0 < oFees(i).FeeAmount And oFees(i).FeeAmount < oFees(i).MinFee Then oFees(i).FeeAmount = oFees(i).MinFee
-                If oFees(i).FeeAmount < 0 And oFees(i).FeeAmount > oFees(i).MinFee Then oFees(i).FeeAmount = oFees(i).MinFee
+                If oFees(i).FeeAmount < 0 And oFees(i).FeeAmount > -oFees(i).MinFee Then oFees(i).FeeAmount = -oFees(i).MinFee
             End If
 
         Next i
