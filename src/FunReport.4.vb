@@ -60,6 +60,9 @@ Partial Public Class FunReport
             ' this cap, a short leaf code would repeat as the same summary row at every deeper
             ' level.
             Dim lSourceEndLevel = GET_FinItemLevel(acc.LastLevel)
+            If lSourceEndLevel < lStartLevel Then
+                lSourceEndLevel = lStartLevel
+            End If
             Dim lInnerEndLevel = lEndLevel
             If lInnerEndLevel > lSourceEndLevel Then
                 lInnerEndLevel = lSourceEndLevel
