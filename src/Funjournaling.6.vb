@@ -145,7 +145,7 @@ Partial Public Class FunJournaling
         sql = sql + "and MTFinItem.FinItemNo=FinVoucherFee.FinFeeTypeNo and FINVOUCHERFEE.VOUCOSTCENTERNO *= VOUCOSTCENTERNO.PROFITCENTERNO AND FINVOUCHERFEE.VOUOBJECTNO *= VOUOBJECTNO.OBJECTNO"
         sql = sql + " AND FINVOUCHERFEE.VOUDEPARTMENTNO *= VOUDEPARTMENTNO.DEPARTMENTNO AND FINVOUCHERFEE.VOUSESSIONNO *= VOUSESSIONNO.SECTIONNO AND FINVOUCHERFEE.VOUUSERNO *= VOUUSERNO.EMPLOYEENO    and finvoucher.VOverFlag=1  " & strattsql
 
-        sql = sql + "group by year(FinVoucher.VoucherDate),FinFeeTypeNo,CurrencyType,month(FinVoucher.VoucherDate),FinItemCDType"
+        sql = sql + "group by year(FinVoucher.VoucherDate),FinFeeTypeNo,CurrencyType,month(FinVoucher.VoucherDate),FinItemCDType order by FinFeeTypeNo,CurrencyType,year(FinVoucher.VoucherDate),month(FinVoucher.VoucherDate)"
         Dim ycTemp As DataTable = G_objService.DB_ExecSelectSQLTable(sql, False)
 
         Dim SQLIni As String
@@ -192,6 +192,12 @@ Partial Public Class FunJournaling
             If dr3.Count > 0 Then
                 clIniOrg = dr3.First().Field(Of Decimal)("endOriginal")
                 clIni = dr3.First().Field(Of Decimal)("endchange")
+                Dim qcOrg As Decimal = clIniOrg
+                Dim qc As Decimal = clIni
+                If Row2 > 0 AndAlso Val(ycTemp.Rows(Row2)("CurrencyType").ToString) = Val(ycTemp.Rows(Row2 - 1)("CurrencyType").ToString) AndAlso Val(ycTemp.Rows(Row2)("a1").ToString) = Val(ycTemp.Rows(Row2 - 1)("a1").ToString) Then
+                    qcOrg = qcOrg + ncldbjf
+                    qc = qc + ncldbje
+                End If
                 Dim rowNewYe As DataRow = result.NewRow()
                 rowNewYe("VoucherDate") = ycTemp.Rows(Row2)("a2").ToString & "-" & monthcp & "-0"
                 rowNewYe("FinFeeTypeNo") = ycTemp.Rows(Row2)("a1").ToString
@@ -201,18 +207,18 @@ Partial Public Class FunJournaling
                 rowNewYe("CurrencyType") = GetCurr(Val(ycTemp.Rows(Row2)("CurrencyType").ToString))
                 rowNewYe("FinItemCDType") = Getcdt(Val(ycTemp.Rows(Row2)("FinItemCDType").ToString))
                 If rowNewYe("FinItemCDType") = "借" Then
-                    rowNewYe("jfybje") = Format(clIniOrg, "0.00")
-                    rowNewYe("jfje") = Format(clIni, "0.00")
+                    rowNewYe("jfybje") = Format(qcOrg, "0.00")
+                    rowNewYe("jfje") = Format(qc, "0.00")
                     rowNewYe("dfybje") = Format(0, "0.00")
                     rowNewYe("dfje") = Format(0, "0.00")
                 Else
                     rowNewYe("jfybje") = Format(0, "0.00")
                     rowNewYe("jfje") = Format(0, "0.00")
-                    rowNewYe("dfybje") = Format(clIniOrg, "0.00")
-                    rowNewYe("dfje") = Format(clIni, "0.00")
+                    rowNewYe("dfybje") = Format(qcOrg, "0.00")
+                    rowNewYe("dfje") = Format(qc, "0.00")
                 End If
-                rowNewYe("yeybje") = Format(clIniOrg, "0.00")
-                rowNewYe("yeje") = Format(clIni, "0.00")
+                rowNewYe("yeybje") = Format(qcOrg, "0.00")
+                rowNewYe("yeje") = Format(qc, "0.00")
                 rowNewYe("OtherSubjects") = ""
 
                 rowNewYe("PROFITCENTERNAMEC") = ""
@@ -293,6 +299,10 @@ Partial Public Class FunJournaling
 
         Dim jfybjezj As Decimal = 0
         Dim jfjezj As Decimal = 0
+        Dim ljjfybje As Decimal = 0
+        Dim ljjfje As Decimal = 0
+        Dim ljdfybje As Decimal = 0
+        Dim ljdfje As Decimal = 0
         For Row3 As Integer = 0 To ycTemp.Rows.Count - 1
 
             Dim dr4 = IniTemp.AsEnumerable.Where(Function(ss As DataRow) _
@@ -344,6 +354,17 @@ Partial Public Class FunJournaling
 
             End If
 
+            If Row3 = 0 OrElse Val(ycTemp.Rows(Row3)("CurrencyType").ToString) <> Val(ycTemp.Rows(Row3 - 1)("CurrencyType").ToString) OrElse Val(ycTemp.Rows(Row3)("a1").ToString) <> Val(ycTemp.Rows(Row3 - 1)("a1").ToString) Then
+                ljjfybje = 0
+                ljjfje = 0
+                ljdfybje = 0
+                ljdfje = 0
+            End If
+            ljjfybje = ljjfybje + Val(ycTemp.Rows(Row3)("jfybje").ToString)
+            ljjfje = ljjfje + Val(ycTemp.Rows(Row3)("jfje").ToString)
+            ljdfybje = ljdfybje + Val(ycTemp.Rows(Row3)("dfybje").ToString)
+            ljdfje = ljdfje + Val(ycTemp.Rows(Row3)("dfje").ToString)
+
             Dim rowNewYlj As DataRow = result.NewRow()
             rowNewYlj("VoucherDate") = ycTemp.Rows(Row3)("a2").ToString & "-" & monthcp & "-33"
             rowNewYlj("FinFeeTypeNo") = ycTemp.Rows(Row3)("a1").ToString
@@ -351,10 +372,10 @@ Partial Public Class FunJournaling
             rowNewYlj("FeeNote") = ""
             rowNewYlj("VouExchRate") = ""
             rowNewYlj("CurrencyType") = GetCurr(Val(ycTemp.Rows(Row3)("CurrencyType").ToString))
-            rowNewYlj("jfybje") = Format(Val(ycTemp.Rows(Row3)("jfybje").ToString), "0.00")
-            rowNewYlj("jfje") = Format(Val(ycTemp.Rows(Row3)("jfje").ToString), "0.00")
-            rowNewYlj("dfybje") = Format(Val(ycTemp.Rows(Row3)("dfybje").ToString), "0.00")
-            rowNewYlj("dfje") = Format(Val(ycTemp.Rows(Row3)("dfje").ToString), "0.00")
+            rowNewYlj("jfybje") = Format(ljjfybje, "0.00")
+            rowNewYlj("jfje") = Format(ljjfje, "0.00")
+            rowNewYlj("dfybje") = Format(ljdfybje, "0.00")
+            rowNewYlj("dfje") = Format(ljdfje, "0.00")
             rowNewYlj("FinItemCDType") = Getcdt(Val(ycTemp.Rows(Row3)("FinItemCDType").ToString))
             rowNewYlj("yeybje") = Format(jfybjezj + clIniOrg, "0.00")
             rowNewYlj("yeje") = Format(jfjezj + clIni, "0.00")
