@@ -269,6 +269,7 @@ L1:
 
         ' No row for the key gives a plain False with no error text added.
         If RSTmp.EOF = True Then
+            RSTmp.Close()
             LoadDataFromDB = False
             Exit Function
         End If
@@ -280,10 +281,12 @@ L1:
         lInvoiceId = G_objService.SB_MyVal(RSTmp.Fields("InvoiceId").Value)
         strMakingPersonNo = G_objService.SB_MyTrim(RSTmp.Fields("MakingPersonNo").Value)
         dtMakingDate = G_objService.DB_MyDate(RSTmp.Fields("MakingDate").Value)
+        RSTmp.Close()
 
         Exit Function
 L0:
         strErrorMsg = strErrorMsg + ErrorToString()
+        If Not RSTmp Is Nothing AndAlso (RSTmp.State And CInt(ADODB.ObjectStateEnum.adStateOpen)) <> 0 Then RSTmp.Close()
         Return False
 
     End Function
