@@ -336,6 +336,7 @@ Public Class WXConsult
 
         ' Loads the row for lKey into this object's fields first, even when lKey is not the
         ' current ID. A missing row stops the delete and leaves the fields unchanged.
+        Dim objPrev As WXConsult = CType(Me.MemberwiseClone(), WXConsult)
         If LoadDataFromDB(lKey) = False Then
             strErrorMsg = "LoadDataFromDB错误!"
             Return False
@@ -352,14 +353,28 @@ Public Class WXConsult
                 Return True
             Else
                 strErrorMsg = "删除数据错误!"
+                RestoreFields(objPrev)
                 Return False
             End If
         Catch e As Exception
             strErrorMsg = e.Message
+            RestoreFields(objPrev)
             Return False
         End Try
 
     End Function
+
+    Private Sub RestoreFields(ByVal objPrev As WXConsult)
+        strConsultname = objPrev.strConsultname
+        strConsultTel = objPrev.strConsultTel
+        strConsultNote = objPrev.strConsultNote
+        lValidFlag = objPrev.lValidFlag
+        dtConsultDate = objPrev.dtConsultDate
+        strauditperson = objPrev.strauditperson
+        dtauditdate = objPrev.dtauditdate
+        lauditflag = objPrev.lauditflag
+        lConsulttype = objPrev.lConsulttype
+    End Sub
 
     '**************************************
     ' 获取 SQL 语句
