@@ -345,9 +345,10 @@ Public Class WXContactus
 			strErrorMsg = "请输入删除编号!"
 			Return False
 		End If
-		' Loading first makes a missing row fail before the DELETE runs, and overwrites any
-		' unsaved edits in this object with the stored values.
-		If LoadDataFromDB(lKey) = False Then
+		' Loading first makes a missing row fail before the DELETE runs. The object's own row
+		' overwrites any unsaved edits with the stored values; another key's row is read into a
+		' copy, so a failed DELETE leaves this object's fields as they were.
+		If If(lKey = lContactusID, Me, CType(MemberwiseClone(), WXContactus)).LoadDataFromDB(lKey) = False Then
 			strErrorMsg = "LoadDataFromDB错误!"
 			Return False
 		End If
