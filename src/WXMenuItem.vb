@@ -458,6 +458,7 @@ ErrHandle:
 		If rsTemp.EOF Then
 			bolLoadData = False
 			LoadDataFromDB = bolLoadData
+			rsTemp.Close()
 			Exit Function
 
 
@@ -479,10 +480,12 @@ ErrHandle:
 		lValidFlag = G_objService.SB_MyVal(rsTemp.Fields("ValidFlag").Value)
 		strItemNote = G_objService.SB_MyTrim(rsTemp.Fields("ItemNote").Value)
 		dtCreateDate = G_objService.DB_MyDate(rsTemp.Fields("MenuData").Value)
+		rsTemp.Close()
 		Return bolLoadData
 
 ErrHandle:
 		strErrorMsg = strErrorMsg & ErrorToString()
+		If Not rsTemp Is Nothing AndAlso rsTemp.State <> ObjectStateEnum.adStateClosed Then rsTemp.Close()
 		Return False
 
 	End Function
