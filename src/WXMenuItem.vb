@@ -396,9 +396,9 @@ ErrHandle:
 			Exit Function
 		End If
 
-		' The row must exist before it is deleted. This load also overwrites the fields with the
-		' stored row.
-		If Not LoadDataFromDB(lKey) Then
+		' The row must exist before it is deleted. Loading the object's own row also overwrites the
+		' fields with the stored row; another key's row is read into a copy.
+		If Not If(lKey = lWXMenuItemID, Me, CType(MemberwiseClone(), WXMenuItem)).LoadDataFromDB(lKey) Then
 			strErrorMsg = "LoadDataFromDB错误!"
 			Return False
 		End If

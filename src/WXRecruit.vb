@@ -322,9 +322,10 @@ Public Class WXRecruit
             Return False
         Else
 
-            ' Loading first makes a missing row fail before the delete. It also overwrites the
-            ' in-memory fields with the stored values, even if the delete then fails.
-            If LoadDataFromDB(lKey) = False Then
+            ' Loading first makes a missing row fail before the delete. The object's own row
+            ' overwrites the in-memory fields with the stored values, even if the delete then
+            ' fails; another key's row is read into a copy, so this object's fields stay as they were.
+            If If(lKey = lRecruitID, Me, CType(MemberwiseClone(), WXRecruit)).LoadDataFromDB(lKey) = False Then
                 strErrorMsg = "LoadDataFromDB错误!"
                 Return False
             Else

@@ -368,9 +368,10 @@ L1:
             strErrorMsg = "请输入编号!"
             Return bReturn
         End If
-        ' Confirms the row exists before deleting it. As a side effect, this object's fields
-        ' are overwritten with that row's values.
-        If Not LoadDataFromDB(lKey) Then
+        ' Confirms the row exists before deleting it. As a side effect, when the row is this
+        ' object's own, its fields are overwritten with that row's values; another key's row is
+        ' read into a copy.
+        If Not If(lKey = lWXMenuItemID, Me, CType(MemberwiseClone(), WXSPHZPZX)).LoadDataFromDB(lKey) Then
             strErrorMsg = "LoadDataFromDB错误!"
             Return False
         End If
