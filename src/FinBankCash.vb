@@ -825,6 +825,7 @@ L1:
         ' then clears them.
         If rsTemp.EOF Then
             bReturn = False
+            rsTemp.Close()
             Exit Function
         Else
             bReturn = True
@@ -878,11 +879,13 @@ L1:
         dOccupyAmount = G_objService.SB_MyVal(rsTemp.Fields("OccupyAmount").Value)
         dtBegindate = G_objService.DB_MyDate(rsTemp.Fields("Begindate").Value)
         lEffectFlag = G_objService.SB_MyVal(rsTemp.Fields("EffectFlag").Value)
+        rsTemp.Close()
 
         Return bReturn
 ' An error partway through leaves some fields from the new row and some from before. The caller
 ' clears them all on this False.
 L0:
+        If Not rsTemp Is Nothing AndAlso rsTemp.State = ADODB.ObjectStateEnum.adStateOpen Then rsTemp.Close()
         strErrorMsg = strErrorMsg & ErrorToString()
         Return False
 

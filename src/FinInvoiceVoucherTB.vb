@@ -990,6 +990,7 @@ L1:
         ' A missing row returns False without an error message, and LoadFromDB then clears the
         ' object.
         If (rsData.EOF) Then
+            rsData.Close()
             Return False
         End If
         Dim bRc As Boolean = True
@@ -1055,10 +1056,12 @@ L1:
         lDeleteFlag = G_objService.SB_MyVal(rsData.Fields("DeleteFlag").Value)
         dtDeleteDate = G_objService.DB_MyDate(rsData.Fields("DeleteDate").Value)
         strDeletePersonNo = G_objService.SB_MyTrim(rsData.Fields("DeletePersonNo").Value)
+        rsData.Close()
 
         Return bRc
 
 L0:
+        If Not rsData Is Nothing AndAlso rsData.State = ADODB.ObjectStateEnum.adStateOpen Then rsData.Close()
         strErrorMsg += ErrorToString()
         Return False
 

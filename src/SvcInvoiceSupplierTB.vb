@@ -580,6 +580,7 @@ LErr0:
         If rsTemp.EOF Then
             ' The fields are untouched here, but LoadFromDB still clears them when this returns
             ' False.
+            rsTemp.Close()
             Return False
         End If
 
@@ -604,9 +605,11 @@ LErr0:
         lSigninStatus = CInt(G_objService.SB_MyVal(rsTemp.Fields("SigninStatus").Value))
         strOther1 = G_objService.SB_MyTrim(rsTemp.Fields("Other1").Value)
         strOther2 = G_objService.SB_MyTrim(rsTemp.Fields("Other2").Value)
+        rsTemp.Close()
 
         Return True
 LErr0:
+        If Not rsTemp Is Nothing AndAlso rsTemp.State = ADODB.ObjectStateEnum.adStateOpen Then rsTemp.Close()
         strErrorMsg = strErrorMsg & ErrorToString()
         Return False
     End Function

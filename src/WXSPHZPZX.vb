@@ -416,6 +416,7 @@ L1:
         rsTmp = G_objService.DB_ExecSelectSQL(strsql, False)
         If rsTmp.EOF = True Then
             bReturn = False
+            rsTmp.Close()
             Return bReturn
         End If
         bReturn = True
@@ -435,6 +436,7 @@ L1:
         strItemNote = G_objService.SB_MyTrim(rsTmp.Fields("ItemNote").Value)
         ' The MenuData column is stored in dtCreateDate.
         dtCreateDate = G_objService.DB_MyDate(rsTmp.Fields("MenuData").Value)
+        rsTmp.Close()
         Return bReturn
 L0:
         strErrorMsg = strErrorMsg & ErrorToString()
