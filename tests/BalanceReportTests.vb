@@ -68,6 +68,12 @@ Public Class BalanceReportTests
         Assert.Contains("RMB资产小计", Lines(tab, "FinItemNo"))
         Dim local = New FunReport(Seed()).GETReport_BMS_SubjectBalance(Opening, Movement, False, False, False, False, False, False, False, 1, 1, False)
         Assert.Equal("1002;1122;2202;6001;本位币资产小计;本位币负债小计;本位币损益小计;本位币合计", Lines(local, "FinItemNo"))
+        ' By department: postings on 1122 itself, beside its 112201, get their own detail row.
+        Dim svc = Seed()
+        Exec(svc, "insert into MTDepartment (DepartmentNo, DepartmentNameC) values ('D1','Sales')")
+        Exec(svc, "insert into FinVoucherFee (VoucherID, FinFeeTypeNo, CreditDebitType, CurrencyType, FeeAmount, VouExchRate, VouDebitFee, VouCreditFee, VouDepartmentNo) values (1,'1122',0,0,40,1,40,0,'D1')")
+        Dim dept = New FunReport(svc).GETReport_BMS_SubjectBalance(Opening, Movement, True, False, False, False, False, False, False, 1, 2, False)
+        Assert.Contains("1122 Sales 40.00", Lines(dept, "FinItemNo", "VouDepartment", "Local_Debit_Current"))
     End Sub
 
     <Fact>

@@ -60,6 +60,12 @@ Public Class FeeTemplateTests
         ' 100 x 2 = 200 is raised to the minimum fee 300 on the master bill.
         Assert.Equal({"CUS8:100:300", "AG8:2:3000", "ZY:1:50"}, Lines(fees))
         Assert.False(maker.LoadOBLWithFeeItem(99, fees))
+        ' A credit of 100 x -2 = -200 goes to the minimum the other way, -300.
+        Exec(svc, "update TsInputFee set UnitPrice=-2 where FeeTypeNo='001'")
+        fees.RemoveAll()
+        maker.LoadFromFee("G1", fees)
+        Assert.True(maker.LoadOBLWithFeeItem(8, fees))
+        Assert.Equal("CUS8:100:-300", Lines(fees)(0))
     End Sub
 
     <Fact>

@@ -58,6 +58,19 @@ Public Class LedgerReportTests
         Dim wbz = Report(svc).getKMYEwbz(Opening, Movement & " and FinVoucherFee.FinFeeTypeNo='112201'")
         ' The counter-accounts of each line, not the line's own account.
         Assert.Equal("2026-11-05 620.00 Revenue,;2026-11-20 270.00 Bank,", Lines(wbz, "VoucherDate", "yeje", "OtherSubjects").Split(";"c).Where(Function(x) x.Contains("Revenue") OrElse x.Contains("Bank")).Aggregate(Function(a, b) a & ";" & b))
+        ' A second month opens at November's closing, and its cumulative row adds both months.
+        Exec(svc, "insert into FinVoucher (VoucherID, VoucherCode, VoucherDate, VOverFlag) values (4,'V4','2026-12-10 00:00:00',1)")
+        Exec(svc, "insert into FinVoucherFee (VoucherID, FinFeeTypeNo, FeeTypeName, CreditDebitType, CurrencyType, FeeAmount, VouExchRate, VouDebitFee, VouCreditFee) values (4,'112201','AR trade',1,0,70,1,0,70)")
+        Dim strTwoMonths = " and FinVoucher.VoucherDate>='2026-11-01' and FinVoucher.VoucherDate<'2027-01-01' and FinVoucherFee.FinFeeTypeNo='112201'"
+        Dim strDecember = "2026-12-0 270.00 0.00 270.00;2026-12-10 0.00 70.00 200.00;2026-12-32 0.00 70.00 200.00;2026-12-33 100.00 420.00 200.00"
+        Assert.EndsWith(strDecember, Lines(Report(svc).getKMYE(Opening, strTwoMonths), "VoucherDate", "jfje", "dfje", "yeje"))
+        Assert.EndsWith(strDecember, Lines(Report(svc).getKMYEwbz(Opening, strTwoMonths), "VoucherDate", "jfje", "dfje", "yeje"))
+        ' Over a year end, each account's months stay together and its balance runs on.
+        Exec(svc, "insert into FinVoucher (VoucherID, VoucherCode, VoucherDate, VOverFlag) values (5,'V5','2027-01-08 00:00:00',1)")
+        Exec(svc, "insert into FinVoucherFee (VoucherID, FinFeeTypeNo, FeeTypeName, CreditDebitType, CurrencyType, FeeAmount, VouExchRate, VouDebitFee, VouCreditFee) values (5,'1002','Bank',0,0,30,1,30,0),(5,'112201','AR trade',1,0,30,1,0,30)")
+        Dim strOverYearEnd = " and FinVoucher.VoucherDate>='2026-11-01' and FinVoucher.VoucherDate<'2027-02-01' and FinVoucherFee.FinFeeTypeNo in ('1002','112201')"
+        Assert.Contains("112201 2027-01-32 0.00 30.00 170.00", Lines(Report(svc).getKMYE(Opening, strOverYearEnd), "FinFeeTypeNo", "VoucherDate", "jfje", "dfje", "yeje"))
+        Assert.Contains("112201 2027-01-32 0.00 30.00 170.00", Lines(Report(svc).getKMYEwbz(Opening, strOverYearEnd), "FinFeeTypeNo", "VoucherDate", "jfje", "dfje", "yeje"))
     End Sub
 
     <Fact>
@@ -70,6 +83,10 @@ Public Class LedgerReportTests
         Dim income, cost As Decimal
         f.getpercenter(" and VouSessionNo='01'", "01", income, cost)
         Assert.Equal({1000D, 600D}, {income, cost})
+        ' A filter that takes two sessions adds up both.
+        Exec(svc, "insert into FinVoucherFee (VoucherID, FinFeeTypeNo, VouDebitFee, VouCreditFee, VouSessionNo) values (1,'510101',0,200,'02')")
+        f.getpercenter("", "", income, cost)
+        Assert.Equal({1200D, 600D}, {income, cost})
         Assert.Equal("Ocean", f.GetSessionName("01"))
         Assert.Equal("", f.GetSessionName(""))
     End Sub

@@ -210,6 +210,11 @@ Public Class VoucherTests
         Assert.Equal("请填写分公司辅助项!", strMsg)
         Assert.True(FinVoucherFee.ChangeLoad(svc, "6001", "01", "", "", "", "", 0, strMsg))
         Assert.True(FinVoucherFee.ChangeLoad(svc, "9999", "", "", "", "", "", 0, strMsg))
+        ' An account that needs a project: a line whose project is filled in passes, one without stops.
+        Exec(svc, "insert into MTFinItem (FinItemNo, FinItemProjectFlag) values ('5401',1)")
+        Assert.True(FinVoucherFee.ChangeLoad(svc, "5401", "", "", "", "", "", AWFMSMainBase.FinBase.FinItemProjectTypeEnum.fipOK, strMsg))
+        Assert.False(FinVoucherFee.ChangeLoad(svc, "5401", "", "", "", "", "", 1, strMsg))
+        Assert.Equal("请填写项目辅助项!", strMsg)
     End Sub
 
     <Fact>
