@@ -4,35 +4,36 @@ Partial Public Class FunJournaling
     Inherits AWFMSMainBase.SvcHBill
 
 #Region " Comment "
-    Partial Friend NotInheritable Class cz
+    Partial Friend NotInheritable Class LedgerLineQuery
         ''' <summary>
-        ''' Must be a valid row index into aim.aig, which both predicates read.
+        ''' Must be a valid row index into objState.tabLines, which both predicates read.
         ''' </summary>
-        Public ail As Integer
-        Public aim As cy
+        Public lLine As Integer
+        Public objState As LedgerQueryState
 
         ''' <summary>
-        ''' True only when all nine keys match the row at ail of aim.aig: text keys trimmed, numeric
-        ''' keys through SB_MyVal. And does not short-circuit, so every column is read, and a DBNull
-        ''' in any Field(Of Integer) column throws even after an earlier key has already failed.
+        ''' True only when all nine keys match the row at lLine of objState.tabLines: text keys
+        ''' trimmed, numeric keys through SB_MyVal. And does not short-circuit, so every column is
+        ''' read, and a DBNull in any Field(Of Integer) column throws even after an earlier key has
+        ''' already failed.
         ''' </summary>
-        Friend Function ain(q As DataRow) As Boolean
-            Return CType(aim.aij, SysBaseCargo).G_objService.SB_MyTrim(q.Field(Of String)("CloseFinItem")) = CType(aim.aij, SysBaseCargo).G_objService.SB_MyTrim(aim.aig.Rows(ail)("FinFeeTypeNo").ToString) _
-                   And CType(aim.aij, SysBaseCargo).G_objService.SB_MyVal(q.Field(Of Integer)("CloseFinItemDRType")) = CType(aim.aij, SysBaseCargo).G_objService.SB_MyVal(aim.aig.Rows(ail)("FinItemCDType").ToString) _
-                   And CType(aim.aij, SysBaseCargo).G_objService.SB_MyVal(q.Field(Of Integer)("CloseCurrency")) = CType(aim.aij, SysBaseCargo).G_objService.SB_MyVal(aim.aig.Rows(ail)("CurrencyType").ToString) _
-                   And CType(aim.aij, SysBaseCargo).G_objService.SB_MyTrim(q.Field(Of String)("CloseCostCenter")) = CType(aim.aij, SysBaseCargo).G_objService.SB_MyTrim(aim.aig.Rows(ail)("VouCostCenterNo").ToString) _
-                       And CType(aim.aij, SysBaseCargo).G_objService.SB_MyTrim(q.Field(Of String)("CloseObject")) = CType(aim.aij, SysBaseCargo).G_objService.SB_MyTrim(aim.aig.Rows(ail)("VouObjectNo").ToString) _
-                       And CType(aim.aij, SysBaseCargo).G_objService.SB_MyTrim(q.Field(Of String)("closeDepartment")) = CType(aim.aij, SysBaseCargo).G_objService.SB_MyTrim(aim.aig.Rows(ail)("VouDepartmentNo").ToString) _
-                       And CType(aim.aij, SysBaseCargo).G_objService.SB_MyTrim(q.Field(Of String)("CloseSession")) = CType(aim.aij, SysBaseCargo).G_objService.SB_MyTrim(aim.aig.Rows(ail)("VouSessionNo").ToString) _
-                       And CType(aim.aij, SysBaseCargo).G_objService.SB_MyTrim(q.Field(Of String)("CloseUser")) = CType(aim.aij, SysBaseCargo).G_objService.SB_MyTrim(aim.aig.Rows(ail)("VouUserNo").ToString) _
-                 And CType(aim.aij, SysBaseCargo).G_objService.SB_MyTrim(q.Field(Of Int32)("FinItemProjectType")) = CType(aim.aij, SysBaseCargo).G_objService.SB_MyVal(aim.aig.Rows(ail)("FinItemProjectType").ToString)
+        Friend Function IsLineOpening(q As DataRow) As Boolean
+            Return CType(objState.objReport, SysBaseCargo).G_objService.SB_MyTrim(q.Field(Of String)("CloseFinItem")) = CType(objState.objReport, SysBaseCargo).G_objService.SB_MyTrim(objState.tabLines.Rows(lLine)("FinFeeTypeNo").ToString) _
+                   And CType(objState.objReport, SysBaseCargo).G_objService.SB_MyVal(q.Field(Of Integer)("CloseFinItemDRType")) = CType(objState.objReport, SysBaseCargo).G_objService.SB_MyVal(objState.tabLines.Rows(lLine)("FinItemCDType").ToString) _
+                   And CType(objState.objReport, SysBaseCargo).G_objService.SB_MyVal(q.Field(Of Integer)("CloseCurrency")) = CType(objState.objReport, SysBaseCargo).G_objService.SB_MyVal(objState.tabLines.Rows(lLine)("CurrencyType").ToString) _
+                   And CType(objState.objReport, SysBaseCargo).G_objService.SB_MyTrim(q.Field(Of String)("CloseCostCenter")) = CType(objState.objReport, SysBaseCargo).G_objService.SB_MyTrim(objState.tabLines.Rows(lLine)("VouCostCenterNo").ToString) _
+                       And CType(objState.objReport, SysBaseCargo).G_objService.SB_MyTrim(q.Field(Of String)("CloseObject")) = CType(objState.objReport, SysBaseCargo).G_objService.SB_MyTrim(objState.tabLines.Rows(lLine)("VouObjectNo").ToString) _
+                       And CType(objState.objReport, SysBaseCargo).G_objService.SB_MyTrim(q.Field(Of String)("closeDepartment")) = CType(objState.objReport, SysBaseCargo).G_objService.SB_MyTrim(objState.tabLines.Rows(lLine)("VouDepartmentNo").ToString) _
+                       And CType(objState.objReport, SysBaseCargo).G_objService.SB_MyTrim(q.Field(Of String)("CloseSession")) = CType(objState.objReport, SysBaseCargo).G_objService.SB_MyTrim(objState.tabLines.Rows(lLine)("VouSessionNo").ToString) _
+                       And CType(objState.objReport, SysBaseCargo).G_objService.SB_MyTrim(q.Field(Of String)("CloseUser")) = CType(objState.objReport, SysBaseCargo).G_objService.SB_MyTrim(objState.tabLines.Rows(lLine)("VouUserNo").ToString) _
+                 And CType(objState.objReport, SysBaseCargo).G_objService.SB_MyTrim(q.Field(Of Int32)("FinItemProjectType")) = CType(objState.objReport, SysBaseCargo).G_objService.SB_MyVal(objState.tabLines.Rows(lLine)("FinItemProjectType").ToString)
         End Function
         ''' <summary>
         ''' Trimmed code comparison, so rows differing only by surrounding spaces count as equal and
         ''' return False.
         ''' </summary>
-        Friend Function aio(x As DataRow) As Boolean
-            Return CType(aim.aij, SysBaseCargo).G_objService.SB_MyTrim(x.Field(Of String)("FinFeeTypeN")) <> CType(aim.aij, SysBaseCargo).G_objService.SB_MyTrim(aim.aig.Rows(ail)("FinFeeTypeNo").ToString)
+        Friend Function IsCounterAccount(x As DataRow) As Boolean
+            Return CType(objState.objReport, SysBaseCargo).G_objService.SB_MyTrim(x.Field(Of String)("FinFeeTypeN")) <> CType(objState.objReport, SysBaseCargo).G_objService.SB_MyTrim(objState.tabLines.Rows(lLine)("FinFeeTypeNo").ToString)
         End Function
 
 
@@ -53,43 +54,43 @@ Partial Public Class FunJournaling
             OtherSubjects = OtherSubjects & orow("FinFeeTypeN").ToString & "(" & orow("FeeTypeNam").ToString & ")"
         End Sub
     End Class
-    Friend NotInheritable Class db
-        Public air As Integer
-        Public ais As cy
+    Friend NotInheritable Class MonthOpeningQuery
+        Public lMonth As Integer
+        Public objState As LedgerQueryState
         ''' <summary>
-        ''' Only the index is copied. ais stays Nothing until assigned, and ait needs it.
+        ''' Only the index is copied. objState stays Nothing until assigned, and IsMonthOpening needs it.
         ''' </summary>
-        Public Sub New(arg0 As db)
-            If arg0 IsNot Nothing Then air = arg0.air
+        Public Sub New(arg0 As MonthOpeningQuery)
+            If arg0 IsNot Nothing Then lMonth = arg0.lMonth
         End Sub
         ''' <summary>
-        ''' Matches on three keys: b1 against a1 of row air in ais.aih, plus side and currency.
+        ''' Matches on three keys: b1 against a1 of row lMonth in objState.tabMonths, plus side and currency.
         ''' </summary>
-        Friend Function ait(q As DataRow) As Boolean
+        Friend Function IsMonthOpening(q As DataRow) As Boolean
 
             Return _
-                    CType(ais.aij, SysBaseCargo).G_objService.SB_MyTrim(q.Field(Of String)("b1")) = CType(ais.aij, SysBaseCargo).G_objService.SB_MyTrim(ais.aih.Rows(air)("a1").ToString) _
-                                       And CType(ais.aij, SysBaseCargo).G_objService.SB_MyVal(q.Field(Of Integer)("CloseFinItemDRType")) = CType(ais.aij, SysBaseCargo).G_objService.SB_MyVal(ais.aih.Rows(air)("FinItemCDType").ToString) _
-                                       And CType(ais.aij, SysBaseCargo).G_objService.SB_MyVal(q.Field(Of Integer)("CloseCurrency")) = CType(ais.aij, SysBaseCargo).G_objService.SB_MyVal(ais.aih.Rows(air)("CurrencyType").ToString)
+                    CType(objState.objReport, SysBaseCargo).G_objService.SB_MyTrim(q.Field(Of String)("b1")) = CType(objState.objReport, SysBaseCargo).G_objService.SB_MyTrim(objState.tabMonths.Rows(lMonth)("a1").ToString) _
+                                       And CType(objState.objReport, SysBaseCargo).G_objService.SB_MyVal(q.Field(Of Integer)("CloseFinItemDRType")) = CType(objState.objReport, SysBaseCargo).G_objService.SB_MyVal(objState.tabMonths.Rows(lMonth)("FinItemCDType").ToString) _
+                                       And CType(objState.objReport, SysBaseCargo).G_objService.SB_MyVal(q.Field(Of Integer)("CloseCurrency")) = CType(objState.objReport, SysBaseCargo).G_objService.SB_MyVal(objState.tabMonths.Rows(lMonth)("CurrencyType").ToString)
 
 
         End Function
     End Class
-    Friend NotInheritable Class dc
-        Public aiu As Integer
-        Public aiv As cy
+    Friend NotInheritable Class CumulativeOpeningQuery
+        Public lMonth As Integer
+        Public objState As LedgerQueryState
         ''' <summary>
-        ''' Only the index is copied. aiv must be assigned before aiw runs.
+        ''' Only the index is copied. objState must be assigned before IsMonthOpening runs.
         ''' </summary>
-        Public Sub New(arg0 As dc)
-            If arg0 IsNot Nothing Then aiu = arg0.aiu
+        Public Sub New(arg0 As CumulativeOpeningQuery)
+            If arg0 IsNot Nothing Then lMonth = arg0.lMonth
         End Sub
-        Friend Function aiw(r As DataRow) As Boolean
+        Friend Function IsMonthOpening(r As DataRow) As Boolean
 
             Return _
-                  CType(aiv.aij, SysBaseCargo).G_objService.SB_MyTrim(r.Field(Of String)("b1")) = CType(aiv.aij, SysBaseCargo).G_objService.SB_MyTrim(aiv.aih.Rows(aiu)("a1").ToString) _
-                                     And CType(aiv.aij, SysBaseCargo).G_objService.SB_MyVal(r.Field(Of Integer)("CloseFinItemDRType")) = CType(aiv.aij, SysBaseCargo).G_objService.SB_MyVal(aiv.aih.Rows(aiu)("FinItemCDType").ToString) _
-                                     And CType(aiv.aij, SysBaseCargo).G_objService.SB_MyVal(r.Field(Of Integer)("CloseCurrency")) = CType(aiv.aij, SysBaseCargo).G_objService.SB_MyVal(aiv.aih.Rows(aiu)("CurrencyType").ToString)
+                  CType(objState.objReport, SysBaseCargo).G_objService.SB_MyTrim(r.Field(Of String)("b1")) = CType(objState.objReport, SysBaseCargo).G_objService.SB_MyTrim(objState.tabMonths.Rows(lMonth)("a1").ToString) _
+                                     And CType(objState.objReport, SysBaseCargo).G_objService.SB_MyVal(r.Field(Of Integer)("CloseFinItemDRType")) = CType(objState.objReport, SysBaseCargo).G_objService.SB_MyVal(objState.tabMonths.Rows(lMonth)("FinItemCDType").ToString) _
+                                     And CType(objState.objReport, SysBaseCargo).G_objService.SB_MyVal(r.Field(Of Integer)("CloseCurrency")) = CType(objState.objReport, SysBaseCargo).G_objService.SB_MyVal(objState.tabMonths.Rows(lMonth)("CurrencyType").ToString)
 
 
         End Function

@@ -2,13 +2,14 @@ Partial Public Class FunJournaling
     Inherits AWFMSMainBase.SvcHBill
 
     ''' <summary>
-    ''' The shared state of the closure classes cz, db and dc (FunJournaling.22.vb): the report
-    ''' object whose service they use, the voucher groups (aig) and the first-level groups (aih).
+    ''' The shared state of getKMYE's query classes LedgerLineQuery, MonthOpeningQuery and
+    ''' CumulativeOpeningQuery: the report object whose service they use, the voucher lines
+    ''' (tabLines) and the monthly groups (tabMonths).
     ''' </summary>
-    Friend NotInheritable Class cy
-        Public aij As Object
-        Public aig As DataTable
-        Public aih As DataTable
+    Friend NotInheritable Class LedgerQueryState
+        Public objReport As Object
+        Public tabLines As DataTable
+        Public tabMonths As DataTable
     End Class
 
     ''' <summary>The rows getKMYE hands back, added in order by getAcctb.</summary>
