@@ -14,10 +14,10 @@ Public Class FinBank
         ' gives 0, so a receipt with no held rows gets 0.
         Dim strMySQL As String = " select  sum(FeeAmount) moneys from  FinBankCashDtl where VoucherID<=0 and  BankCashID=" & lMyBankCashID
         Dim dt As DataTable = G_objService.DB_ExecSelectSQLTable(strMySQL)
-        Dim hasbug As Decimal = Decimal.Zero
+        Dim occupyprice As Decimal = Decimal.Zero
         If dt IsNot Nothing Then
             If dt.Rows.Count > 0 Then
-                hasbug = Val(dt.Rows(0)(0).ToString())
+                occupyprice = Val(dt.Rows(0)(0).ToString())
             End If
         End If
 
@@ -31,7 +31,7 @@ Public Class FinBank
         ' Remainder is the bank amount minus the used amount minus the held amount, rounded to two
         ' decimals. For example, 1000 - 600 - 300 gives 100.00. If the result is negative, nothing
         ' is saved to Me.
-        remainderprice = Format(Val((myfinbank.BankAmount - myfinbank.OverFeeAmount - System.Convert.ToDouble(hasbug))), "0.00")
+        remainderprice = Format(Val((myfinbank.BankAmount - myfinbank.OverFeeAmount - System.Convert.ToDouble(occupyprice))), "0.00")
 
         If remainderprice < 0 Then
             G_objService.DB_ExecUpdateSQL("update FinBankCashDtl" _
@@ -45,11 +45,11 @@ Public Class FinBank
 
         Me.SetService(G_objService)
         If Me.LoadFromDB(lMyBankCashID) Then
-            Me.OccupyAmount = hasbug
+            Me.OccupyAmount = occupyprice
 
 
             Me.SaveToDB()
-            FinBancashLog(G_objService, lMyBankCashID, "使用银行流水金额，修改占用为" & hasbug)
+            FinBancashLog(G_objService, lMyBankCashID, "使用银行流水金额，修改占用为" & occupyprice)
         Else
             ErrorMessage = "流水单加载失败，请联系管理员！"
             Return False

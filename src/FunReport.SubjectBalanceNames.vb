@@ -24,8 +24,8 @@ Partial Public Class FunReport
 
         '获取各MT数据
         Dim MTFinItems As DataTable = GET_MTFinItem((From row As DataRow In dataSource_Basic.Rows Where G_objService.SB_MyTrim(row("FinItemNo")) <> "" Select G_objService.SB_MyTrim(row("FinItemNo"))).Distinct.ToArray)
-        Dim Const_FinItemCDType As DataTable = GET_Const(61) '财务-会计科目-借贷标识|0:借方、1:贷方
-        Dim Const_CurrencyType As DataTable = GET_Const(7100213) '财务-币种类型|0:原始币种、1:本位币、2:数量
+        Dim Const_Currency As DataTable = GET_Const(61) '币种
+        Dim Const_FinItemProjectType As DataTable = GET_Const(7100213) '项目类型
         ' Each lookup is fetched once, for the distinct non-blank codes only. Blank codes never
         ' match and end up with an empty name.
         Dim MTDepartments As DataTable = GET_MTDepartment((From row As DataRow In dataSource_Basic.Rows Where G_objService.SB_MyTrim(row("VouDepartment")) <> "" Select G_objService.SB_MyTrim(row("VouDepartment"))).Distinct.ToArray) '部门
@@ -39,13 +39,13 @@ Partial Public Class FunReport
             ' name becomes "". When several lookup rows match, only the first is used.
             Dim Inv_JoinMT = From _row1 As DataRow In dataSource_Basic.Rows _
                              Group Join row_FinItem In MTFinItems On G_objService.SB_MyTrim(_row1("FinItemNo")) Equals G_objService.SB_MyTrim(row_FinItem("FinItemNo")) Into MTFinItem = Group _
-                             Group Join row_CurrencyType As DataRow In Const_FinItemCDType.Rows On G_objService.SB_MyVal(_row1("Currency")) Equals G_objService.SB_MyVal(row_CurrencyType("ConstValue")) Into ConstCurrency = Group _
+                             Group Join row_CurrencyType As DataRow In Const_Currency.Rows On G_objService.SB_MyVal(_row1("Currency")) Equals G_objService.SB_MyVal(row_CurrencyType("ConstValue")) Into ConstCurrency = Group _
                              Group Join row_Department In MTDepartments On G_objService.SB_MyTrim(_row1("VouDepartment")) Equals G_objService.SB_MyTrim(row_Department("DepartmentNo")) Into MTDepartment = Group _
                              Group Join row_Section In MTSections On G_objService.SB_MyTrim(_row1("VouSession")) Equals G_objService.SB_MyTrim(row_Section("SectionNo")) Into MTSection = Group _
                              Group Join row_Employye In MTEmployyes On G_objService.SB_MyTrim(_row1("VouUser")) Equals G_objService.SB_MyTrim(row_Employye("EmployeeNo")) Into MTEmployye = Group _
                              Group Join row_ProfitCenter In MTProfitCenters On G_objService.SB_MyTrim(_row1("VouCostObject")) Equals G_objService.SB_MyTrim(row_ProfitCenter("ProfitCenterNo")) Into MTProfitCenter = Group _
                              Group Join row_Object In MTObjects On G_objService.SB_MyTrim(_row1("VouObject")) Equals G_objService.SB_MyTrim(row_Object("ObjectNo")) Into MTObject = Group _
-                             Group Join row_FinItemProjectType In Const_CurrencyType On G_objService.SB_MyVal(_row1("VouProject")) Equals G_objService.SB_MyVal(row_FinItemProjectType("ConstValue")) Into ConstFinItemProjectType = Group _
+                             Group Join row_FinItemProjectType In Const_FinItemProjectType On G_objService.SB_MyVal(_row1("VouProject")) Equals G_objService.SB_MyVal(row_FinItemProjectType("ConstValue")) Into ConstFinItemProjectType = Group _
                              Select row = _row1, FinItemNo = G_objService.SB_MyTrim(_row1("FinItemNo")), DebitCreditFlag = G_objService.SB_MyVal(_row1("DebitCreditFlag")), FinItemCDType = (If(MTFinItem.Count > 0, G_objService.SB_MyVal(MTFinItem(0)("FinItemCDType")), "")), FinItemName = (If(MTFinItem.Count > 0, G_objService.SB_MyTrim(MTFinItem(0)("FinItemNewNameC")), "")), FinItemLevel = (If(MTFinItem.Count > 0, G_objService.SB_MyTrim(MTFinItem(0)("FinItemLevel")), "")), CurrencyName = (If(ConstCurrency.Count > 0, G_objService.SB_MyTrim(ConstCurrency(0)("Language1")), "")), VouDepartment = (If(MTDepartment.Count > 0, G_objService.SB_MyTrim(MTDepartment(0)("DepartmentNameC")), "")), VouSession = (If(MTSection.Count > 0, G_objService.SB_MyTrim(MTSection(0)("SectionNameC")), "")), VouUser = (If(MTEmployye.Count > 0, G_objService.SB_MyTrim(MTEmployye(0)("EmployeeNameC")), "")), VouCostObject = (If(MTProfitCenter.Count > 0, G_objService.SB_MyTrim(MTProfitCenter(0)("ProfitCenterNameC")), "")), VouObject = (If(MTObject.Count > 0, G_objService.SB_MyTrim(MTObject(0)("ObjectNameC")), "")), VouProject = (If(ConstFinItemProjectType.Count > 0, G_objService.SB_MyTrim(ConstFinItemProjectType(0)("Language1")), ""))
             For Each _row In Inv_JoinMT
                 dataSource_Result.ImportRow(_row.row)
