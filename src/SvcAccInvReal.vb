@@ -286,7 +286,7 @@ L1:
         Exit Function
 L0:
         strErrorMsg = strErrorMsg + ErrorToString()
-        If Not RSTmp Is Nothing AndAlso (RSTmp.State And CInt(ADODB.ObjectStateEnum.adStateOpen)) <> 0 Then RSTmp.Close()
+        If Not RSTmp Is Nothing AndAlso RSTmp.State = ADODB.ObjectStateEnum.adStateOpen Then RSTmp.Close()
         Return False
 
     End Function

@@ -485,7 +485,7 @@ ErrHandle:
 
 ErrHandle:
 		strErrorMsg = strErrorMsg & ErrorToString()
-		If Not rsTemp Is Nothing AndAlso rsTemp.State <> ObjectStateEnum.adStateClosed Then rsTemp.Close()
+		If Not rsTemp Is Nothing AndAlso rsTemp.State = ADODB.ObjectStateEnum.adStateOpen Then rsTemp.Close()
 		Return False
 
 	End Function
