@@ -1258,7 +1258,7 @@ Public Class SvcCheckNote
 
         End If
         '更新费用对账标志
-        Dim sSql As String = "select distinct AccountID from SvcCheckNoteDetail,SvcCheckNote where SvcCheckNote.CheckNoteID =SvcCheckNoteDetail.CheckNoteID and CheckNoteType =1 and  SvcCheckNoteDetail.CheckNoteID =" & lMyCheckNoteID
+        Dim sSql As String = "select distinct AccountID from SvcCheckNoteDetail,SvcCheckNote where SvcCheckNote.CheckNoteID =SvcCheckNoteDetail.CheckNoteID and CheckNoteType =0 and  SvcCheckNoteDetail.CheckNoteID =" & lMyCheckNoteID
         dt = G_objService.DB_ExecSelectSQLTable(sSql, False)
 
         If dt IsNot Nothing Then
@@ -1275,7 +1275,7 @@ Public Class SvcCheckNote
         End If
 
         '更新费用申请付款标志
-        sSql = "select distinct AccountID from SvcCheckNoteDetail,SvcCheckNote where SvcCheckNote.CheckNoteID =SvcCheckNoteDetail.CheckNoteID and CheckNoteType =2 and  SvcCheckNoteDetail.CheckNoteID =" & lMyCheckNoteID
+        sSql = "select distinct AccountID from SvcCheckNoteDetail,SvcCheckNote where SvcCheckNote.CheckNoteID =SvcCheckNoteDetail.CheckNoteID and CheckNoteType =1 and  SvcCheckNoteDetail.CheckNoteID =" & lMyCheckNoteID
         dt = G_objService.DB_ExecSelectSQLTable(sSql, False)
 
         If dt IsNot Nothing Then

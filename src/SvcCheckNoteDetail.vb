@@ -42,9 +42,9 @@ Public Class SvcCheckNoteDetail
             If adoData.EOF = False Then
                 cSumFeeAmount = G_objService.SB_MyVal(adoData.Fields("Fee").Value)
             End If
-            ' The sign rule follows the line's stored amount, not the bill total. A stored
-            ' zero takes the negative branch, and a new amount of zero is always rejected.
-            If MyBase.FeeAmount > 0 Then
+            ' The sign rule follows the bill total, as the messages say. A bill of zero takes
+            ' the negative branch, and a new amount of zero is always rejected.
+            If objAccount.TotalFeeAmount > 0 Then
                 If cMyFeeAmount > 0 Then
                     If cSumFeeAmount + cMyFeeAmount > objAccount.TotalFeeAmount Then
                         strErrorMsg = "对账单明细合计不能大于账单金额"

@@ -266,6 +266,12 @@ Public Class CheckNoteTests
         Assert.Equal(0, Scalar(svc, "select CheckFlag from SvcAccount where AccountID=1"))
         Assert.True(n.ChangeDeleteFlag(1, 0))
         Assert.Equal(0, Scalar(svc, "select DeleteFlag from SvcCheckNote"))
+        ' On a payment request (type 1) the change clears its accounts' pay flag, not their check flag.
+        Exec(svc, "insert into SvcCheckNote (CheckNoteID, CheckNoteType) values (2,1)")
+        Exec(svc, "insert into SvcCheckNoteDetail (CheckNoteID, AccountID, FeeAmount) values (2,2,300)")
+        Exec(svc, "update SvcAccount set CheckFlag=1, PayFlag=1 where AccountID=2")
+        Assert.True(n.ChangeDeleteFlag(2, 0), n.ErrorMessage)
+        Assert.Equal({CObj(1), 0}, Row(svc, "select CheckFlag, PayFlag from SvcAccount where AccountID=2").ItemArray)
     End Sub
 
     <Fact>
@@ -358,6 +364,9 @@ Public Class CheckNoteTests
         Assert.Equal("账单金额大于0,对账明细金额必须大于0", d.ErrorMessage)
         Assert.False(d.MakeCheckNodeDetailModeify(lDetail, 501))
         Assert.Equal("对账单明细合计不能大于账单金额", d.ErrorMessage)
+        ' The sign follows the bill of 500, not the line: a line stored as 0 takes 300.
+        Exec(svc, "update SvcCheckNoteDetail set FeeAmount=0 where CheckNoteDetailID=" & lDetail)
+        Assert.True(d.MakeCheckNodeDetailModeify(lDetail, 300), d.ErrorMessage)
 
         Assert.True(d.MakeCheckNodeDetailDelete(lDetail), d.ErrorMessage)
         Assert.Equal({0D, CObj(-1)}, Row(svc, "select CheckAmount, CheckNoteID from SvcAccount where AccountID=1").ItemArray)
