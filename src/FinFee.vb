@@ -757,7 +757,7 @@ L0:
         objnote.CheckNoteType = TabSysSetting.EnumCheckNoteType.CheckNoteType_DSDF
         objnote.CheckObjectNo = strObjNo
 
-        ' Nothing is detailed if the header save fails, and the method still returns True.
+        ' Nothing is detailed if the header save fails, and the method returns False.
         If objnote.SaveToDB Then
             ' The fee is reloaded into a separate FinFee, so this instance's objFee and objAcc are
             ' not touched by the confirm written below.
@@ -795,6 +795,9 @@ L0:
                 G_objService.Sys_WriteDebug("收付标志修改错误！", objnote.CheckNoteID)
                 Return False
             End If
+        Else
+            strErrorMsg = objnote.ErrorMessage
+            Return False
         End If
         Return True
     End Function

@@ -2285,6 +2285,9 @@ Public Class SvcInvoice
                 Return False
             End If
 
+        Else
+            yk = oChk.ErrorMessage
+            Return False
         End If
         strCheckFlowNo = oChk.CheckNoteFlowCode
         Return True

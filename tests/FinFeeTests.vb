@@ -148,6 +148,9 @@ Public Class FinFeeTests
         Assert.Equal({CObj(0), 2, "C1", "01", "CHK" & Format(Now, "yyMMdd") & "001"}, n.ItemArray.Skip(1))
         Assert.Equal({CObj(500D), 7D}, Row(svc, "select FeeAmount, ExchRate from SvcCheckNoteDetail where AccountID=1").ItemArray)
         Assert.Equal({CObj("CHK" & Format(Now, "yyMMdd") & "001"), 1, 1}, Row(svc, "select CHKNumber, ConfirmFlag, CheckFlag from SvcAccount where AccountID=1").ItemArray)
+        ' A note that cannot be saved gives False.
+        Exec(svc, "create trigger NoNote before insert on SvcCheckNote begin select raise(abort, 'refused'); end")
+        Assert.False(Fee(svc).MakeChkNote(2, 2, 7, "C1"))
     End Sub
 
     <Fact>

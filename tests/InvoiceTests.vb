@@ -300,6 +300,11 @@ Public Class InvoiceTests
         Assert.Equal("2,3", SvcInvoice.GetGetFeeIDsByChkID(svc, "1"))
         Assert.Equal("2,3", SvcInvoice.GetChkBreakFeeIDs(svc, "1", 1060))
         Assert.Equal("", SvcInvoice.GetChkBreakFeeIDs(svc, "1", 1000))
+        ' A note that cannot be saved gives False and no number.
+        Exec(svc, "create trigger NoNote before insert on SvcCheckNote begin select raise(abort, 'refused'); end")
+        Dim strNone As String = ""
+        Assert.False(Invoice(svc).MakeChkNote("1", 0, 1, "C1", strNone))
+        Assert.Equal("", strNone)
     End Sub
 
     <Fact>
