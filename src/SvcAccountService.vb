@@ -107,13 +107,13 @@ Public Class SvcAccountService
         If (AccCheckItem.PayFlag2 And items) <> 0 AndAlso acc.PayFlag = 2 Then
             Return True
         End If
-        If (AccCheckItem.StatementFlag0 And items) <> 0 Then
+        If (AccCheckItem.StatementFlag0 And items) <> 0 AndAlso acc.StatementFlag = 0 Then
             Return True
         End If
-        If (AccCheckItem.StatementFlag1 And items) <> 0 Then
+        If (AccCheckItem.StatementFlag1 And items) <> 0 AndAlso acc.StatementFlag = 1 Then
             Return True
         End If
-        If (AccCheckItem.StatementFlag2 And items) <> 0 Then
+        If (AccCheckItem.StatementFlag2 And items) <> 0 AndAlso acc.StatementFlag = 2 Then
             Return True
         End If
         If (AccCheckItem.PrintFlag0 And items) <> 0 AndAlso acc.PrintFlag = 0 Then
@@ -137,10 +137,10 @@ Public Class SvcAccountService
         If (AccCheckItem.RedFlag1 And items) <> 0 AndAlso acc.RedFlag = 1 Then
             Return True
         End If
-        If (AccCheckItem.AccProFlag0 And items) <> 0 Then
+        If (AccCheckItem.AccProFlag0 And items) <> 0 AndAlso acc.AccProFlag = 0 Then
             Return True
         End If
-        If (AccCheckItem.AccProFlag1 And items) <> 0 Then
+        If (AccCheckItem.AccProFlag1 And items) <> 0 AndAlso acc.AccProFlag = 1 Then
             Return True
         End If
         If (AccCheckItem.SuperChangeFlag0 And items) <> 0 Then

@@ -103,6 +103,9 @@ Public Class AccountTests
         acc.RedFlag = 1
         Assert.True(acc.CheckAccItem(AccCheckItem.RedFlag1))
         Assert.False(acc.CheckAccItem(AccCheckItem.RedFlag0))
+        Assert.False(acc.CheckAccItem(AccCheckItem.StatementFlag1 Or AccCheckItem.AccProFlag1))
+        acc.StatementFlag = 1
+        Assert.True(acc.CheckAccItem(AccCheckItem.StatementFlag1))
 
         Dim service As New SvcAccountService
         Assert.True(service.CheckAccItem(SvcAccountService.AccCheckItem.PayFlag0, acc))

@@ -55,6 +55,8 @@ Namespace AWFMSMainBase
         Public Property RedFlag As Integer
         Public Property RedDate As Date
         Public Property RedPersonNo As String
+        Public Property StatementFlag As Integer
+        Public Property AccProFlag As Integer
         ''' <summary>Text, as its callers read it ("-1" or "" when there is no voucher).</summary>
         <DefaultValue("-1")> Public Property AccVoucherID As String
         <DefaultValue(-1)> Public Property InvoID As Integer
