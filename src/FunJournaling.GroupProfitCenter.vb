@@ -91,7 +91,7 @@ Partial Public Class FunJournaling : Inherits AWFMSMainBase.SvcHBill
         Dim strdt As DataTable
         strdt = Table.Clone()
         For i = 0 To Table.Rows.Count - 1
-            Dim matchedRows = From o In objTable1.AsEnumerable Where o.Item(0) = Table.Rows(i).Item(0) Select o
+            Dim matchedRows = From o In objTable1.AsEnumerable Where o.Item(0) = Table.Rows(i).Item(0) AndAlso o("bn") = 0 Select o
 
             If matchedRows.Count > 0 Then
                 Dim firstRow = matchedRows.First

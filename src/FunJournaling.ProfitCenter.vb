@@ -73,7 +73,7 @@ Partial Public Class FunJournaling
         dtSql = G_objService.DB_ExecSelectSQLTable(strSELECT, False)
         Dim dt1 As DataTable = dtSql.Clone()
         For m As Integer = 0 To dtSql.Rows.Count - 1
-            Dim l1 As IEnumerable(Of DataRow) = (From o0 In dtSql0.AsEnumerable() Where o0("MAs").ToString = dtSql.Rows(m)(0).ToString()).Select(Function(o) o)
+            Dim l1 As IEnumerable(Of DataRow) = (From o0 In dtSql0.AsEnumerable() Where o0("MAs").ToString = dtSql.Rows(m)(0).ToString() AndAlso o0("bn") = 0).Select(Function(o) o)
             If l1.Count > 0 Then
                 Dim r = l1.First()
                 Dim dr1 As DataRow = dt1.NewRow()

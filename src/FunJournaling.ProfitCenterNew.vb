@@ -83,7 +83,7 @@ Partial Public Class FunJournaling
 
         For i As Integer = 0 To da.Rows.Count - 1
 
-            Dim dataQueryBoss = From dr In sa Where ($"{dr.Field(Of String)("MAs")}" = "" & da.Rows(i)(0) & "")
+            Dim dataQueryBoss = From dr In sa Where ($"{dr.Field(Of String)("MAs")}" = "" & da.Rows(i)(0) & "") AndAlso dr("bn") = 0
             Dim records As EnumerableRowCollection(Of DataRow)
             records = (From obj In dataQueryBoss Select obj)
 

@@ -98,11 +98,12 @@ Public Class LedgerReportTests
         Exec(svc, "insert into MTObject (ObjectNo, ObjectNameC, ProfitCenterNo) values ('C1','Cust One','002')")
         Exec(svc, "insert into SvcOrderCustomer (OrderCustomerID, CustomerNo) values (1,'C1')")
         Exec(svc, "insert into SvcSea (HBillID, Con20GPCount, Con40GPCount) values (10,1,1)")
-        Exec(svc, "insert into SvcHBill (HBillID, MasterCode, ImExType, OrderCustomerID, ETDDate, ETADate) values (10,'M10',0,1,'2026-11-05 00:00:00','1900-01-01 00:00:00'),(11,'M11',1,1,'1900-01-01 00:00:00','2026-11-20 00:00:00')")
-        Exec(svc, "insert into SvcAccount (HBillID, CreditDebitType, TotalFeeAmount, ExchangeRate, Costcenter, FeeObjectNo, InnerFeeType) values (10,1,1000,1,'001','C1',0),(10,0,600,1,'001','C1',0),(10,1,200,1,'001','C1',2),(11,1,100,7,'001','C1',0)")
+        Exec(svc, "insert into SvcHBill (HBillID, MasterCode, ImExType, OrderCustomerID, ETDDate, ETADate) values (10,'M10',0,1,'2026-11-05 00:00:00','1900-01-01 00:00:00'),(11,'M11',1,1,'1900-01-01 00:00:00','2026-11-20 00:00:00'),(12,'M10',0,1,'2026-11-05 00:00:00','1900-01-01 00:00:00')")
+        Exec(svc, "insert into SvcAccount (HBillID, CreditDebitType, TotalFeeAmount, ExchangeRate, Costcenter, FeeObjectNo, InnerFeeType) values (10,1,1000,1,'001','C1',0),(10,0,600,1,'001','C1',0),(10,1,200,1,'001','C1',2),(11,1,100,7,'001','C1',0),(12,1,500,1,'001','C1',0)")
         For Each tabProfit As DataTable In {Report(svc).GetprofitCenter(""), Report(svc).GetprofitCenterNew(""), Report(svc).GetGroupprofitCenterNew("", "")}
             ' Job M10: receivable 1000 less the internal 200, payable 600; the internal 200 on its own row; 3 TEU.
-            Assert.Equal("M10 Cust One 800 600 200 3 2026-11-05 00:00:00;M10 Air 200 0 200 3 2026-11-05 00:00:00;M11 Cust One 700 0 700 0 2026-11-20 00:00:00",
+            ' Its second house bill (500) is not charged the internal 200 again.
+            Assert.Equal("M10 Cust One 800 600 200 3 2026-11-05 00:00:00;M10 Cust One 500 0 500 0 2026-11-05 00:00:00;M10 Air 200 0 200 3 2026-11-05 00:00:00;M11 Cust One 700 0 700 0 2026-11-20 00:00:00",
                          Lines(tabProfit, "MAs", "a3", "a12", "a13", "a14", "a19", "a212"))
         Next
     End Sub
