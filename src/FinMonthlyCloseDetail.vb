@@ -34,6 +34,9 @@ Public Class FinMonthlyCloseDetail
         ' literals.
         Dim strZhangQiYear As String = Left(strZhangQi, 4).Replace("'", "''")
         Dim strZhangQiMonth As String = Right(strZhangQi, 2).Replace("'", "''")
+        ' The previous period, whose rows give the openings: January's is December of the year before.
+        Dim strLastYear As String = Format(DateSerial(Val(strZhangQiYear), Val(strZhangQiMonth) - 1, 1), "yyyy")
+        Dim strLastMonth As String = Format(DateSerial(Val(strZhangQiYear), Val(strZhangQiMonth) - 1, 1), "MM")
         Dim strSelectSQL As String = "select *" &
             "from FinMonthlyCloseDetail where  CloseYear='" & strZhangQiYear & "' and CloseMonth='" & strZhangQiMonth & "'"
         Dim tb As DataTable
@@ -44,8 +47,8 @@ Public Class FinMonthlyCloseDetail
             G_objService.DB_ExecUpdateSQL("delete FinMonthlyCloseDetail where  CloseYear='" & strZhangQiYear & "' and CloseMonth='" & strZhangQiMonth & "'", False)
         End If
 
-        ' Pass 1 takes voucher groups this period that also match an existing detail row on all
-        ' eight key columns. The opening comes from that row.
+        ' Pass 1 takes voucher groups this period that also match a detail row of the previous
+        ' period on all eight key columns. The opening comes from that row.
         strSelectSQL = "select FinMonthlyCloseDetail.CloseFinOrgAmt,FinMonthlyCloseDetail.CloseFinRate,FinMonthlyCloseDetail.CloseFinAmt"
         strSelectSQL += ", a.* from FinMonthlyCloseDetail inner join " &
             "(select  FinFeeTypeNo,FeeTypeName,CreditDebitType,CurrencyType,VouCostCenterNo,VouObjectNo,VouDepartmentNo,VouSessionNo," &
@@ -60,7 +63,7 @@ Public Class FinMonthlyCloseDetail
         strSelectSQL += "group by FinFeeTypeNo,FeeTypeName,CreditDebitType,CurrencyType,VouCostCenterNo,VouObjectNo,VouDepartmentNo,VouSessionNo)a on FinMonthlyCloseDetail.CloseFinItem=a.FinFeeTypeNo"
         strSelectSQL += " and FinMonthlyCloseDetail.CloseFinItemName=a.FeeTypeName and FinMonthlyCloseDetail.CloseFinItemDRType=a.CreditDebitType and FinMonthlyCloseDetail.CloseCurrency=a.CurrencyType"
         strSelectSQL += " and FinMonthlyCloseDetail.CloseCostCenter=a.VouCostCenterNo and FinMonthlyCloseDetail.CloseObject=a.VouObjectNo and FinMonthlyCloseDetail.closeDepartment=a.VouDepartmentNo"
-        strSelectSQL += " and FinMonthlyCloseDetail.CloseSession=a.VouSessionNo "
+        strSelectSQL += " and FinMonthlyCloseDetail.CloseSession=a.VouSessionNo and FinMonthlyCloseDetail.CloseYear='" & strLastYear & "' and FinMonthlyCloseDetail.CloseMonth='" & strLastMonth & "' "
 
         tb = G_objService.DB_ExecSelectSQLTable(strSelectSQL, False)
         If Not tb Is Nothing Then
@@ -83,10 +86,10 @@ Public Class FinMonthlyCloseDetail
                     CloseDRGenAmt = Val(tb.Rows(intA)("borrow").ToString)
                     CloseCRGenOrgAmt = Val(tb.Rows(intA)("lastloan").ToString)
                     CloseCRGenAmt = Val(tb.Rows(intA)("loan").ToString)
-                    ' Both sums are added without sign. With a debit of 300 and a credit of 200,
-                    ' CloseFinAmt is 500.
-                    CloseFinOrgAmt = Val(tb.Rows(intA)("lastborrow").ToString) + Val(tb.Rows(intA)("lastloan").ToString)
-                    CloseFinAmt = Val(tb.Rows(intA)("borrow").ToString) + Val(tb.Rows(intA)("loan").ToString)
+                    ' Both sums are added to the opening without sign. With an opening of 1000, a
+                    ' debit of 300 and a credit of 200, CloseFinAmt is 1500.
+                    CloseFinOrgAmt = Val(tb.Rows(intA)("lastborrow").ToString) + Val(tb.Rows(intA)("lastloan").ToString) + CloseInitOrgAmt
+                    CloseFinAmt = Val(tb.Rows(intA)("borrow").ToString) + Val(tb.Rows(intA)("loan").ToString) + CloseInitAmt
                     CloseDepartment = tb.Rows(intA)("VouDepartmentNo").ToString
                     CloseSession = tb.Rows(intA)("VouSessionNo").ToString
                     CloseUser = tb.Rows(intA)("VouDepartmentNo").ToString
@@ -97,7 +100,7 @@ Public Class FinMonthlyCloseDetail
             End If
         End If
         ' Pass 2 uses the right join with a null MonthlyCloseDetailID to keep only voucher groups
-        ' that have no detail row. Those groups open at zero with a rate of 1.
+        ' that have no detail row in the previous period. Those groups open at zero with a rate of 1.
         strSelectSQL = "select FinMonthlyCloseDetail.*,"
         strSelectSQL += " a.* from FinMonthlyCloseDetail right join " &
         "(select  FinFeeTypeNo,FeeTypeName,CreditDebitType,CurrencyType,VouCostCenterNo,VouObjectNo,VouDepartmentNo,VouSessionNo," &
@@ -110,7 +113,7 @@ Public Class FinMonthlyCloseDetail
         strSelectSQL += " group by FinFeeTypeNo,FeeTypeName,CreditDebitType,CurrencyType,VouCostCenterNo,VouObjectNo,VouDepartmentNo,VouSessionNo)a on FinMonthlyCloseDetail.CloseFinItem=a.FinFeeTypeNo"
         strSelectSQL += " and FinMonthlyCloseDetail.CloseFinItemName=a.FeeTypeName and FinMonthlyCloseDetail.CloseFinItemDRType=a.CreditDebitType and FinMonthlyCloseDetail.CloseCurrency=a.CurrencyType"
         strSelectSQL += " and FinMonthlyCloseDetail.CloseCostCenter=a.VouCostCenterNo and FinMonthlyCloseDetail.CloseObject=a.VouObjectNo and FinMonthlyCloseDetail.closeDepartment=a.VouDepartmentNo"
-        strSelectSQL += " and FinMonthlyCloseDetail.CloseSession=a.VouSessionNo where 1=1 and  FinMonthlyCloseDetail.MonthlyCloseDetailID is null"
+        strSelectSQL += " and FinMonthlyCloseDetail.CloseSession=a.VouSessionNo and FinMonthlyCloseDetail.CloseYear='" & strLastYear & "' and FinMonthlyCloseDetail.CloseMonth='" & strLastMonth & "' where 1=1 and  FinMonthlyCloseDetail.MonthlyCloseDetailID is null"
         tb = G_objService.DB_ExecSelectSQLTable(strSelectSQL, False)
         If Not tb Is Nothing Then
             If tb.Rows.Count > 0 Then
@@ -141,8 +144,8 @@ Public Class FinMonthlyCloseDetail
                 Next
             End If
         End If
-        ' Pass 3 uses the left join with a null a.FinFeeTypeNo to keep only this period's detail
-        ' rows that have no voucher movement.
+        ' Pass 3 uses the left join with a null a.FinFeeTypeNo to keep only the previous period's
+        ' detail rows that have no voucher movement this period. They are carried forward.
         strSelectSQL = "select FinMonthlyCloseDetail.*,"
         strSelectSQL += " a.* from FinMonthlyCloseDetail left join " &
         "(select  FinFeeTypeNo,FeeTypeName,CreditDebitType,CurrencyType,VouCostCenterNo,VouObjectNo,VouDepartmentNo,VouSessionNo," &
@@ -156,7 +159,7 @@ Public Class FinMonthlyCloseDetail
         strSelectSQL += "group by FinFeeTypeNo,FeeTypeName,CreditDebitType,CurrencyType,VouCostCenterNo,VouObjectNo,VouDepartmentNo,VouSessionNo)a on FinMonthlyCloseDetail.CloseFinItem=a.FinFeeTypeNo"
         strSelectSQL += " and FinMonthlyCloseDetail.CloseFinItemName=a.FeeTypeName and FinMonthlyCloseDetail.CloseFinItemDRType=a.CreditDebitType and FinMonthlyCloseDetail.CloseCurrency=a.CurrencyType"
         strSelectSQL += " and FinMonthlyCloseDetail.CloseCostCenter=a.VouCostCenterNo and FinMonthlyCloseDetail.CloseObject=a.VouObjectNo and FinMonthlyCloseDetail.closeDepartment=a.VouDepartmentNo"
-        strSelectSQL += " and FinMonthlyCloseDetail.CloseSession=a.VouSessionNo where 1=1 and  a.FinFeeTypeNo is null and CloseYear='" & strZhangQiYear & "' and CloseMonth='" & strZhangQiMonth & "'"
+        strSelectSQL += " and FinMonthlyCloseDetail.CloseSession=a.VouSessionNo where 1=1 and  a.FinFeeTypeNo is null and CloseYear='" & strLastYear & "' and CloseMonth='" & strLastMonth & "'"
         tb = G_objService.DB_ExecSelectSQLTable(strSelectSQL, False)
         If Not tb Is Nothing Then
             If tb.Rows.Count > 0 Then
@@ -165,10 +168,10 @@ Public Class FinMonthlyCloseDetail
                     ClearData(False)
                     CloseYear = strZhangQiYear
                     CloseMonth = strZhangQiMonth
-                    CloseFinItem = tb.Rows(intA)("FinFeeTypeNo").ToString
-                    CloseFinItemName = tb.Rows(intA)("FeeTypeName").ToString
-                    CloseFinItemDRType = tb.Rows(intA)("CreditDebitType").ToString
-                    CloseCurrency = Val(tb.Rows(intA)("CurrencyType").ToString)
+                    CloseFinItem = tb.Rows(intA)("CloseFinItem").ToString
+                    CloseFinItemName = tb.Rows(intA)("CloseFinItemName").ToString
+                    CloseFinItemDRType = tb.Rows(intA)("CloseFinItemDRType").ToString
+                    CloseCurrency = Val(tb.Rows(intA)("CloseCurrency").ToString)
                     CloseInitOrgAmt = Val(tb.Rows(intA)("CloseFinOrgAmt").ToString)
                     CloseInitRate = Val(tb.Rows(intA)("CloseFinRate").ToString)
                     CloseInitAmt = Val(tb.Rows(intA)("CloseFinAmt").ToString)
@@ -495,10 +498,10 @@ Public Class FinMonthlyCloseDetail
 
             Else
 
-                ' This voucher group has no row for this period, so only a next-period row is
-                ' built. Its opening is this period's net movement alone, for example a debit of
-                ' 300 and a credit of 200 give 100 for type 0. No row for the current period is
-                ' saved in this branch.
+                ' This voucher group has no row for this period. A next-period row is built whose
+                ' opening is this period's net movement alone, for example a debit of 300 and a
+                ' credit of 200 give 100 for type 0. This period's row, queued below, opens at zero,
+                ' carries the movement and closes at that net.
                 Dim klfinremote As New FinMonthlyCloseDetail
                 klfinremote.SetService(G_objService)
                 klfinremote.ClearData(False)
@@ -534,6 +537,32 @@ Public Class FinMonthlyCloseDetail
                 klfinremote.CloseObject = oRow("VouObjectNo").ToString
                 klfinremote.FinItemProjectType = oRow("FinItemProjectType").ToString
                 ths.Add(klfinremote)
+                Dim nowfinremote As New FinMonthlyCloseDetail
+                nowfinremote.SetService(G_objService)
+                nowfinremote.ClearData(False)
+                nowfinremote.CloseYear = strZhangQiYear
+                nowfinremote.CloseMonth = strZhangQiMonth
+                nowfinremote.CloseFinItem = klfinremote.CloseFinItem
+                nowfinremote.CloseFinItemName = klfinremote.CloseFinItemName
+                nowfinremote.CloseFinItemDRType = klfinremote.CloseFinItemDRType
+                nowfinremote.CloseCurrency = klfinremote.CloseCurrency
+                nowfinremote.CloseInitRate = 1
+                'y本期
+                nowfinremote.CloseDRGenOrgAmt = Val(oRow("lastborrow").ToString)
+                nowfinremote.CloseDRGenAmt = Val(oRow("borrow").ToString)
+                nowfinremote.CloseCRGenOrgAmt = Val(oRow("lastloan").ToString)
+                nowfinremote.CloseCRGenAmt = Val(oRow("loan").ToString)
+                'y累计
+                nowfinremote.CloseFinOrgAmt = klfinremote.CloseInitOrgAmt
+                nowfinremote.CloseFinRate = klfinremote.CloseInitRate
+                nowfinremote.CloseFinAmt = klfinremote.CloseInitAmt
+                nowfinremote.CloseDepartment = klfinremote.CloseDepartment
+                nowfinremote.CloseSession = klfinremote.CloseSession
+                nowfinremote.CloseUser = klfinremote.CloseUser
+                nowfinremote.CloseCostCenter = klfinremote.CloseCostCenter
+                nowfinremote.CloseObject = klfinremote.CloseObject
+                nowfinremote.FinItemProjectType = klfinremote.FinItemProjectType
+                ths.Add(nowfinremote)
             End If
         Next
 

@@ -231,11 +231,17 @@ Public Class VoucherTests
         Assert.Equal({CObj("C1"), 500D, 600D}, Row(svc, "select CloseObject, CloseInitOrgAmt, CloseFinOrgAmt from FinMonthlyCloseDetail where CloseMonth='11' and CloseFinItem='1122'").ItemArray)
         Assert.Equal({CObj(300D), 300D, 0D, 300D}, Row(svc, "select CloseInitOrgAmt, CloseInitAmt, CloseCRGenOrgAmt, CloseFinOrgAmt from FinMonthlyCloseDetail where CloseMonth='11' and CloseFinItem='2202'").ItemArray)
         Exec(svc, "delete from FinMonthlyCloseDetail where CloseMonth='11'")
+        ' September's row of the same key does not open November; 2202 is carried forward from October.
+        Exec(svc, "insert into FinMonthlyCloseDetail (CloseYear, CloseMonth, CloseFinItem, CloseFinItemDRType, CloseObject, CloseDepartment, CloseFinOrgAmt, CloseFinAmt) values ('2026','09','1122',0,'C1','01',400,3000)")
         Assert.True(c.FinMonthlyClose("202611"))
-        Assert.Equal({CObj("C1"), 500D}, Row(svc, "select CloseObject, CloseInitOrgAmt from FinMonthlyCloseDetail where CloseMonth='11' and CloseFinItem='1122'").ItemArray)
-        Exec(svc, "delete from FinMonthlyCloseDetail where CloseMonth='11'")
+        Assert.Equal({CObj("C1"), 500D, 600D}, Row(svc, "select CloseObject, CloseInitOrgAmt, CloseFinOrgAmt from FinMonthlyCloseDetail where CloseMonth='11' and CloseFinItem='1122'").ItemArray)
+        Assert.Equal(1, Scalar(svc, "select count(*) from FinMonthlyCloseDetail where CloseMonth='11' and CloseFinItem='1122'"))
+        Assert.Equal({CObj(1), 300D}, Row(svc, "select CloseFinItemDRType, CloseFinAmt from FinMonthlyCloseDetail where CloseMonth='11' and CloseFinItem='2202'").ItemArray)
+        Exec(svc, "delete from FinMonthlyCloseDetail where CloseMonth in ('09','11')")
         Assert.True(c.FinMonthlyClosenew("202611"))
         Assert.Equal({CObj("2026"), "12", 100D}, Row(svc, "select CloseYear, CloseMonth, CloseInitOrgAmt from FinMonthlyCloseDetail where CloseMonth='12' and CloseFinItem='1122'").ItemArray)
+        ' A group with no November row gets one: its movement and closing.
+        Assert.Equal({CObj(100D), 100D}, Row(svc, "select CloseDRGenOrgAmt, CloseFinOrgAmt from FinMonthlyCloseDetail where CloseMonth='11' and CloseFinItem='1122'").ItemArray)
 
         ' January opens from December of the year before.
         Exec(svc, "update FinVoucher set VoucherDate='2027-01-10 00:00:00'")
