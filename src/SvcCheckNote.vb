@@ -424,7 +424,7 @@ Public Class SvcCheckNote
         Try
             If Me.LoadFromDB(lMyCheckNoteID) Then
                 Me.CheckStatus = 20
-                Me.CheckNote = Me.CheckNote & vbCrLf & "作废人:" & G_objService.LG_GetParaStr(101) & " 作废时间：" & Now.ToString("yyyy-MM-dd hh:mm:ss")
+                Me.CheckNote = Me.CheckNote & vbCrLf & "作废人:" & G_objService.LG_GetParaStr(101) & " 作废时间：" & Now.ToString("yyyy-MM-dd HH:mm:ss")
                 Dim strSql As String = ""
                 strSql = "select SvcCheckNoteDetail.AccountID from SvcCheckNoteDetail where SvcCheckNoteDetail.CheckNoteID=" & lMyCheckNoteID
                 Dim oMyRecordset As Recordset
@@ -439,8 +439,10 @@ Public Class SvcCheckNote
 
                 ' Account IDs are read above, before this update, because afterwards the details
                 ' no longer point at them. The recalculation below must run after the update so
-                ' the detached amounts drop out of each account's sum.
+                ' the detached amounts drop out of each account's sum. The accounts leave the note,
+                ' so another note can take them.
                 G_objService.DB_ExecUpdateSQL("update SvcCheckNoteDetail set AccountID=-1 where SvcCheckNoteDetail.CheckNoteID=" & lMyCheckNoteID, False)
+                G_objService.DB_ExecUpdateSQL("update SvcAccount set CheckNoteID=-1 where CheckNoteID=" & lMyCheckNoteID, False)
                 Dim oMyAcc As SvcAccount = New SvcAccount
                 oMyAcc.SetService(G_objService)
                 If aryA IsNot Nothing Then
@@ -1255,6 +1257,7 @@ Public Class SvcCheckNote
                     Return False
                 End If
             Next
+            G_objService.DB_ExecUpdateSQL("update SvcAccount set CheckNoteID=-1 where CheckNoteID=" & lMyCheckNoteID, False)
 
         End If
         '更新费用对账标志
@@ -1525,6 +1528,10 @@ Public Class SvcCheckNote
         sSql = "select SvcAccount.CurrencyType,SvcAccount.DepartmentNo,SvcAccount.FeeObjectNo from SvcOrderFee inner join SvcAccount on SvcOrderFee.AccountID=SvcAccount.AccountID and SvcOrderFee.OrderFeeID  in (" & strFeeIDs & ") group by SvcAccount.CurrencyType,SvcAccount.DepartmentNo,SvcAccount.FeeObjectNo"
         Dim oDT As DataTable = G_objService.DB_ExecSelectSQLTable(sSql, False)
         If oDT IsNot Nothing Then
+            If oDT.Rows.Count = 0 Then
+                strErrorMsg = "未找到符合条件的账单!"
+                Return False
+            End If
             ' Header fields come from the first grouped row. Any further currency, department or
             ' object combination is not reflected in the header.
             Me.CheckObjectNo = G_objService.SB_MyTrim(oDT.Rows(0)("FeeObjectNo"))

@@ -128,6 +128,8 @@ Public Class CheckNoteTests
         Assert.Contains("作废人:0001", CStr(Scalar(svc, "select CheckNote from SvcCheckNote")))
         Assert.Equal(0, Scalar(svc, "select count(*) from SvcCheckNoteDetail where AccountID>0"))
         Assert.Equal(0D, Scalar(svc, "select sum(CheckAmount) from SvcAccount"))
+        ' The accounts leave the note, so another note can take them.
+        Assert.Equal(0, Scalar(svc, "select count(*) from SvcAccount where CheckNoteID=1"))
         Assert.False(Note(svc).MakeCancel(9))
     End Sub
 
@@ -254,7 +256,7 @@ Public Class CheckNoteTests
     Public Sub ChangeDeleteFlag_VoidsAndDetaches_RefusesWrittenOffAccount()
         Dim svc = Seed()
         Exec(svc, "insert into SvcCheckNoteDetail (CheckNoteID, AccountID, FeeAmount) values (1,1,500)")
-        Exec(svc, "update SvcAccount set CheckFlag=1 where AccountID=1")
+        Exec(svc, "update SvcAccount set CheckFlag=1, CheckNoteID=1 where AccountID=1")
         Dim n = Note(svc)
         Exec(svc, "update SvcAccount set OverFlag=1 where AccountID=1")
         Assert.False(n.ChangeDeleteFlag(1, 1))
@@ -263,7 +265,7 @@ Public Class CheckNoteTests
         Assert.True(n.ChangeDeleteFlag(1, 1), n.ErrorMessage)
         Assert.Equal(1, Scalar(svc, "select DeleteFlag from SvcCheckNote"))
         Assert.Equal(-1, Scalar(svc, "select AccountID from SvcCheckNoteDetail"))
-        Assert.Equal(0, Scalar(svc, "select CheckFlag from SvcAccount where AccountID=1"))
+        Assert.Equal({CObj(0), -1}, Row(svc, "select CheckFlag, CheckNoteID from SvcAccount where AccountID=1").ItemArray)
         Assert.True(n.ChangeDeleteFlag(1, 0))
         Assert.Equal(0, Scalar(svc, "select DeleteFlag from SvcCheckNote"))
         ' On a payment request (type 1) the change clears its accounts' pay flag, not their check flag.
@@ -347,6 +349,8 @@ Public Class CheckNoteTests
         Assert.Equal({CObj(0), "C1", "K1", "138", "01", "CHK" & Format(Now, "yyMMdd") & "001"}, r.ItemArray)
         Assert.Equal(2, Scalar(svc, "select count(*) from SvcCheckNoteDetail where CheckNoteID=" & n.CheckNoteID))
         Assert.Equal(2, Scalar(svc, "select count(*) from SvcAccount where CheckFlag=1"))
+        Assert.False(n.MKAccCheckNote("99"))
+        Assert.Equal("未找到符合条件的账单!", n.ErrorMessage)
     End Sub
 
     <Fact>
