@@ -490,7 +490,9 @@ L0:
                     ' The mirror fee is made for the customer of the part bill. When HBillID is -1
                     ' that bill is not loaded.
                     Dim lNewOrderFeeID As Integer = -1
-                    MakeDSDFYS(lMyOrderFeeID, objCBPartBill.Obj_Customer.CustomerNo, lNewOrderFeeID)
+                    If Not MakeDSDFYS(lMyOrderFeeID, objCBPartBill.Obj_Customer.CustomerNo, lNewOrderFeeID) Then
+                        Return False
+                    End If
 
                     ' Check notes are made for the original fee, and for the new mirror fee only
                     ' when YSFeeChkFlag is Yes.
@@ -733,6 +735,7 @@ L0:
 
 
         If (objmybill.SaveToDBNew() = False) Then
+            strErrorMsg = objmybill.ErrorMessage
             Return False
         End If
         ' lNewOrderFeeID is only set on success. Callers that pass -1 still hold -1 if the copy is
@@ -776,7 +779,7 @@ L0:
                 objnoteDetail.MakingPersonNo = G_objService.LG_GetParaStr(101)
                 objnoteDetail.FeeAmount = objorderfee.Obj_Acc.TotalFeeAmount
                 ' An account that is already reconciled gets no detail line. The note is still
-                ' recalculated below.
+                ' recalculated below, unless the account refuses its stamp.
                 If objorderfee.Obj_Acc.CheckFlag <> TabSysSetting.EnumCheckFlag.CheckFlag_Yes Then
                     If objnoteDetail.SaveToDB() Then
                         ' The account is marked confirmed and stamped with the note's flow code
@@ -785,12 +788,16 @@ L0:
                         objorderfee.Obj_Acc.ConfirmFlag = 1
                         objorderfee.Obj_Acc.ConfirmPersonNo = G_objService.LG_GetParaStr(101)
                         objorderfee.Obj_Acc.ConfirmDate = Now
-                        objorderfee.SaveToDB()
+                        If Not objorderfee.SaveToDB() Then
+                            strErrorMsg = objorderfee.ErrorMessage
+                            Return False
+                        End If
                         objnote.RecalculateAccount(objnote.CheckNoteID, objorderfee.Obj_Acc.AccountID, 0)
                     End If
                 End If
             End If
-            ' This runs whenever the header was saved, even if no detail line was added.
+            ' This runs whenever the header was saved and no account refused its stamp, even if
+            ' no detail line was added.
             If objnote.RecalculateCheckNote(objnote.CheckNoteID, 0) = False Then
                 G_objService.Sys_WriteDebug("收付标志修改错误！", objnote.CheckNoteID)
                 Return False

@@ -2273,7 +2273,10 @@ Public Class SvcInvoice
                             oFinFee.Obj_Acc.ConfirmFlag = 1
                             oFinFee.Obj_Acc.ConfirmPersonNo = Me.G_objService.LG_GetParaStr(101)
                             oFinFee.Obj_Acc.ConfirmDate = Now()
-                            Call oFinFee.SaveToDB()
+                            If Not oFinFee.SaveToDB() Then
+                                yk = oFinFee.ErrorMessage
+                                Return False
+                            End If
                             oChk.RecalculateAccount(oChk.CheckNoteID, oFinFee.Obj_Acc.AccountID, 0)
                         End If
                     End If

@@ -110,6 +110,12 @@ Public Class FinFeeTests
         Assert.Equal({1, CObj("CUS3"), 0, 300D}, mirror.ItemArray.Skip(1))
         Assert.Equal(1, Scalar(svc, "select count(*) from SvcCheckNoteDetail where AccountID=2"))
         Assert.Equal("P1", Scalar(svc, "select CheckObjectNo from SvcCheckNote"))
+        ' A mirror that cannot be saved fails the confirm, and no note is made for it.
+        Dim svc2 = Seed()
+        Exec(svc2, "update SvcAccount set YSFeeChkFlag=1 where AccountID=2")
+        Exec(svc2, "create trigger NoMirror before insert on SvcAccount begin select raise(abort, 'refused'); end")
+        Assert.False(Fee(svc2).ChangeConfirmFlag(2, 1))
+        Assert.Equal(0, Scalar(svc2, "select count(*) from SvcCheckNote"))
     End Sub
 
     <Fact>
@@ -148,6 +154,11 @@ Public Class FinFeeTests
         Assert.Equal({CObj(0), 2, "C1", "01", "CHK" & Format(Now, "yyMMdd") & "001"}, n.ItemArray.Skip(1))
         Assert.Equal({CObj(500D), 7D}, Row(svc, "select FeeAmount, ExchRate from SvcCheckNoteDetail where AccountID=1").ItemArray)
         Assert.Equal({CObj("CHK" & Format(Now, "yyMMdd") & "001"), 1, 1}, Row(svc, "select CHKNumber, ConfirmFlag, CheckFlag from SvcAccount where AccountID=1").ItemArray)
+        ' A fee whose account refuses the stamp (invoiced) gives False with the reason.
+        Exec(svc, "update SvcAccount set PrintFlag=1 where AccountID=3")
+        Dim f = Fee(svc)
+        Assert.False(f.MakeChkNote(3, 0, 1, "C1"))
+        Assert.Equal("费用已做开票相关操作,不能直接修改！", f.ErrorMessage)
         ' A note that cannot be saved gives False.
         Exec(svc, "create trigger NoNote before insert on SvcCheckNote begin select raise(abort, 'refused'); end")
         Assert.False(Fee(svc).MakeChkNote(2, 2, 7, "C1"))

@@ -300,6 +300,12 @@ Public Class InvoiceTests
         Assert.Equal("2,3", SvcInvoice.GetGetFeeIDsByChkID(svc, "1"))
         Assert.Equal("2,3", SvcInvoice.GetChkBreakFeeIDs(svc, "1", 1060))
         Assert.Equal("", SvcInvoice.GetChkBreakFeeIDs(svc, "1", 1000))
+        ' A fee whose account refuses the stamp (invoiced) gives False with the reason and no number.
+        Exec(svc, "update SvcAccount set PrintFlag=1 where AccountID=4")
+        Dim inv = Invoice(svc)
+        Dim strRefused As String = ""
+        Assert.False(inv.MakeChkNote("4", 0, 1, "C2", strRefused))
+        Assert.Equal({"费用已做开票相关操作,不能直接修改！", ""}, {inv.ErrorMessage, strRefused})
         ' A note that cannot be saved gives False and no number.
         Exec(svc, "create trigger NoNote before insert on SvcCheckNote begin select raise(abort, 'refused'); end")
         Dim strNone As String = ""
