@@ -474,7 +474,8 @@ Public Class FinTsVoucherMain
                         Else
                             For i As Integer = 0 To MyAccDataTable1.Rows.Count - 1
                                 If Val(MyAccDataTable1.Rows(i).Item("TotalFeeAmount").ToString) = Val(oRow("TotalFeeAmount")) Then
-                                    vFee.VouObjectNo = Me.G_objService.SB_MyTrim(MyAccDataTable1.Rows(0).Item("FeeObjectNo").ToString)
+                                    vFee.VouObjectNo = Me.G_objService.SB_MyTrim(MyAccDataTable1.Rows(i).Item("FeeObjectNo").ToString)
+                                    Exit For
                                 Else
                                     vFee.VouObjectNo = ""
                                 End If
@@ -590,7 +591,8 @@ Public Class FinTsVoucherMain
                     Else
                         For i As Integer = 0 To MyAccDataTable1.Rows.Count - 1
                             If Val(MyAccDataTable1.Rows(i).Item("TotalFeeAmount").ToString) = Val(oRow("TotalFeeAmount")) Then
-                                vFee.VouObjectNo = Me.G_objService.SB_MyTrim(MyAccDataTable1.Rows(0).Item("FeeObjectNo").ToString)
+                                vFee.VouObjectNo = Me.G_objService.SB_MyTrim(MyAccDataTable1.Rows(i).Item("FeeObjectNo").ToString)
+                                Exit For
                             Else
                                 vFee.VouObjectNo = ""
                             End If
@@ -702,7 +704,7 @@ Public Class FinTsVoucherMain
                     Else
                         For i As Integer = 0 To MyAccDataTable1.Rows.Count - 1
                             If Val(MyAccDataTable1.Rows(i).Item("TotalFeeAmount").ToString) = Val(oRow("TotalFeeAmount")) Then
-                                vFee.VouObjectNo = Me.G_objService.SB_MyTrim(MyAccDataTable1.Rows(0).Item("FeeObjectNo").ToString)
+                                vFee.VouObjectNo = Me.G_objService.SB_MyTrim(MyAccDataTable1.Rows(i).Item("FeeObjectNo").ToString)
                                 Exit For
                             Else
                                 vFee.VouObjectNo = ""

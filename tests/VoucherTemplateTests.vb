@@ -70,6 +70,15 @@ Public Class VoucherTemplateTests
         Exec(svc, "delete from FinVoucherFee where VoucherID=1")
         Assert.True(t.MakeVoucher(1))
         Assert.Equal("6401 600 0;2202 0 600 C1", Lines(svc, 1))
+        ' A settlement voucher: its AR line takes the partner of the bill's collect account whose total is the settled account's.
+        Exec(svc, "insert into FinVoucher (VoucherID, VoucherType, VCdtDbtType) values (9,1,0)")
+        Exec(svc, "insert into FinTsVoucherMain (VoucherMainID, VoucherFinType, VCdtDbtType) values (9,1,0)")
+        Exec(svc, "insert into FinTsVoucherItem (VoucherMainID, ItemOrderIdx, ItemCdtDbtType, ItemFeeTypeNo) values (9,1,0,'1122'),(9,2,1,'6001')")
+        Exec(svc, "insert into MTEmployee (EmployeeNo) values ('0001')")
+        Exec(svc, "insert into SvcAccount (AccountID, HBillID, CreditDebitType, AccountType, TotalFeeAmount, ExchangeRate, FeeObjectNo, MakingPersonNo) values (7,3,1,4,500,1,'H1','0001'),(8,3,1,4,300,1,'H2','0001')")
+        Exec(svc, "insert into SysAccOverLog (VoucherID, AccountID, OverFee) values (9,8,300)")
+        Assert.True(t.MakeVoucher(9), t.ErrorMessage)
+        Assert.Equal("1122 300 0 H2;6001 0 300", Lines(svc, 9))
     End Sub
 
     <Fact>
