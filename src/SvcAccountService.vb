@@ -143,16 +143,16 @@ Public Class SvcAccountService
         If (AccCheckItem.AccProFlag1 And items) <> 0 AndAlso acc.AccProFlag = 1 Then
             Return True
         End If
-        If (AccCheckItem.SuperChangeFlag0 And items) <> 0 Then
+        If (AccCheckItem.SuperChangeFlag0 And items) <> 0 AndAlso acc.SuperChangeFlag = 0 Then
             Return True
         End If
-        If (AccCheckItem.SuperChangeFlag1 And items) <> 0 Then
+        If (AccCheckItem.SuperChangeFlag1 And items) <> 0 AndAlso acc.SuperChangeFlag = 1 Then
             Return True
         End If
-        If (AccCheckItem.PrintPreFlag0 And items) <> 0 Then
+        If (AccCheckItem.PrintPreFlag0 And items) <> 0 AndAlso acc.PrintPreFlag = 0 Then
             Return True
         End If
-        If (AccCheckItem.PrintPreFlag1 And items) <> 0 Then
+        If (AccCheckItem.PrintPreFlag1 And items) <> 0 AndAlso acc.PrintPreFlag = 1 Then
             Return True
         End If
         If (AccCheckItem.FinOverFlag0 And items) <> 0 AndAlso acc.FinOverFlag = 0 Then

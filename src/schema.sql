@@ -77,7 +77,7 @@ CREATE TABLE SvcAccount (
     MgrcostFeeCostCenterNo nvarchar(20) DEFAULT '', MgrcostFeeObjectNo nvarchar(20) DEFAULT '',
     AccFeeCategoryType int DEFAULT 0, OldInvoID int DEFAULT -1, ProfitID int DEFAULT -1, ProInvoceID nvarchar(20) DEFAULT '',
     RedFlag int DEFAULT 0, RedDate datetime, RedPersonNo nvarchar(20) DEFAULT '',
-    StatementFlag int DEFAULT 0, AccProFlag int DEFAULT 0,
+    StatementFlag int DEFAULT 0, AccProFlag int DEFAULT 0, SuperChangeFlag int DEFAULT 0, PrintPreFlag int DEFAULT 0,
     AccVoucherID int DEFAULT -1, InvoID int DEFAULT -1, InvPreID int DEFAULT -1, HBillID int DEFAULT -1, OrderBillID int DEFAULT -1,
     LockFeeDate datetime, CHKNumber nvarchar(20) DEFAULT '', FeeChkCode nvarchar(50) DEFAULT '',
     APANumber nvarchar(20) DEFAULT '', FeeAPACode nvarchar(50) DEFAULT '',

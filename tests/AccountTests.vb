@@ -106,6 +106,9 @@ Public Class AccountTests
         Assert.False(acc.CheckAccItem(AccCheckItem.StatementFlag1 Or AccCheckItem.AccProFlag1))
         acc.StatementFlag = 1
         Assert.True(acc.CheckAccItem(AccCheckItem.StatementFlag1))
+        acc.SuperChangeFlag = 1
+        acc.PrintPreFlag = 1
+        Assert.False(acc.CheckAccItem(AccCheckItem.SuperChangeFlag0 Or AccCheckItem.PrintPreFlag0))
 
         Dim service As New SvcAccountService
         Assert.True(service.CheckAccItem(SvcAccountService.AccCheckItem.PayFlag0, acc))

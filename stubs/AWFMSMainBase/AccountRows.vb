@@ -57,6 +57,8 @@ Namespace AWFMSMainBase
         Public Property RedPersonNo As String
         Public Property StatementFlag As Integer
         Public Property AccProFlag As Integer
+        Public Property SuperChangeFlag As Integer
+        Public Property PrintPreFlag As Integer
         ''' <summary>Text, as its callers read it ("-1" or "" when there is no voucher).</summary>
         <DefaultValue("-1")> Public Property AccVoucherID As String
         <DefaultValue(-1)> Public Property InvoID As Integer
