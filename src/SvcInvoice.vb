@@ -1025,7 +1025,7 @@ Public Class SvcInvoice
     ''' <summary>
     ''' Collapses the listed print lines into one line named strMyFeeName. The IDs must belong
     ''' to one invoice, because only the first grouped row is saved while the delete removes
-    ''' every listed line. When none of them exist, Rows(0) throws.
+    ''' every listed line. When none of them exist, it is refused.
     ''' </summary>
     Function MergeInviceFeeAllAsOne(strMyInvoiceFeeIDs As String, Optional strMyFeeName As String = "服务费", Optional lInvoiceID As Integer = -1) As Boolean
         strMyInvoiceFeeIDs = ToIDList(strMyInvoiceFeeIDs)
@@ -1047,7 +1047,7 @@ Public Class SvcInvoice
 
         Dim datatemp As DataTable = Me.G_objService.DB_ExecSelectSQLTable(strSQL, False)
 
-        If datatemp Is Nothing Then
+        If datatemp Is Nothing OrElse datatemp.Rows.Count = 0 Then
             yk = "未找到相关数据,无法完成相关操作！"
             Return False
         End If
@@ -1109,7 +1109,7 @@ Public Class SvcInvoice
 
         Dim datatemp As DataTable = Me.G_objService.DB_ExecSelectSQLTable(strSQL, False)
 
-        If datatemp Is Nothing Then
+        If datatemp Is Nothing OrElse datatemp.Rows.Count = 0 Then
             yk = "未找到相关数据,无法完成相关操作！"
             Return False
         End If

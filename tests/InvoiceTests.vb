@@ -168,6 +168,12 @@ Public Class InvoiceTests
         Assert.Equal({CObj("Ocean freight"), 6}, Row(svc, "select PrintFeeName, TaxName from SvcInvoiceFee where InvoiceFeeID=" & lLine).ItemArray)
         Assert.False(inv.ChangeInvoiceFeeName(99, "x"))
         Assert.Equal("发票打印费用加载失败！", inv.ErrorMessage)
+        ' All lines become one; the same list again names lines that are gone and is refused.
+        strIDs = String.Join(",", svc.DB_ExecSelectSQLTable("select InvoiceFeeID from SvcInvoiceFee").Rows.Cast(Of DataRow).Select(Function(r) r(0)))
+        Assert.True(inv.MergeInviceFeeAllAsOne(strIDs))
+        Assert.Equal({CObj("服务费"), 600D}, Row(svc, "select PrintFeeName, FeeAmount from SvcInvoiceFee").ItemArray)
+        Assert.False(inv.MergeInviceFeeAllAsOne(strIDs))
+        Assert.Equal("未找到相关数据,无法完成相关操作！", inv.ErrorMessage)
     End Sub
 
     <Fact>
